@@ -1,0 +1,54 @@
+using System;
+using System.Data;
+
+namespace evraTor
+{
+    /// <summary>
+    /// Builds the empty result table for controller queries. MsgTypes lists the answer codes that
+    /// are written into EventType.
+    /// </summary>
+    class clsQueryResultMsg
+    {
+        public enum MsgTypes { 
+            GetTimeDateAnswer = 818, 
+            GetFirmwareVersionAnswer = 884,
+            GetHardwareVersionAnswer= 882,
+            GetMemoryOccupationAnswerTPLE = 1022,
+            GetMemoryOccupationAnswerMega = 1023,
+            GetMemoryOccupationAnswer = 1024,
+            GetDigitalInputStatusAnswer = 780            
+        }
+
+        public DataSet getDataSet()
+        {
+            try
+            {
+                DataSet xdsResult = new DataSet("NewTrn");
+                DataTable dtbltblEvent = xdsResult.Tables.Add("Events");
+                dtbltblEvent.Columns.Add("EventType", typeof(int));
+                dtbltblEvent.Columns.Add("EventDate", typeof(string));
+                dtbltblEvent.Columns.Add("CtlID", typeof(int));
+                dtbltblEvent.Columns.Add("Data", typeof(string));
+                dtbltblEvent.Columns.Add("Answer", typeof(string));
+                dtbltblEvent.Columns.Add("UniqueID", typeof(int));
+                dtbltblEvent.Columns.Add("Result", typeof(int));
+
+
+                // Every column is written as an XML attribute. Each row then becomes one element
+                // carrying seven attributes, with no child elements.
+                foreach (DataColumn col in dtbltblEvent.Columns)
+                {
+                    col.ColumnMapping = MappingType.Attribute;
+                }
+
+                return xdsResult;
+            }
+            catch (Exception ex)
+            {
+                clsGlobal.logErr("ERROR clsQueryResultMsg.getDataSet", ex.Message);
+                return null;
+            }
+        }
+
+    }
+}

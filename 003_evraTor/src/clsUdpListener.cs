@@ -1,0 +1,160 @@
+using System;
+using System.Timers;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading;
+
+namespace evraTor
+{
+    // State object for reading client data asynchronously
+    public class StateObject
+    {
+        // Client  socket.
+        public Socket workSocket;
+        // Size of receive buffer.
+        public const int BufferSize = 1024;
+        // Receive buffer.
+        public byte[] buffer = new byte[BufferSize];
+        // Received data string.
+        public StringBuilder sb = new StringBuilder();
+    }
+
+    public class clsUdpListener
+    {
+        private Socket serverSocket;
+
+        private ManualResetEvent allDone = new ManualResetEvent(false);
+        private System.Timers.Timer udpListener;
+
+        public void startUdpListen()
+        {
+            try
+            {
+                udpListener = new System.Timers.Timer();
+                udpListener.Elapsed += new System.Timers.ElapsedEventHandler(udpListenFunction);
+                udpListener.Interval = 1000;
+                udpListener.Enabled = true;
+            }
+            catch (Exception ex)
+            {
+                clsGlobal.logErr("ERROR clsUdpListener startUdpListen", ex.Message);
+            }
+        }
+        public void stoptUdpListen()
+        {
+            try
+            {
+                udpListener.Enabled = false;
+            }
+            catch (Exception ex)
+            {
+                clsGlobal.logErr("ERROR clsUdpListener stoptUdpListen", ex.Message);
+            }
+        }
+
+        public void udpListenFunction(Object source, ElapsedEventArgs e)
+        {
+            // Establish the local endpoint for the socket.
+            try
+            {
+                udpListener.Enabled = false;
+                serverSocket = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp);
+                IPEndPoint ipServerEp = new IPEndPoint(IPAddress.Any, clsGlobal.udpPortToListenOn);
+                serverSocket.Bind(ipServerEp);
+
+                Console.WriteLine("My local IpAddress is :" + IPAddress.Parse(((IPEndPoint)serverSocket.LocalEndPoint).Address.ToString()) + " I am connected on port number " + ((IPEndPoint)serverSocket.LocalEndPoint).Port.ToString());
+
+                IPEndPoint senderEp = new IPEndPoint(IPAddress.Any, 0);
+                EndPoint senderRemote = (EndPoint)senderEp;
+
+                while (true)
+                {
+                    allDone.Reset();
+
+                    StateObject state = new StateObject();
+                    state.workSocket = serverSocket;
+
+                    serverSocket.BeginReceiveFrom(state.buffer, 0, state.buffer.Length, SocketFlags.None, ref senderRemote, new AsyncCallback(ReadUdpCallback), state);
+
+                    // Wait until data is received before continuing.
+                    allDone.WaitOne();
+                }
+            }
+            catch (Exception Ex)
+            {
+                evraTor.clsGlobal.logErr("ERROR clsUdpListener startUdpListen", Ex.Message);
+                udpListener.Enabled = true;
+            }
+        }
+
+        public void ReadUdpCallback(IAsyncResult ar)
+        {
+            try
+            {
+                string content = string.Empty;
+
+                // Retrieve the state object and the handler socket
+                // from the asynchronous state object.
+                StateObject state = (StateObject)ar.AsyncState;
+                Socket listener = state.workSocket;
+
+                IPEndPoint senderEp = new IPEndPoint(IPAddress.Any, 0);
+                EndPoint senderRemote = (EndPoint)senderEp;
+
+                // Read data from the client socket. 
+                int bytesRead = listener.EndReceiveFrom(ar, ref senderRemote);
+
+                if (bytesRead > 0)
+                {
+                    state.sb.Append(Encoding.ASCII.GetString(
+                       state.buffer, 0, bytesRead));
+
+                    content = state.sb.ToString();
+                    if (clsGlobal.DateDiff(clsGlobal.LastUdpCallDate, DateTime.Now) > (double) 1)
+                    {
+                        clsGlobal.LastUdpCallDate = DateTime.Now;
+                        if (content.IndexOf("%doSync%") > -1)
+                        {
+                            clsGlobal.myNetGroup.doGetPendings(300, true);
+                        }
+                        else
+                        {
+                            if (content.IndexOf("%testUdp%") > -1)
+                            {
+                                string sID = clsGlobal.getToken(content, "PCID=");
+                                int iPcID;
+                                if (!int.TryParse(sID, out iPcID))
+                                {
+                                    clsGlobal.logErr("ERROR clsUdpListener ReadUdpCallback invalid PCID", sID);
+                                }
+                                else
+                                {
+                                    string sSql = string.Format("Update [PC] set extInfo = '{0}' where ID = {1}", content.Replace("'", "''"), iPcID);
+                                    bool bOk = clsGlobal.cDB.executeBySql(sSql);
+                                    if (bOk == false)
+                                    {
+                                        clsGlobal.logErr("ERROR clsUdpListener ReadUdpCallback write udp test sql=" + sSql, string.Empty);
+                                    }
+                                }
+                            }
+                        }
+                    }
+
+
+                    // All the data has been read from the 
+                    // client. Display it on the console.
+                    Console.WriteLine("Read {0} bytes from socket. \n Data : {1}",
+                        content.Length, content);
+                }
+
+                // Signal the main thread to continue.
+                allDone.Set();
+            }
+            catch (Exception errSockRec)
+            {
+                clsGlobal.logErr("ERROR clsUdpListener ReadUdpCallback", errSockRec.Message);
+            }
+        }
+    }
+}
