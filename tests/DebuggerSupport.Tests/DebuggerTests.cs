@@ -1,3 +1,4 @@
+using System;
 using System.Diagnostics;
 using System.IO;
 using Xunit;
@@ -7,7 +8,7 @@ public class DebuggerTests
     [Fact]
     public void ExamplePrintsTheFormattedMessage()
     {
-        var exe = Path.Combine(Path.GetDirectoryName(typeof(DebuggerTests).Assembly.Location), "DebuggerExample.exe");
+        var exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DebuggerExample.exe");
         var psi = new ProcessStartInfo("mono", "\"" + exe + "\" Alice 10:30") { UseShellExecute = false, RedirectStandardOutput = true };
         using (var p = Process.Start(psi))
         {
