@@ -25,4 +25,30 @@ namespace evraTor
         DigitalLineShort = 13, ReaderDisfunctionning = 14, Sabotage = 15, BatteryLow = 16
     };
 
+    /// <summary>
+    /// Row count stand-in while no statement has reported one.
+    /// </summary>
+    public enum eSqlServerRetunrCodes
+    {
+        unknown = -1
+    };
+
+    /// <summary>
+    /// AdminQueue codes used by clsAdminQueue.startApplication.
+    /// </summary>
+    public enum DataQueueActionTypes
+    {
+        ComputerStartApplication = 1
+    };
+
+    public enum DataQueueTypes
+    {
+        SoftwareRoutine = 1
+    };
+
+    public enum DataQueueStatusTypes
+    {
+        New = 1
+    };
+
 }

@@ -70,6 +70,17 @@ namespace evraTor
 
         public static int broadcastCountToSend = 3;
 
+        // comSync ObjStatus values (see clsWaitingCommands.ObjStatus) and the other codes
+        // clsNetGroup writes into its SQL. SentButInsertFailed is written by nothing, so the
+        // "objStatus <> SentButInsertFailed" filters match every row.
+        public const int objStatus_Pending = 1;
+        public const int objStatus_FailedWaitingForRetry = 4;
+        public const int objStatus_SentButInsertFailed = 5;
+        public const int busNumber0 = 0;
+        // Result given to addCommandToRetryQueue for rows reloaded for retry: not a code
+        // wrongCommandAnswer accepts, so the row is queued.
+        public const int Attempt0 = 0;
+
         public enum ComToTcpType
         {
             tibbo = 1,  
@@ -407,7 +418,7 @@ namespace evraTor
                             // rollover in the same minute reuses and appends to that file.
                             if (s1 > 2000000)
                             {
-                                extendedFileName = appPath + @"\log\evraTorLog" + myNetGroupID.ToString()+"_" +
+                                extendedFileName = appPath + @"\Log\evraTorLog" + myNetGroupID.ToString()+"_" +
                                                DateTime.Now.Year.ToString() + "_" +
                                                DateTime.Now.Month.ToString() + "_" +
                                                DateTime.Now.Day.ToString() + "_"+
@@ -561,9 +572,8 @@ namespace evraTor
             {
                 lock (thisConfigLock)
                 {
-                    // Updates the in-memory settings and the exe config file together, so the
-                    // value holds now and after restart. The key must already exist in the file.
-                    ConfigurationManager.AppSettings.Set(oKey, oValue);
+                    // Saves into the exe config file, so the value holds after restart. The key
+                    // must already exist in the file.
                     Configuration xmlDoc = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None);
                     xmlDoc.AppSettings.Settings[oKey].Value = oValue;
                     xmlDoc.Save(ConfigurationSaveMode.Modified);
@@ -675,7 +685,7 @@ namespace evraTor
                 // extension names the main application's ini file.
                 foreach (string dir in dirs)
                 {
-                    targetAppName = dir.Replace(appPath + @"\", "");
+                    targetAppName = Path.GetFileName(dir);
                     targetAppName = targetAppName.Replace(".nam", "");
                 }
                 if (targetAppName.Length == 0)

@@ -123,6 +123,7 @@ namespace evraTor
                     if (clsGlobal.DateDiff(lastComCheck,DateTime.Now) >= 30)
                     {
                         lastComCheck = DateTime.Now;
+                        checkNetCommunication();
                     }
 
                     int recFound = 0;
@@ -283,6 +284,7 @@ namespace evraTor
             {
                 switchToBus2Col.Clear();
                 switchToBus1Col.Clear();
+                clsGlobal.netCol.Clear();
 
 
                 communicationStarted = false;
@@ -613,7 +615,7 @@ namespace evraTor
                                                         // copy -1000001. The copy Ids are therefore distinct
                                                         // and never clash with positive database Ids.
                                                         newIdValue--;
-                                                        wc.Id = newIdValue;
+                                                        wc.Id = (int)newIdValue;
                                                         wc.FromDB = false;
                                                         wc.CmdText = cWaitCmd.CmdText;
                                                         wc.CmdValue = cWaitCmd.CmdValue;

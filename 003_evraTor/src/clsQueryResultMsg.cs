@@ -16,7 +16,21 @@ namespace evraTor
             GetMemoryOccupationAnswerTPLE = 1022,
             GetMemoryOccupationAnswerMega = 1023,
             GetMemoryOccupationAnswer = 1024,
-            GetDigitalInputStatusAnswer = 780            
+            GetDigitalInputStatusAnswer = 780,
+
+            // Registers the requests are sent to (ModbusMsg.Address), which the answers are
+            // told apart by: the IO poll, the two transaction-poll registers clsController.pol
+            // alternates, and the query registers clsWaitingCommands.QueryCmd gives.
+            requestIOstatus0C = 0x0C,
+            requestSensorStatus0E = 0x82,
+            requestSensorConfig = 0xC2,
+            IOstatus0D = 780,
+            RequestSensorStatus0E = 818,
+            SENSINPUTCONFIG = 882,
+            LightsAndRelaysConfig = 884,
+            FeatureConfiguration = 1022,
+            AlarmThresholdsConfig = 1023,
+            Query = 1024
         }
 
         public DataSet getDataSet()

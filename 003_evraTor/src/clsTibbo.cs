@@ -132,9 +132,7 @@ namespace evraTor
                 clsGlobal.commBaudRate = baudRateReal;
                 clsGlobal.saveToAppConfig("commBaudRate", baudRateReal.ToString());
             }
-            // The reply buffer is 256 bytes and is decoded in full, so trailing zero characters
-            // follow any real reply. An exact match with "A" therefore needs a reply that fills
-            // the whole buffer.
+            // Only the bytes received are decoded, so a converter's "A" matches exactly.
             if (answer.CompareTo("A") != 0)
             {
                 return 1;
@@ -211,8 +209,8 @@ namespace evraTor
                 IPEndPoint senderIpep = new IPEndPoint(IPAddress.Any, 0);
                 byte[] recv = new byte[256];
                 EndPoint senderEp = (EndPoint)senderIpep;
-                udpSocket.ReceiveFrom(recv, ref senderEp);
-                return Encoding.ASCII.GetString(recv).ToString();
+                int count = udpSocket.ReceiveFrom(recv, ref senderEp);
+                return Encoding.ASCII.GetString(recv, 0, count).ToString();
             }
             catch (Exception ex)
             {

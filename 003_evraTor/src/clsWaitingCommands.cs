@@ -328,11 +328,11 @@ namespace evraTor
                     case 0x71: //113
                         return 0x0372; //882
                     case 0xFD: //253
-                        return 0x03F6; //1022
+                        return 0x03FE; //1022
                     case 0xFE: //254
-                        return 0x03F7; //1023
+                        return 0x03FF; //1023
                     case 0xFF: //255
-                        return 0x03F8; //1024
+                        return 0x0400; //1024
                 }
                 return 0;
             }
