@@ -252,7 +252,7 @@ def tcp_server(host, port):
     srv = socket.socket(socket.AF_INET, socket.SOCK_STREAM)
     srv.setsockopt(socket.SOL_SOCKET, socket.SO_REUSEADDR, 1)
     srv.bind((host, port))
-    srv.listen(8)
+    srv.listen(64)
     log('listening on %s:%d' % (host, port))
     while True:
         conn, peer = srv.accept()

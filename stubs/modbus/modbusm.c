@@ -53,7 +53,7 @@ typedef void (*callback_t)(void);
 #define BUFSIZE 1024
 
 typedef struct {
-	int fd, serial, broken, stop, evmode;
+	int fd, serial, broken, stop, detached, evmode;
 	int timeout;                    /* ms, per connection */
 	short protocol;
 	PasswordParams password;
@@ -104,9 +104,16 @@ static void dump(const char *what, int id, const uint8_t *p, int n)
 	fprintf(stderr, "\n");
 }
 
-static Conn *get(int id)
+/* a connection being closed takes no more calls, but its last callback may still read its response */
+static Conn *any(int id)
 {
 	return (id > 0 && id <= MAXCONN) ? conns[id] : NULL;
+}
+
+static Conn *get(int id)
+{
+	Conn *c = any(id);
+	return c && !c->stop ? c : NULL;
 }
 
 static int idOf(Conn *c)
@@ -230,7 +237,10 @@ static void *reader(void *arg)
 		}
 	}
 	close(c->fd);
-	free(c);
+	pthread_mutex_lock(&lock);
+	int detached = c->detached;
+	pthread_mutex_unlock(&lock);
+	if (detached) free(c);
 	return NULL;
 }
 
@@ -330,13 +340,23 @@ short CloseConnection(int IdConnect)
 	pthread_mutex_lock(&lock);
 	Conn *c = get(IdConnect);
 	if (!c) { pthread_mutex_unlock(&lock); return MBUS_INVALIDH; }
-	conns[IdConnect] = NULL;
 	c->stop = 1;
 	pthread_t th = c->thread;
+	if (pthread_equal(th, pthread_self())) {
+		/* closed inside its own callback: the reader frees the connection when the callback returns */
+		conns[IdConnect] = NULL;
+		c->detached = 1;
+		pthread_mutex_unlock(&lock);
+		pthread_detach(th);
+		return 0;
+	}
 	pthread_mutex_unlock(&lock);
-	/* the reader closes the device and frees the connection; no callback comes after this */
-	if (pthread_equal(th, pthread_self())) pthread_detach(th);
-	else pthread_join(th, NULL);
+	/* a callback under way ends with its response still readable; none comes after this */
+	pthread_join(th, NULL);
+	pthread_mutex_lock(&lock);
+	conns[IdConnect] = NULL;
+	pthread_mutex_unlock(&lock);
+	free(c);
 	return 0;
 }
 
@@ -430,7 +450,7 @@ int WriteMODBUS(int IdConnect, ModbusMsg *pMsg, int16_t *DataArray)
 int MODBUSResponse(int IdConnect, ModbusMsg *pMsg, uint16_t *DataArray, short *MaxArraySize)
 {
 	pthread_mutex_lock(&lock);
-	Conn *c = get(IdConnect);
+	Conn *c = any(IdConnect);
 	int res = MBUS_INVALIDH;
 	if (c) {
 		res = c->result;
