@@ -2,6 +2,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Runtime.InteropServices;
 using System.Xml.Linq;
 using VideoPlusInterface;
 using Xunit;
@@ -45,11 +46,14 @@ public class VideoTests : IDisposable
             while ((line = p.StandardOutput.ReadLine()) != null && !line.Contains("MessageBox:Show"))
                 output += line + "\n";
             if (line != null)
-                Process.Start("kill", p.Id.ToString()).WaitForExit();
+                kill(p.Id, 15); // SIGTERM: timeout hands it on to the whole run
             p.WaitForExit();
             return output + line;
         }
     }
+
+    [DllImport("libc")]
+    static extern int kill(int pid, int signal);
 
     // Runs body in a domain based, like MilestoneService.exe's, on its folder with a trailing '/' (the
     // runner's has none), so that Program.CreateProviderInstance finds the plug-ins; file is Data().
