@@ -19,7 +19,6 @@
 #include <stdlib.h>
 #include <string.h>
 #include <strings.h>
-#include <sys/stat.h>
 #include <unistd.h>
 
 int SP_connect(const char *spread_name, const char *private_name, int priority, int group_membership,
@@ -46,10 +45,12 @@ static char *trim(char *s)
     return s;
 }
 
-/* Reads key=value from the ini, sections ignored, keys without regard to case. */
+/* Reads key=value from the ini like Ini.vb: sections and ";" lines skipped, keys without regard
+ * to case, the last one counts. */
 static int ini_value(const char *path, const char *key, char *out, size_t size)
 {
     char line[512], *eq;
+    int found = 0;
     FILE *f = fopen(path, "r");
     if (!f) return 0;
     while (fgets(line, sizeof line, f))
@@ -57,12 +58,11 @@ static int ini_value(const char *path, const char *key, char *out, size_t size)
             *eq = 0;
             if (!strcasecmp(trim(line), key)) {
                 snprintf(out, size, "%s", trim(eq + 1));
-                fclose(f);
-                return 1;
+                found = 1;
             }
         }
     fclose(f);
-    return 0;
+    return found;
 }
 
 /* Text between <tag> and </tag>, or "" when missing. */
@@ -77,12 +77,29 @@ static void element(const char *msg, const char *tag, char *out, size_t size)
         snprintf(out, size, "%.*s", (int)(b - a - strlen(open)), a + strlen(open));
 }
 
+/* Whether two files hold the same bytes. */
+static int same_file(const char *x, const char *y)
+{
+    char a[4096], b[4096];
+    size_t n = 1, m;
+    int same = 0;
+    FILE *f = fopen(x, "rb"), *g = fopen(y, "rb");
+    while (f && g && !same) {
+        n = fread(a, 1, sizeof a, f);
+        m = fread(b, 1, sizeof b, g);
+        if (n != m || memcmp(a, b, n)) break;
+        same = n == 0;
+    }
+    if (f) fclose(f);
+    if (g) fclose(g);
+    return same;
+}
+
 /* Runs a copy of this program named after ApplicationName, when this one has another name. */
 static void take_name(const char *app, char **argv)
 {
     char self[4096], copy[4200], tmp[4300], buf[65536];
     const char *want = app;
-    struct stat a, b;
     ssize_t n;
     int in, out;
     for (const char *c = app; *c; c++)
@@ -93,7 +110,7 @@ static void take_name(const char *app, char **argv)
     if (!strcasecmp(basename(strdup(self)), want)) return;
     snprintf(copy, sizeof copy, "%s/%s", dirname(strdup(self)), want);
     /* a copy already there is run as it is, so copies that run keep their file */
-    if (stat(self, &a) == 0 && stat(copy, &b) == 0 && a.st_size == b.st_size) execv(copy, argv);
+    if (same_file(self, copy)) execv(copy, argv);
     snprintf(tmp, sizeof tmp, "%s.%d", copy, (int)getpid());
     in = open(self, O_RDONLY);
     out = open(tmp, O_WRONLY | O_CREAT | O_TRUNC, 0755);
