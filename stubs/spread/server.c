@@ -98,16 +98,19 @@ static int same_file(const char *x, const char *y)
 /* Runs a copy of this program named after ApplicationName, when this one has another name. */
 static void take_name(const char *app, char **argv)
 {
-    char self[4096], copy[4200], tmp[4300], buf[65536];
-    const char *want = app;
+    char self[4096], copy[4200], tmp[4300], buf[65536], want[256];
     ssize_t n;
+    size_t w;
     int in, out;
     for (const char *c = app; *c; c++)
-        if (*c == '/' || *c == '\\') want = c + 1;
+        if (*c == '/' || *c == '\\') app = c + 1;
+    /* Mono drops only a lower-case ".exe" from a process name */
+    snprintf(want, sizeof want, "%s", app);
+    if ((w = strlen(want)) > 4 && !strcasecmp(want + w - 4, ".exe")) strcpy(want + w - 4, ".exe");
     n = readlink("/proc/self/exe", self, sizeof self - 1);
     if (n <= 0 || !*want) return;
     self[n] = 0;
-    if (!strcasecmp(basename(strdup(self)), want)) return;
+    if (!strcmp(basename(strdup(self)), want)) return;
     snprintf(copy, sizeof copy, "%s/%s", dirname(strdup(self)), want);
     /* a copy already there is run as it is, so copies that run keep their file */
     if (same_file(self, copy)) execv(copy, argv);
