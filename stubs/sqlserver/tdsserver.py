@@ -16,6 +16,7 @@ import sqlite3
 import struct
 import sys
 import threading
+import uuid
 
 import tsql
 
@@ -147,6 +148,8 @@ class Database:
     def decltypes(self, sql):
         """Declared types of a SELECT's result columns, by way of a temporary view."""
         if sql not in self.decl_cache:
+            if len(self.decl_cache) > 1000:
+                self.decl_cache.clear()
             view_sql = re.sub(r'@\w+', 'NULL', sql)
             try:
                 self.conn.execute('CREATE TEMP VIEW tds_types AS ' + view_sql)
@@ -226,9 +229,10 @@ class Session:
         if table:
             tab = b'\x01' + us_varchar(table)
             out.append(struct.pack('<BH', 0xA4, len(tab)) + tab)
-            ci = b''.join(bytes([i + 1, 1 if c.name.lower() in info else 0,
-                                 (0x08 if info.get(c.name.lower(), (0,) * 6)[5] else 0) | (0 if c.name.lower() in info else 0x04)])
-                          for i, c in enumerate(cols))
+            ci = b''
+            for i, c in enumerate(cols):
+                ti = info.get(c.name.lower())     # colnum, table 1 (status 0x08: key) or expression
+                ci += bytes([i + 1, 1, 0x08 if ti[5] else 0]) if ti else bytes([i + 1, 0, 0x04])
             out.append(struct.pack('<BH', 0xA5, len(ci)) + ci)
         for r in rows:
             out.append(b'\xd1' + b''.join(c.value(v) for c, v in zip(cols, r)))
@@ -244,10 +248,10 @@ def sql_error_number(msg):
     return 50000
 
 
-def finish(tokens, final_token=DONE):
+def finish(tokens):
     """Clears DONE_MORE on the last DONE-type token, adding one if there is none."""
     if not tokens or tokens[-1][0] not in (DONE, DONEPROC, DONEINPROC):
-        tokens.append(done(final_token, 0, 0, 0))
+        tokens.append(done(DONE, 0, 0, 0))
     last = tokens[-1]
     tokens[-1] = last[:1] + struct.pack('<H', struct.unpack('<H', last[1:3])[0] & ~MORE) + last[3:]
     return b''.join(tokens)
@@ -272,7 +276,7 @@ def read_type_value(buf, p):
         if t == 0x6D:
             return struct.unpack('<d' if n == 8 else '<f', data)[0], p
         if t == 0x24:
-            return str(__import__('uuid').UUID(bytes_le=bytes(data))).upper(), p
+            return str(uuid.UUID(bytes_le=bytes(data))).upper(), p
         if n == 8:
             return tds_to_dt(*struct.unpack('<iI', data)), p
         days, minutes = struct.unpack('<HH', data)
@@ -453,6 +457,7 @@ def prelogin_reply():
 
 class Server(socketserver.ThreadingTCPServer):
     allow_reuse_address = True
+    request_queue_size = 64
     daemon_threads = True
 
 
