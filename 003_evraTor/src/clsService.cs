@@ -538,6 +538,7 @@ namespace evraTor
         private void InitializeComponent()
         {
             this.ServiceName = "evraTor";
+            this.CanPauseAndContinue = true;
 
         }
 
