@@ -35,8 +35,9 @@ if [ ! -f "$BIN/evraTor.exe" ]; then
     BIN=$HERE/src/bin/Debug/net48
 fi
 
-if ! alive "$RUN/sqlserver.pid"; then
+if ! alive "$RUN/sqlserver.pid"; then                   # a new database: the groups start anew too
     rm -f "$RUN/evraTor.db"
+    for g in main backup; do alive "$RUN/$g/evraTor.lock" || rm -rf "${RUN:?}/$g"; done
     INIT=(--init "$HERE/db/schema.sql" --init "$HERE/db/sample.sql")
     if [ "$CTL_PORT" != 5020 ]; then
         echo "update Network set Phone = '127.0.0.1:$CTL_PORT' where Phone = '127.0.0.1:5020';" > "$RUN/port.sql"
