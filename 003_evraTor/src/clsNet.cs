@@ -221,7 +221,7 @@ namespace evraTor {
 							switchTimers(TimerType.ErrTimer);
 						}
 					}
-				} 
+				} else { currentTimerMode = TimerType.noTimer; } // polling stopped: no cycle runs now
 
 				this.inNetTimerEvent = false;
 
@@ -1405,8 +1405,8 @@ namespace evraTor {
 				if (doPolling) {
 					pollingIsOn = true;
 					// When sending is already running, polling joins the running cycle instead of
-					// restarting the timers.
-					if (!sendCommandIsOn  &&  currentTimerMode != TimerType.ErrTimer) {
+					// restarting the timers; with no cycle running (noTimer) it starts one.
+					if ((!sendCommandIsOn || currentTimerMode == TimerType.noTimer)  &&  currentTimerMode != TimerType.ErrTimer) {
 						this.switchTimers(TimerType.PollingTimer);
 					}
 				}
