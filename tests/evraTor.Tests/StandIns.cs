@@ -24,6 +24,7 @@ public sealed class StandIns : IDisposable
     public int ControllerPort;
     public readonly StringBuilder ControllerOutput = new StringBuilder(), SqlOutput = new StringBuilder();
     Process sql;
+    readonly string oldAppPath = evraTor.clsGlobal.appPath, oldConnect = evraTor.clsGlobal.connectString;
 
     public StandIns()
     {
@@ -86,6 +87,9 @@ public sealed class StandIns : IDisposable
     {
         foreach (var p in new[] { Controller, sql })
             if (p != null) { try { if (!p.HasExited) p.Kill(); p.WaitForExit(5000); } catch (Exception) { } }
+        // later tests find no path or server of this one in clsGlobal (a dead port costs SqlClient 15 s a try)
+        evraTor.clsGlobal.appPath = oldAppPath;
+        evraTor.clsGlobal.connectString = oldConnect;
         try { Directory.Delete(Dir, true); } catch (Exception) { }
     }
 
