@@ -376,7 +376,10 @@ class Handler(socketserver.BaseRequestHandler):
     def recv_exact(self, n):
         data = b''
         while len(data) < n:
-            chunk = self.request.recv(n - len(data))
+            try:
+                chunk = self.request.recv(n - len(data))
+            except OSError:                              # the client reset the connection
+                return None
             if not chunk:
                 return None
             data += chunk
