@@ -17,6 +17,8 @@ Register addresses below are the ones on the wire (clsModBusDll's Address less o
 Alarm bus: an event is pushed as "slave 0x56 bytecount words crc" and pushed again every
 --event-repeat seconds until write 87 acknowledges it (its index is the event's second word).
 Converter: UDP --udp-port (65535): "L", "SBR<n>", "PBR<n>" answer "A"; "E" answers nothing.
+Each address of --host (comma-separated) gets the bus port and the converter port: a net on 127.0.0.2
+reaches a converter of its own while another process holds 127.0.0.1:65535.
 
 Transactions and events use the word layout that clsLog (003_evraTor/src/clsLog.cs) decodes.
 Commands (one a line, from -c, standard input and the --feed file, which is followed as it grows):
@@ -337,7 +339,7 @@ def follow(path):
 
 def main():
     p = argparse.ArgumentParser(description='controllers on one bus and its COM-to-TCP converter')
-    p.add_argument('--host', default='127.0.0.1')
+    p.add_argument('--host', default='127.0.0.1', help='loopback addresses served, e.g. 127.0.0.1,127.0.0.2')
     p.add_argument('--port', type=int, default=5020, help='TCP port of the bus (0: none)')
     p.add_argument('--slaves', required=True, help='slave addresses, e.g. 1,2,3')
     p.add_argument('--pty', help='link this path to a pseudo-terminal serving the bus')
@@ -352,8 +354,10 @@ def main():
         command(c)
     if a.pty:
         pty_server(a.pty)
+    hosts = a.host.split(',')
     if a.udp_port:
-        threading.Thread(target=udp_converter, args=(a.host, a.udp_port), daemon=True).start()
+        for h in hosts:
+            threading.Thread(target=udp_converter, args=(h, a.udp_port), daemon=True).start()
     threading.Thread(target=pusher, args=(a.event_repeat,), daemon=True).start()
     if a.feed:
         threading.Thread(target=follow, args=(a.feed,), daemon=True).start()
@@ -361,7 +365,9 @@ def main():
     if not sys.stdin.isatty() or os.tcgetpgrp(0) == os.getpgrp():
         threading.Thread(target=lambda: [command(l) for l in sys.stdin], daemon=True).start()
     if a.port:
-        tcp_server(a.host, a.port)
+        for h in hosts[1:]:
+            threading.Thread(target=tcp_server, args=(h, a.port), daemon=True).start()
+        tcp_server(hosts[0], a.port)
     else:
         threading.Event().wait()
 

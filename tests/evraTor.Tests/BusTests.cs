@@ -1,0 +1,251 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Data.SqlClient;
+using System.IO;
+using System.Linq;
+using System.Text.RegularExpressions;
+using System.Threading;
+using evraTor;
+using Xunit;
+
+// The bus jobs: the group started as clsService.initService starts it, against the SQL Server
+// stand-in (sample installation) and the controller stand-in, through libmodbusm.so.
+public class BusTests : IDisposable
+{
+    readonly StandIns s = new StandIns();
+    readonly Dictionary<string, string> saved = new Dictionary<string, string>();
+    clsNetGroup group;
+
+    public void Dispose()
+    {
+        if (group != null) { group.stopCommunication(); group.stopNetGroupTimer(); }
+        foreach (var kv in saved) StandIns.SetConfig(kv.Key, kv.Value);
+        s.Dispose();
+    }
+
+    // settings (name, value pairs), then initService's steps: reloadParams, the group's init, its nets
+    void start(params string[] settings)
+    {
+        for (int i = 0; i < settings.Length; i += 2)
+        {
+            if (!saved.ContainsKey(settings[i])) saved[settings[i]] = clsGlobal.getFromAppConfig(settings[i], "");
+            StandIns.SetConfig(settings[i], settings[i + 1]);
+        }
+        Assert.True(clsGlobal.reloadParams());
+        group = new clsNetGroup();
+        Assert.True(group.init(clsGlobal.mainGroupID));
+        group.startCommunication();
+        clsGlobal.myNetGroup.doGetPendings(1000, false);
+    }
+
+    static void until(Func<bool> done, string what, int seconds = 15)
+    {
+        for (var end = DateTime.Now.AddSeconds(seconds); !done(); Thread.Sleep(100))
+            if (DateTime.Now > end) throw new TimeoutException(what);
+    }
+
+    string bus { get { lock (s.ControllerOutput) return s.ControllerOutput.ToString(); } }
+
+    // registers the controller stand-in was read at by slave, in order (hex, as it logs them)
+    List<int> reads(int slave)
+    {
+        return Regex.Matches(bus, "read slave=" + slave + " reg=0x([0-9A-F]+) ").Cast<Match>().Select(m => Convert.ToInt32(m.Groups[1].Value, 16)).ToList();
+    }
+
+    object val(string sql, params object[] nameValues)
+    {
+        using (var c = new SqlConnection(s.ConnectString))
+        using (var cmd = new SqlCommand(sql, c))
+        {
+            for (int i = 0; i < nameValues.Length; i += 2) cmd.Parameters.AddWithValue((string)nameValues[i], nameValues[i + 1]);
+            c.Open();
+            return cmd.ExecuteScalar();
+        }
+    }
+
+    bool answered(int id) { return val("select Dirty from comSync1 where ID=@id", "@id", id).Equals(0); }
+
+    int status(int id) { return Convert.ToInt32(val("select ObjStatus from comSync1 where ID=@id", "@id", id)); }
+
+    // a pending comSync1 row on net 1; returns its ID
+    int command(int ctl, int type, int value, string text, int priority = 1, int objType = 0, string key = "", int net = 1)
+    {
+        s.Execute("insert into comSync1 (DateCreated, LastUpdateDate, NetGroupID, NetID, CtlID, CmdType, CmdValue, CmdText, PendingKey, ObjStatus, Dirty, Priority, ObjDBType) " +
+            "values (@d, @d, 1, @net, @ctl, @type, @value, @text, @key, 1, 1, @prio, @obj)", "@d", DateTime.Now, "@net", net, "@ctl", ctl, "@type", type,
+            "@value", value, "@text", text, "@key", key, "@prio", priority, "@obj", objType);
+        return Convert.ToInt32(val("select max(ID) from comSync1"));
+    }
+
+    // the rows of the XML messages in a folder, of one event type
+    static DataRow[] messages(string folder, int type = -1)
+    {
+        return Directory.GetFiles(folder, "*.xml").Select(f => { var ds = new DataSet(); ds.ReadXml(f); return ds.Tables[0].Rows[0]; })
+            .Where(r => type < 0 || Convert.ToInt32(r["EventType"]) == type).ToArray();
+    }
+
+    [Fact]
+    public void PollingCommandsAndQueriesRunOnTheSampleBus()
+    {
+        s.StartController("--slaves 1,2 --udp-port 0 -c \"trn 1 access 2 123456\" -c \"trn 2 alarm 3 5\"");
+        int io = command(1, 4, 0x0B, "", 3, -1), hw = command(1, 4, 0x71, "", 3);
+        int batch = command(1, 3, 30, "0001", 5, 0, "Batch"), bcast = command(0, 3, 31, "0002", 4);
+        start("getPendingsIntervalInSeconds", "1");
+
+        until(() => messages(clsGlobal.appPathPolling).Length >= 3 && new[] { 1, 2, io, hw, bcast }.All(i => status(i) == 3)
+            && val("select count(*) from comSync1 where ID=@id", "@id", batch).Equals(0), "transactions and commands");
+        until(() => reads(1).Count(r => r == 0x0B) >= 2, "IO polls");
+        group.stopCommunication();
+        Thread.Sleep(300);
+        string log = bus;
+
+        // commands in priority order (the sample's 50 and firmware query first), 50 with the current
+        // time, the broadcast broadcastCountToSend times, the Batch row deleted once done
+        var order = new[] { "reg=50 ", "reg=0x373 ", "reg=0x30B ", "reg=31 ", "reg=30 " }.Select(k => log.IndexOf(k)).ToArray();
+        Assert.True(order.All(o => o > 0) && order.SequenceEqual(order.OrderBy(o => o)), log);
+        var clock = Regex.Match(log, "write slave=1 reg=50 data=(\\w+) (\\w+) (\\w+)").Groups;
+        var sent = clsLog.decodeDate(Enumerable.Range(1, 3).Select(g => Convert.ToUInt16(clock[g].Value, 16)).ToArray(), 0);
+        Assert.InRange((DateTime.Now - sent).TotalSeconds, 0, 30);
+        Assert.Equal(clsGlobal.broadcastCountToSend, Regex.Matches(log, "write slave=0 reg=31 ").Count);
+        // queries: answer files, versions in Controller, the IO query with ObjDBType -1 as an IOstatus message
+        Assert.Equal(new[] { 780, 882, 884 }, messages(clsGlobal.appPathQueryAnswer).Select(r => Convert.ToInt32(r["EventType"])).OrderBy(e => e));
+        Assert.Equal("1.2.3.4", val("select FirmwareVersion from Controller where ID=2"));
+        Assert.Equal("00 01 00 02 00 03 00 04 00 05", val("select HardwareVersion from Controller where ID=1"));
+        Assert.Equal("OK", messages(clsGlobal.appPathMsgIO, 10).Single()["Txt1"]);
+
+        // POL files
+        var pol = messages(clsGlobal.appPathPolling);
+        Assert.Contains(pol, r => r["Tag"].Equals("CTR1") && Convert.ToInt64(r["CardNumber"]) == 123456 && r["AccessGranted"].Equals("1"));
+        Assert.Contains(pol, r => r["Tag"].Equals("CTR2") && Convert.ToInt32(r["AlarmType"]) == 5 && Convert.ToInt32(r["FromInputNum"]) == 3);
+        Assert.Contains(pol, r => r["Tag"].Equals("IO1") && Convert.ToInt32(r["EventType"]) == (int)EventTypes.DataCollection);
+        // transaction polls alternate, the first after PollingPosition 1 being 0xC2 (0xC1 on the wire);
+        // slave 1 (doio, numPollingOnOneio 3) has an IO poll after every third; slave 2 (no doio) none
+        var r1 = reads(1).Where(r => r < 0x300).ToList();
+        Assert.Equal(0xC1, r1[0]);
+        for (int i = 0; i < r1.Count; i++) Assert.Equal(i % 4 == 3 ? 0x0B : (i - i / 4) % 2 == 0 ? 0xC1 : 0x81, r1[i]);
+        Assert.DoesNotContain(0x0B, reads(2));
+        // the positions saved on stop are those of the last transaction polls
+        foreach (int ctl in new[] { 1, 2 })
+            Assert.Equal(reads(ctl).Last(r => r == 0x81 || r == 0xC1) == 0x81 ? 1 : 2, Convert.ToInt32(val("select PollingPosition from Controller where ID=@id", "@id", ctl)));
+        }
+
+    int opened { get { return Regex.Matches(bus, "tcp \\S+ open").Count; } }
+
+    [Fact]
+    public void SilentBusIsSupervisedAndMaintenanceCommandsAreAnswered()
+    {
+        s.StartController("--slaves 1,2 --udp-port 0");
+        start("getPendingsIntervalInSeconds", "1", "commErrEventAfterInSeconds", "2", "tryFixNetworkInErrorEveryInSeconds", "1",
+            "onCommErrCheckPollingEveryInSeconds", "1", "pollingRetryNumber", "0");
+        until(() => reads(1).Count > 2, "polling");
+        int conns = opened;
+
+        // a silent bus: the command fails and waits for its retry, each controller's lost link is
+        // reported once after commErrEventAfterInSeconds, and the net reconnects
+        s.ControllerCommand("silent");
+        int cmd = command(1, 3, 30, "0001");
+        until(() => status(cmd) == 4 && messages(clsGlobal.appPathMsg, 4).Length == 2 && opened > conns + 1, "error loop", 20);
+        Assert.True(Convert.ToInt32(val("select RetryCounter from comSync1 where ID=@id", "@id", cmd)) >= 1);
+        // answering again: the link is reported back and the retry succeeds
+        s.ControllerCommand("back");
+        until(() => messages(clsGlobal.appPathMsg, 2).Length == 2 && status(cmd) == 3, "loop ok", 20);
+        Assert.Equal(2, messages(clsGlobal.appPathMsg, 4).Length);
+
+        // 1002 stops and starts polling, 1001 reloads the net (a new connection)
+        int stop = command(0, 5, 1002, "02");
+        until(() => status(stop) == 3, "1002 02");
+        Thread.Sleep(1500);
+        int polls = reads(1).Count;
+        Thread.Sleep(1500);
+        Assert.Equal(polls, reads(1).Count);
+        int go = command(0, 5, 1002, "01");
+        until(() => status(go) == 3 && reads(1).Count > polls + 2, "1002 01");
+        conns = opened;
+        int reload = command(0, 5, 1001, "");
+        until(() => status(reload) == 3 && opened > conns && reads(1).Count > polls + 6, "1001");
+    }
+
+    int active(int net) { return Convert.ToInt32(val("select Active from Network where ID=@id", "@id", net)); }
+
+    static DateTime date(DataRow r) { return DateTime.ParseExact((string)r["EventDate"], "yyyyMMdd HH:mm:ss", null); }
+
+    [Fact]
+    public void FailingBusSwitchesToItsRedundantBusAndBack()
+    {
+        s.StartController("--slaves 1,2 --udp-port 0");
+        // bus 2 of net 1: the controller stand-in; bus 1 fails (nothing listens on its port)
+        s.Execute("insert into Network (ID, Port_Type, Phone, Port, Protocol, TimeoutPol, Timeout, Waiting, NetGroupID, Active, BusNumber, Redundant, " +
+            "sendCommandInterval, pollCountBeforeSendCommand, sendCommandCountBeforePoll, commShortTimeOut, commOpenConnTimeout, doSendCommand, doPolling) " +
+            "select 2, Port_Type, Phone, Port, Protocol, TimeoutPol, Timeout, Waiting, NetGroupID, 0, 1, 1, sendCommandInterval, " +
+            "pollCountBeforeSendCommand, sendCommandCountBeforePoll, commShortTimeOut, commOpenConnTimeout, doSendCommand, doPolling from Network where ID=1");
+        s.Execute("update Network set Bus2ID=2, Phone='127.0.0.1:1' where ID=1");
+        start("getPendingsIntervalInSeconds", "1", "SwapBackToBus1DelayInSec", "2");
+        string msg = clsGlobal.appPathMsg;
+        until(() => messages(msg, 12).Length == 1 && reads(1).Count > 0, "switch to bus 2");
+        Assert.Equal(new[] { 0, 1 }, new[] { active(1), active(2) });
+        Assert.Equal(new object[] { "1", "2" }, new[] { messages(msg, 12)[0]["Txt1"], messages(msg, 12)[0]["Txt2"] });
+
+        // bus 1 repaired: back to it after SwapBackToBus1DelayInSec, and it stays
+        s.Execute("update Network set Phone=@p where ID=1", "@p", "127.0.0.1:" + s.ControllerPort);
+        until(() => messages(msg, 11).Length == 1, "back to bus 1");
+        Assert.True((date(messages(msg, 11)[0]) - date(messages(msg, 12)[0])).TotalSeconds >= 2);
+        int polls = reads(1).Count;
+        until(() => reads(1).Count > polls + 4, "polling on bus 1");
+        Assert.Equal(new[] { 1, 0, 1, 1 }, new[] { active(1), active(2), messages(msg, 11).Length, messages(msg, 12).Length });
+
+        // 1003 switches to bus 2 ("02") and back to bus 1 ("01") on command; each row is answered (Dirty 0;
+        // the switch itself sets the net's rows back to ObjStatus 1)
+        clsGlobal.SwapBackToBus1DelayInSec = 1000;
+        int to2 = command(0, 5, 1003, "02");
+        until(() => answered(to2) && messages(msg, 12).Length == 2 && active(2) == 1, "1003 02");
+        int to1 = command(0, 5, 1003, "01");
+        until(() => answered(to1) && messages(msg, 11).Length == 2 && active(1) == 1 && active(2) == 0, "1003 01");
+    }
+
+    [Fact]
+    public void AlarmBusEventsAreAcknowledgedAndBaudRateChangeSweepsAllRates()
+    {
+        // net 1 behind a converter that takes UDP commands (comToTcpType 1) on 127.0.0.2, whose UDP port
+        // (65535, fixed) no other stand-in holds; its second bus, net 3, is an alarm bus
+        s.StartController("--host 127.0.0.1,127.0.0.2 --slaves 1,2 --event-repeat 1");
+        s.Execute("update Network set Phone=@p where ID=1", "@p", "127.0.0.2:" + s.ControllerPort);
+        s.Execute("insert into Network (ID, Port_Type, Phone, Protocol, TimeoutPol, Timeout, Waiting, NetGroupID, BusNumber, AlarmBus, sendCommandInterval, comToTcpType) " +
+            "select 3, Port_Type, Phone, Protocol, TimeoutPol, Timeout, Waiting, NetGroupID, 1, 1, sendCommandInterval, 2 from Network where ID=1");
+        s.Execute("update Network set Bus2ID=3, comToTcpType=1 where ID=1");
+        s.Execute("delete from comSync1");
+        int baud = command(0, 3, 127, "0200", 1);
+        string oldBaud = clsGlobal.getFromAppConfig("commBaudRate", "38400");
+        try
+        {
+            start("getPendingsIntervalInSeconds", "1");
+            until(() => status(baud) == 3 && Regex.IsMatch(bus, "converter PBR4[^$]*read slave=1 reg"), "baud rate", 20);
+            s.ControllerCommand("event 1 alarm 3 2");
+            s.ControllerCommand("event 2 access 1 4711");
+            until(() => Regex.Matches(bus, "write slave=\\d reg=87 ").Count == 2, "acknowledgements");
+            Thread.Sleep(1500);
+            string log = bus;
+
+            // events pushed on the alarm bus: one EVT file each, acknowledged with 87 (0xFF00 + index), not pushed again
+            var evt = messages(clsGlobal.appPathPolling).Where(r => r.Table.TableName == "EVT").ToArray();
+            Assert.Equal(2, evt.Length);
+            Assert.Contains(evt, r => r["Tag"].Equals("EVT1") && r["AlarmType"].Equals("2") && r["FromInputNum"].Equals("3"));
+            Assert.Contains(evt, r => r["Tag"].Equals("EVT2") && Convert.ToInt64(r["CardNumber"]) == 4711);
+            Assert.Matches("write slave=1 reg=87 data=FF01[^$]*write slave=2 reg=87 data=FF01", log);
+            Assert.Equal(2, Regex.Matches(log, "event slave=").Count);
+
+            // 127: the rate broadcast at each of the six rates (converter set to each first, polling
+            // stopped), then the permanent rate on the converter, polling again, and the rate saved
+            var sweep = Regex.Matches(log, "converter (\\w+)|write slave=(\\d) reg=127 data=(\\w+)|read slave=1 reg").Cast<Match>().Select(m => m.Value.Replace("converter ", "")).ToList();
+            int n = clsGlobal.broadcastCountToSend;
+            var expected = new List<string>();
+            for (int code = 2; code <= 7; code++)
+                for (int i = 0; i < n; i++) expected.AddRange(new[] { "PBR" + code, "write slave=0 reg=127 data=0200" });
+            expected.AddRange(new[] { "L", "SBR4", "PBR4", "read slave=1 reg" });
+            int first = sweep.IndexOf("PBR2");
+            Assert.Equal(expected, sweep.Skip(first).Take(expected.Count));
+            Assert.Equal(19200, clsGlobal.commBaudRate);
+            Assert.Contains("slave 2 baud 19200", log);
+        }
+        finally { clsGlobal.saveToAppConfig("commBaudRate", oldBaud); }
+    }
+}
