@@ -23,6 +23,8 @@ public class ServiceTests : IDisposable
     {
         if (svc != null) typeof(clsService).GetMethod("OnStop", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(svc, null);
         s.Dispose();
+        StandIns.SetConfig("getPendingsIntervalInSeconds", "30");   // App.config's values, for the tests after
+        StandIns.SetConfig("heartBeatCountErrorBeforeSwitch", "3");
     }
 
     static int FreeUdpPort() { using (var u = new UdpClient(0)) return ((IPEndPoint)u.Client.LocalEndPoint).Port; }
