@@ -1449,6 +1449,7 @@ namespace evraTor {
 			if (clsGlobal.sendCommandsToDebugMonitor) { clsGlobal.debugPrint("STOP net communication ip=" + ipAddress + ":" + ipPort.ToString(), this); }
 			switchTimers(TimerType.noTimer);
 			disConnect();
+			if (this.busNumber == 1 && this.AlarmBus == 1) { return; } // an alarm bus never polls: the positions are bus 1's
 			foreach (KeyValuePair<int, clsController> kvp in ctlColLookUp) {
  				kvp.Value.savePollingPosition();
 			}

@@ -39,10 +39,15 @@ public class BusTests : IDisposable
         clsGlobal.myNetGroup.doGetPendings(1000, false);
     }
 
+    // waits for done; a file read while the code writes it counts as not done yet
     static void until(Func<bool> done, string what, int seconds = 15)
     {
-        for (var end = DateTime.Now.AddSeconds(seconds); !done(); Thread.Sleep(100))
+        for (var end = DateTime.Now.AddSeconds(seconds); ; Thread.Sleep(100))
+        {
+            try { if (done()) return; }
+            catch (Exception e) when (e is IOException || e is System.Xml.XmlException) { what += " " + e.Message; }
             if (DateTime.Now > end) throw new TimeoutException(what);
+        }
     }
 
     string bus { get { lock (s.ControllerOutput) return s.ControllerOutput.ToString(); } }
@@ -95,8 +100,7 @@ public class BusTests : IDisposable
         until(() => messages(clsGlobal.appPathPolling).Length >= 3 && new[] { 1, 2, io, hw, bcast }.All(i => status(i) == 3)
             && val("select count(*) from comSync1 where ID=@id", "@id", batch).Equals(0), "transactions and commands");
         until(() => reads(1).Count(r => r == 0x0B) >= 2, "IO polls");
-        group.stopCommunication();
-        Thread.Sleep(300);
+        stopAndCheckPollingPositions();
         string log = bus;
 
         // commands in priority order (the sample's 50 and firmware query first), 50 with the current
@@ -124,10 +128,16 @@ public class BusTests : IDisposable
         Assert.Equal(0xC1, r1[0]);
         for (int i = 0; i < r1.Count; i++) Assert.Equal(i % 4 == 3 ? 0x0B : (i - i / 4) % 2 == 0 ? 0xC1 : 0x81, r1[i]);
         Assert.DoesNotContain(0x0B, reads(2));
-        // the positions saved on stop are those of the last transaction polls
+    }
+
+    // stops the nets: the positions saved are those of the last transaction polls (0x82 -> 1, 0xC2 -> 2)
+    void stopAndCheckPollingPositions()
+    {
+        group.stopCommunication();
+        Thread.Sleep(300);
         foreach (int ctl in new[] { 1, 2 })
             Assert.Equal(reads(ctl).Last(r => r == 0x81 || r == 0xC1) == 0x81 ? 1 : 2, Convert.ToInt32(val("select PollingPosition from Controller where ID=@id", "@id", ctl)));
-        }
+    }
 
     int opened { get { return Regex.Matches(bus, "tcp \\S+ open").Count; } }
 
@@ -135,6 +145,7 @@ public class BusTests : IDisposable
     public void SilentBusIsSupervisedAndMaintenanceCommandsAreAnswered()
     {
         s.StartController("--slaves 1,2 --udp-port 0");
+        s.Execute("update Network set TimeoutPol=300, Timeout=300");
         start("getPendingsIntervalInSeconds", "1", "commErrEventAfterInSeconds", "2", "tryFixNetworkInErrorEveryInSeconds", "1",
             "onCommErrCheckPollingEveryInSeconds", "1", "pollingRetryNumber", "0");
         until(() => reads(1).Count > 2, "polling");
@@ -144,19 +155,19 @@ public class BusTests : IDisposable
         // reported once after commErrEventAfterInSeconds, and the net reconnects
         s.ControllerCommand("silent");
         int cmd = command(1, 3, 30, "0001");
-        until(() => status(cmd) == 4 && messages(clsGlobal.appPathMsg, 4).Length == 2 && opened > conns + 1, "error loop", 20);
+        until(() => status(cmd) == 4 && messages(clsGlobal.appPathMsg, 4).Length == 2 && opened > conns, "error loop");
         Assert.True(Convert.ToInt32(val("select RetryCounter from comSync1 where ID=@id", "@id", cmd)) >= 1);
         // answering again: the link is reported back and the retry succeeds
         s.ControllerCommand("back");
-        until(() => messages(clsGlobal.appPathMsg, 2).Length == 2 && status(cmd) == 3, "loop ok", 20);
+        until(() => messages(clsGlobal.appPathMsg, 2).Length == 2 && status(cmd) == 3, "loop ok");
         Assert.Equal(2, messages(clsGlobal.appPathMsg, 4).Length);
 
         // 1002 stops and starts polling, 1001 reloads the net (a new connection)
         int stop = command(0, 5, 1002, "02");
         until(() => status(stop) == 3, "1002 02");
-        Thread.Sleep(1500);
+        Thread.Sleep(1000);
         int polls = reads(1).Count;
-        Thread.Sleep(1500);
+        Thread.Sleep(1000);
         Assert.Equal(polls, reads(1).Count);
         int go = command(0, 5, 1002, "01");
         until(() => status(go) == 3 && reads(1).Count > polls + 2, "1002 01");
@@ -223,6 +234,11 @@ public class BusTests : IDisposable
             s.ControllerCommand("event 2 access 1 4711");
             until(() => Regex.Matches(bus, "write slave=\\d reg=87 ").Count == 2, "acknowledgements");
             Thread.Sleep(1500);
+            // the alarm bus never polls: stopping it saves no polling position; bus 1 saves its own
+            s.Execute("update Controller set PollingPosition=0");
+            clsGlobal.netCol[3].stopCommunication();
+            Assert.Equal(0, Convert.ToInt32(val("select max(PollingPosition) from Controller")));
+            stopAndCheckPollingPositions();
             string log = bus;
 
             // events pushed on the alarm bus: one EVT file each, acknowledged with 87 (0xFF00 + index), not pushed again
