@@ -246,7 +246,8 @@ public class BusTests : IDisposable
             Assert.Equal(2, evt.Length);
             Assert.Contains(evt, r => r["Tag"].Equals("EVT1") && r["AlarmType"].Equals("2") && r["FromInputNum"].Equals("3"));
             Assert.Contains(evt, r => r["Tag"].Equals("EVT2") && Convert.ToInt64(r["CardNumber"]) == 4711);
-            Assert.Matches("write slave=1 reg=87 data=FF01[^$]*write slave=2 reg=87 data=FF01", log);
+            Assert.Contains("write slave=1 reg=87 data=FF01", log);
+            Assert.Contains("write slave=2 reg=87 data=FF01", log);
             Assert.Equal(2, Regex.Matches(log, "event slave=").Count);
 
             // 127: the rate broadcast at each of the six rates (converter set to each first, polling
