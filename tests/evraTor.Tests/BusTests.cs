@@ -218,7 +218,7 @@ public class BusTests : IDisposable
     {
         // net 1 behind a converter that takes UDP commands (comToTcpType 1) on 127.0.0.2, whose UDP port
         // (65535, fixed) no other stand-in holds; its second bus, net 3, is an alarm bus
-        s.StartController("--host 127.0.0.1,127.0.0.2 --slaves 1,2 --event-repeat 1");
+        s.StartController("--host 127.0.0.1,127.0.0.2 --slaves 1,2,3 --event-repeat 1");
         s.Execute("update Network set Phone=@p where ID=1", "@p", "127.0.0.2:" + s.ControllerPort);
         s.Execute("insert into Network (ID, Port_Type, Phone, Protocol, TimeoutPol, Timeout, Waiting, NetGroupID, BusNumber, AlarmBus, sendCommandInterval, comToTcpType) " +
             "select 3, Port_Type, Phone, Protocol, TimeoutPol, Timeout, Waiting, NetGroupID, 1, 1, sendCommandInterval, 2 from Network where ID=1");
@@ -230,6 +230,7 @@ public class BusTests : IDisposable
         {
             start("getPendingsIntervalInSeconds", "1");
             until(() => status(baud) == 3 && Regex.IsMatch(bus, "converter PBR4[^$]*read slave=1 reg"), "baud rate", 20);
+            s.ControllerCommand("event 3 alarm 1 2");      // slave 3 is no controller of the net
             s.ControllerCommand("event 1 alarm 3 2");
             s.ControllerCommand("event 2 access 1 4711");
             until(() => Regex.Matches(bus, "write slave=\\d reg=87 ").Count == 2, "acknowledgements");
@@ -241,14 +242,16 @@ public class BusTests : IDisposable
             stopAndCheckPollingPositions();
             string log = bus;
 
-            // events pushed on the alarm bus: one EVT file each, acknowledged with 87 (0xFF00 + index), not pushed again
+            // events pushed on the alarm bus: one EVT file each, acknowledged with 87 (0xFF00 + index), not pushed
+            // again; one from an unknown address is left alone
             var evt = messages(clsGlobal.appPathPolling).Where(r => r.Table.TableName == "EVT").ToArray();
             Assert.Equal(2, evt.Length);
             Assert.Contains(evt, r => r["Tag"].Equals("EVT1") && r["AlarmType"].Equals("2") && r["FromInputNum"].Equals("3"));
             Assert.Contains(evt, r => r["Tag"].Equals("EVT2") && Convert.ToInt64(r["CardNumber"]) == 4711);
             Assert.Contains("write slave=1 reg=87 data=FF01", log);
             Assert.Contains("write slave=2 reg=87 data=FF01", log);
-            Assert.Equal(2, Regex.Matches(log, "event slave=").Count);
+            Assert.Equal(2, Regex.Matches(log, "event slave=[12]").Count);
+            Assert.True(Regex.Matches(log, "event slave=3").Count > 1 && !log.Contains("write slave=3"));
 
             // 127: the rate broadcast at each of the six rates (converter set to each first, polling
             // stopped), then the permanent rate on the converter, polling again, and the rate saved
