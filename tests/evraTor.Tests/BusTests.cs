@@ -134,7 +134,7 @@ public class BusTests : IDisposable
     void stopAndCheckPollingPositions()
     {
         group.stopCommunication();
-        Thread.Sleep(300);
+        Thread.Sleep(1000); // the last poll may still be on its way to the controller
         foreach (int ctl in new[] { 1, 2 })
             Assert.Equal(reads(ctl).Last(r => r == 0x81 || r == 0xC1) == 0x81 ? 1 : 2, Convert.ToInt32(val("select PollingPosition from Controller where ID=@id", "@id", ctl)));
     }
