@@ -2,7 +2,7 @@
  * Stands in for libtspd.dll, the Spread toolkit client library that RedundancyChecker
  * declares in WELDAVIKSpread.vb (SP_connect, SP_join, SP_leave, SP_disconnect,
  * SP_multicast, SP_poll, SP_receive). It talks to the stand-in daemon (spread.c) over
- * TCP with a small framing of its own: a header {int32 type, int32 length}, then the body.
+ * TCP with the framing of spread_protocol.h.
  * A mailbox is the session's socket descriptor.
  * Build: gcc -shared -fPIC -O2 -o libtspd.so libtspd.c
  */
@@ -19,9 +19,8 @@
 #include <sys/socket.h>
 #include <unistd.h>
 
-#define MAX_PRIVATE_NAME 10
-#define MAX_GROUP_NAME 32
-#define ACCEPT_SESSION 1
+#include "spread_protocol.h"
+
 #define ILLEGAL_SPREAD (-1)
 #define COULD_NOT_CONNECT (-2)
 #define CONNECTION_CLOSED (-8)
@@ -30,12 +29,6 @@
 #define ILLEGAL_GROUP (-14)
 #define BUFFER_TOO_SHORT (-15)
 #define GROUPS_TOO_SHORT (-16)
-
-/* frame types, shared with spread.c */
-enum { T_CONNECT = 1, T_JOIN, T_LEAVE, T_MCAST, T_MSG, T_ACCEPT };
-struct frame { int32_t type, len; };
-/* body head of T_MCAST (client to daemon) and T_MSG (daemon to members), then the data */
-struct mhead { int32_t service_type; int16_t mess_type, pad; char group[MAX_GROUP_NAME], sender[MAX_GROUP_NAME]; };
 
 #define MAX_SESSIONS 4096
 static char live[MAX_SESSIONS];

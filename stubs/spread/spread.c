@@ -21,17 +21,12 @@
 #include <sys/socket.h>
 #include <unistd.h>
 
-#define MAX_PRIVATE_NAME 10
-#define MAX_GROUP_NAME 32
+#include "spread_protocol.h"
+
 #define MAX_CLIENTS 256
 #define MAX_GROUPS 16
 #define MAX_FRAME (1 << 20)
-#define ACCEPT_SESSION 1
 #define REJECT_NOT_UNIQUE (-6)
-
-enum { T_CONNECT = 1, T_JOIN, T_LEAVE, T_MCAST, T_MSG, T_ACCEPT };
-struct frame { int32_t type, len; };
-struct mhead { int32_t service_type; int16_t mess_type, pad; char group[MAX_GROUP_NAME], sender[MAX_GROUP_NAME]; };
 
 struct client {
     int fd, named, drop, ngroups;
