@@ -64,6 +64,14 @@ def frame(body):
     return bytes(body) + bytes([c & 0xFF, c >> 8])
 
 
+def words_frame(addr, fc, words):
+    """A frame carrying words (high byte first) after its byte count."""
+    body = [addr, fc, 2 * len(words)]
+    for w in words:
+        body += [w >> 8, w & 0xFF]
+    return frame(body)
+
+
 def hexwords(words):
     return ' '.join('%04X' % w for w in words)
 
@@ -194,10 +202,7 @@ def answer(req):
             log('read slave=%d reg=0x%X: exception 2' % (addr, reg))
             return frame([addr, 0x84, 2])
         log('read slave=%d reg=0x%X -> %s' % (addr, reg, hexwords(words)))
-        body = [addr, 4, 2 * len(words)]
-        for w in words:
-            body += [w >> 8, w & 0xFF]
-        return frame(body)
+        return words_frame(addr, 4, words)
 
 
 def request_len(buf):
@@ -310,10 +315,7 @@ def pusher(repeat):
                 for e in s.events:
                     if not s.silent and (e[0] == 0 or (repeat > 0 and now - e[0] >= repeat)):
                         e[0] = now
-                        body = [s.address, 0x56, 2 * len(e[1])]
-                        for w in e[1]:
-                            body += [w >> 8, w & 0xFF]
-                        out.append(frame(body))
+                        out.append(words_frame(s.address, 0x56, e[1]))
                         log('event slave=%d %s' % (s.address, hexwords(e[1])))
         for f in out:
             for w in list(writers):
