@@ -16,7 +16,6 @@ import sqlite3
 import struct
 import sys
 import threading
-import uuid
 
 import tsql
 
@@ -85,21 +84,17 @@ def kind_of(decltype, values):
         return 'bit'
     if d in ('datetime', 'smalldatetime', 'date'):
         return 'datetime'
-    if d in ('float', 'real'):
-        return 'float'
     if d:
         return 'nvarchar'
     vals = [v for v in values if v is not None]
     if vals and all(isinstance(v, int) for v in vals):
         return 'int' if all(-2 ** 31 <= v < 2 ** 31 for v in vals) else 'bigint'
-    if vals and all(isinstance(v, (int, float)) for v in vals):
-        return 'float'
     return 'nvarchar'
 
 
 # kind -> (nullable TYPE_INFO, not-null TYPE_INFO, struct format of the value)
 TYPES = {'int': (b'\x26\x04', b'\x38', '<i'), 'bigint': (b'\x26\x08', b'\x7f', '<q'),
-         'bit': (b'\x68\x01', b'\x32', '<B'), 'float': (b'\x6d\x08', b'\x3e', '<d'),
+         'bit': (b'\x68\x01', b'\x32', '<B'),
          'datetime': (b'\x6f\x08', b'\x3d', None)}
 
 
@@ -130,8 +125,6 @@ class Column:
                 data = dt_to_tds(v)
             elif self.kind == 'bit':
                 data = struct.pack('<B', 1 if str(v).strip().lower() in ('1', 'true') else 0)
-            elif self.kind == 'float':
-                data = struct.pack('<d', float(v))
             else:
                 data = struct.pack(TYPES[self.kind][2], int(v))
         except (ValueError, struct.error):
@@ -262,7 +255,7 @@ def read_type_value(buf, p):
     """Reads TYPE_INFO and the value at p; returns (python value, new p)."""
     t = buf[p]
     p += 1
-    if t in (0x26, 0x68, 0x6D, 0x6F, 0x24):          # INTN, BITN, FLTN, DATETIMN, GUID
+    if t in (0x26, 0x68, 0x6F):                      # INTN, BITN, DATETIMN
         p += 1
         n = buf[p]
         data = buf[p + 1:p + 1 + n]
@@ -273,27 +266,10 @@ def read_type_value(buf, p):
             return int.from_bytes(data, 'little', signed=True), p
         if t == 0x68:
             return data[0], p
-        if t == 0x6D:
-            return struct.unpack('<d' if n == 8 else '<f', data)[0], p
-        if t == 0x24:
-            return str(uuid.UUID(bytes_le=bytes(data))).upper(), p
-        if n == 8:
-            return tds_to_dt(*struct.unpack('<iI', data)), p
-        days, minutes = struct.unpack('<HH', data)
-        return tds_to_dt(days, minutes * 60 * 300), p
-    if t in (0x6C, 0x6A):                              # NUMERICN, DECIMALN
-        scale = buf[p + 2]
-        p += 3
-        n = buf[p]
-        data = buf[p + 1:p + 1 + n]
-        p += 1 + n
-        if n == 0:
-            return None, p
-        v = int.from_bytes(data[1:], 'little') * (1 if data[0] else -1)
-        return (v if scale == 0 else v / 10 ** scale), p
-    if t in (0xE7, 0xEF, 0xA7, 0xAF, 0xA5, 0xAD):     # (N)VARCHAR, (N)CHAR, VARBINARY, BINARY
+        return tds_to_dt(*struct.unpack('<iI', data)), p
+    if t == 0xE7:                                      # NVARCHAR
         maxlen = struct.unpack_from('<H', buf, p)[0]
-        p += 2 + (5 if t in (0xE7, 0xEF, 0xA7, 0xAF) else 0)
+        p += 2 + 5
         if maxlen == 0xFFFF:                            # PLP
             total = struct.unpack_from('<Q', buf, p)[0]
             p += 8
@@ -314,11 +290,7 @@ def read_type_value(buf, p):
                 return None, p
             data = buf[p:p + n]
             p += n
-        if t in (0xE7, 0xEF):
-            return bytes(data).decode('utf-16-le'), p
-        if t in (0xA7, 0xAF):
-            return bytes(data).decode('latin-1'), p
-        return bytes(data), p
+        return bytes(data).decode('utf-16-le'), p
     raise SqlError(8016, 'Parameter type 0x%02X is not supported by this stand-in' % t)
 
 
