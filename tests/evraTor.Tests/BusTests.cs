@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
-using System.Data.SqlClient;
 using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
@@ -39,17 +38,6 @@ public class BusTests : IDisposable
         clsGlobal.myNetGroup.doGetPendings(1000, false);
     }
 
-    // waits for done; a file read while the code writes it counts as not done yet
-    static void until(Func<bool> done, string what, int seconds = 15)
-    {
-        for (var end = DateTime.Now.AddSeconds(seconds); ; Thread.Sleep(100))
-        {
-            try { if (done()) return; }
-            catch (Exception e) when (e is IOException || e is System.Xml.XmlException) { what += " " + e.Message; }
-            if (DateTime.Now > end) throw new TimeoutException(what);
-        }
-    }
-
     string bus { get { lock (s.ControllerOutput) return s.ControllerOutput.ToString(); } }
 
     // registers the controller stand-in was read at by slave, in order (hex, as it logs them)
@@ -58,20 +46,9 @@ public class BusTests : IDisposable
         return Regex.Matches(bus, "read slave=" + slave + " reg=0x([0-9A-F]+) ").Cast<Match>().Select(m => Convert.ToInt32(m.Groups[1].Value, 16)).ToList();
     }
 
-    object val(string sql, params object[] nameValues)
-    {
-        using (var c = new SqlConnection(s.ConnectString))
-        using (var cmd = new SqlCommand(sql, c))
-        {
-            for (int i = 0; i < nameValues.Length; i += 2) cmd.Parameters.AddWithValue((string)nameValues[i], nameValues[i + 1]);
-            c.Open();
-            return cmd.ExecuteScalar();
-        }
-    }
+    bool answered(int id) { return s.Scalar("select Dirty from comSync1 where ID=@id", "@id", id).Equals(0); }
 
-    bool answered(int id) { return val("select Dirty from comSync1 where ID=@id", "@id", id).Equals(0); }
-
-    int status(int id) { return Convert.ToInt32(val("select ObjStatus from comSync1 where ID=@id", "@id", id)); }
+    int status(int id) { return Convert.ToInt32(s.Scalar("select ObjStatus from comSync1 where ID=@id", "@id", id)); }
 
     // a pending comSync1 row on net 1; returns its ID
     int command(int ctl, int type, int value, string text, int priority = 1, int objType = 0, string key = "", int net = 1)
@@ -79,14 +56,7 @@ public class BusTests : IDisposable
         s.Execute("insert into comSync1 (DateCreated, LastUpdateDate, NetGroupID, NetID, CtlID, CmdType, CmdValue, CmdText, PendingKey, ObjStatus, Dirty, Priority, ObjDBType) " +
             "values (@d, @d, 1, @net, @ctl, @type, @value, @text, @key, 1, 1, @prio, @obj)", "@d", DateTime.Now, "@net", net, "@ctl", ctl, "@type", type,
             "@value", value, "@text", text, "@key", key, "@prio", priority, "@obj", objType);
-        return Convert.ToInt32(val("select max(ID) from comSync1"));
-    }
-
-    // the rows of the XML messages in a folder, of one event type
-    static DataRow[] messages(string folder, int type = -1)
-    {
-        return Directory.GetFiles(folder, "*.xml").Select(f => { var ds = new DataSet(); ds.ReadXml(f); return ds.Tables[0].Rows[0]; })
-            .Where(r => type < 0 || Convert.ToInt32(r["EventType"]) == type).ToArray();
+        return Convert.ToInt32(s.Scalar("select max(ID) from comSync1"));
     }
 
     [Fact]
@@ -97,9 +67,9 @@ public class BusTests : IDisposable
         int batch = command(1, 3, 30, "0001", 5, 0, "Batch"), bcast = command(0, 3, 31, "0002", 4);
         start("getPendingsIntervalInSeconds", "1");
 
-        until(() => messages(clsGlobal.appPathPolling).Length >= 3 && new[] { 1, 2, io, hw, bcast }.All(i => status(i) == 3)
-            && val("select count(*) from comSync1 where ID=@id", "@id", batch).Equals(0), "transactions and commands");
-        until(() => reads(1).Count(r => r == 0x0B) >= 2, "IO polls");
+        StandIns.Until(() => StandIns.Messages(clsGlobal.appPathPolling).Length >= 3 && new[] { 1, 2, io, hw, bcast }.All(i => status(i) == 3)
+            && s.Scalar("select count(*) from comSync1 where ID=@id", "@id", batch).Equals(0), "transactions and commands");
+        StandIns.Until(() => reads(1).Count(r => r == 0x0B) >= 2, "IO polls");
         stopAndCheckPollingPositions();
         string log = bus;
 
@@ -112,13 +82,13 @@ public class BusTests : IDisposable
         Assert.InRange((DateTime.Now - sent).TotalSeconds, 0, 30);
         Assert.Equal(clsGlobal.broadcastCountToSend, Regex.Matches(log, "write slave=0 reg=31 ").Count);
         // queries: answer files, versions in Controller, the IO query with ObjDBType -1 as an IOstatus message
-        Assert.Equal(new[] { 780, 882, 884 }, messages(clsGlobal.appPathQueryAnswer).Select(r => Convert.ToInt32(r["EventType"])).OrderBy(e => e));
-        Assert.Equal("1.2.3.4", val("select FirmwareVersion from Controller where ID=2"));
-        Assert.Equal("00 01 00 02 00 03 00 04 00 05", val("select HardwareVersion from Controller where ID=1"));
-        Assert.Equal("OK", messages(clsGlobal.appPathMsgIO, 10).Single()["Txt1"]);
+        Assert.Equal(new[] { 780, 882, 884 }, StandIns.Messages(clsGlobal.appPathQueryAnswer).Select(r => Convert.ToInt32(r["EventType"])).OrderBy(e => e));
+        Assert.Equal("1.2.3.4", s.Scalar("select FirmwareVersion from Controller where ID=2"));
+        Assert.Equal("00 01 00 02 00 03 00 04 00 05", s.Scalar("select HardwareVersion from Controller where ID=1"));
+        Assert.Equal("OK", StandIns.Messages(clsGlobal.appPathMsgIO, 10).Single()["Txt1"]);
 
         // POL files
-        var pol = messages(clsGlobal.appPathPolling);
+        var pol = StandIns.Messages(clsGlobal.appPathPolling);
         Assert.Contains(pol, r => r["Tag"].Equals("CTR1") && Convert.ToInt64(r["CardNumber"]) == 123456 && r["AccessGranted"].Equals("1"));
         Assert.Contains(pol, r => r["Tag"].Equals("CTR2") && Convert.ToInt32(r["AlarmType"]) == 5 && Convert.ToInt32(r["FromInputNum"]) == 3);
         Assert.Contains(pol, r => r["Tag"].Equals("IO1") && Convert.ToInt32(r["EventType"]) == (int)EventTypes.DataCollection);
@@ -136,7 +106,7 @@ public class BusTests : IDisposable
         group.stopCommunication();
         Thread.Sleep(1000); // the last poll may still be on its way to the controller
         foreach (int ctl in new[] { 1, 2 })
-            Assert.Equal(reads(ctl).Last(r => r == 0x81 || r == 0xC1) == 0x81 ? 1 : 2, Convert.ToInt32(val("select PollingPosition from Controller where ID=@id", "@id", ctl)));
+            Assert.Equal(reads(ctl).Last(r => r == 0x81 || r == 0xC1) == 0x81 ? 1 : 2, Convert.ToInt32(s.Scalar("select PollingPosition from Controller where ID=@id", "@id", ctl)));
     }
 
     int opened { get { return Regex.Matches(bus, "tcp \\S+ open").Count; } }
@@ -148,35 +118,35 @@ public class BusTests : IDisposable
         s.Execute("update Network set TimeoutPol=300, Timeout=300");
         start("getPendingsIntervalInSeconds", "1", "commErrEventAfterInSeconds", "2", "tryFixNetworkInErrorEveryInSeconds", "1",
             "onCommErrCheckPollingEveryInSeconds", "1", "pollingRetryNumber", "0");
-        until(() => reads(1).Count > 2, "polling");
+        StandIns.Until(() => reads(1).Count > 2, "polling");
         int conns = opened;
 
         // a silent bus: the command fails and waits for its retry, each controller's lost link is
         // reported once after commErrEventAfterInSeconds, and the net reconnects
         s.ControllerCommand("silent");
         int cmd = command(1, 3, 30, "0001");
-        until(() => status(cmd) == 4 && messages(clsGlobal.appPathMsg, 4).Length == 2 && opened > conns, "error loop");
-        Assert.True(Convert.ToInt32(val("select RetryCounter from comSync1 where ID=@id", "@id", cmd)) >= 1);
+        StandIns.Until(() => status(cmd) == 4 && StandIns.Messages(clsGlobal.appPathMsg, 4).Length == 2 && opened > conns, "error loop");
+        Assert.True(Convert.ToInt32(s.Scalar("select RetryCounter from comSync1 where ID=@id", "@id", cmd)) >= 1);
         // answering again: the link is reported back and the retry succeeds
         s.ControllerCommand("back");
-        until(() => messages(clsGlobal.appPathMsg, 2).Length == 2 && status(cmd) == 3, "loop ok");
-        Assert.Equal(2, messages(clsGlobal.appPathMsg, 4).Length);
+        StandIns.Until(() => StandIns.Messages(clsGlobal.appPathMsg, 2).Length == 2 && status(cmd) == 3, "loop ok");
+        Assert.Equal(2, StandIns.Messages(clsGlobal.appPathMsg, 4).Length);
 
         // 1002 stops and starts polling, 1001 reloads the net (a new connection)
         int stop = command(0, 5, 1002, "02");
-        until(() => status(stop) == 3, "1002 02");
+        StandIns.Until(() => status(stop) == 3, "1002 02");
         Thread.Sleep(1000);
         int polls = reads(1).Count;
         Thread.Sleep(1000);
         Assert.Equal(polls, reads(1).Count);
         int go = command(0, 5, 1002, "01");
-        until(() => status(go) == 3 && reads(1).Count > polls + 2, "1002 01");
+        StandIns.Until(() => status(go) == 3 && reads(1).Count > polls + 2, "1002 01");
         conns = opened;
         int reload = command(0, 5, 1001, "");
-        until(() => status(reload) == 3 && opened > conns && reads(1).Count > polls + 6, "1001");
+        StandIns.Until(() => status(reload) == 3 && opened > conns && reads(1).Count > polls + 6, "1001");
     }
 
-    int active(int net) { return Convert.ToInt32(val("select Active from Network where ID=@id", "@id", net)); }
+    int active(int net) { return Convert.ToInt32(s.Scalar("select Active from Network where ID=@id", "@id", net)); }
 
     static DateTime date(DataRow r) { return DateTime.ParseExact((string)r["EventDate"], "yyyyMMdd HH:mm:ss", null); }
 
@@ -192,25 +162,25 @@ public class BusTests : IDisposable
         s.Execute("update Network set Bus2ID=2, Phone='127.0.0.1:1' where ID=1");
         start("getPendingsIntervalInSeconds", "1", "SwapBackToBus1DelayInSec", "2");
         string msg = clsGlobal.appPathMsg;
-        until(() => messages(msg, 12).Length == 1 && reads(1).Count > 0, "switch to bus 2");
+        StandIns.Until(() => StandIns.Messages(msg, 12).Length == 1 && reads(1).Count > 0, "switch to bus 2");
         Assert.Equal(new[] { 0, 1 }, new[] { active(1), active(2) });
-        Assert.Equal(new object[] { "1", "2" }, new[] { messages(msg, 12)[0]["Txt1"], messages(msg, 12)[0]["Txt2"] });
+        Assert.Equal(new object[] { "1", "2" }, new[] { StandIns.Messages(msg, 12)[0]["Txt1"], StandIns.Messages(msg, 12)[0]["Txt2"] });
 
         // bus 1 repaired: back to it after SwapBackToBus1DelayInSec, and it stays
         s.Execute("update Network set Phone=@p where ID=1", "@p", "127.0.0.1:" + s.ControllerPort);
-        until(() => messages(msg, 11).Length == 1, "back to bus 1");
-        Assert.True((date(messages(msg, 11)[0]) - date(messages(msg, 12)[0])).TotalSeconds >= 2);
+        StandIns.Until(() => StandIns.Messages(msg, 11).Length == 1, "back to bus 1");
+        Assert.True((date(StandIns.Messages(msg, 11)[0]) - date(StandIns.Messages(msg, 12)[0])).TotalSeconds >= 2);
         int polls = reads(1).Count;
-        until(() => reads(1).Count > polls + 4, "polling on bus 1");
-        Assert.Equal(new[] { 1, 0, 1, 1 }, new[] { active(1), active(2), messages(msg, 11).Length, messages(msg, 12).Length });
+        StandIns.Until(() => reads(1).Count > polls + 4, "polling on bus 1");
+        Assert.Equal(new[] { 1, 0, 1, 1 }, new[] { active(1), active(2), StandIns.Messages(msg, 11).Length, StandIns.Messages(msg, 12).Length });
 
         // 1003 switches to bus 2 ("02") and back to bus 1 ("01") on command; each row is answered (Dirty 0;
         // the switch itself sets the net's rows back to ObjStatus 1)
         clsGlobal.SwapBackToBus1DelayInSec = 1000;
         int to2 = command(0, 5, 1003, "02");
-        until(() => answered(to2) && messages(msg, 12).Length == 2 && active(2) == 1, "1003 02");
+        StandIns.Until(() => answered(to2) && StandIns.Messages(msg, 12).Length == 2 && active(2) == 1, "1003 02");
         int to1 = command(0, 5, 1003, "01");
-        until(() => answered(to1) && messages(msg, 11).Length == 2 && active(1) == 1 && active(2) == 0, "1003 01");
+        StandIns.Until(() => answered(to1) && StandIns.Messages(msg, 11).Length == 2 && active(1) == 1 && active(2) == 0, "1003 01");
     }
 
     [Fact]
@@ -229,22 +199,22 @@ public class BusTests : IDisposable
         try
         {
             start("getPendingsIntervalInSeconds", "1");
-            until(() => status(baud) == 3 && Regex.IsMatch(bus, "converter PBR4[^$]*read slave=1 reg"), "baud rate", 20);
+            StandIns.Until(() => status(baud) == 3 && Regex.IsMatch(bus, "converter PBR4[^$]*read slave=1 reg"), "baud rate", 20);
             s.ControllerCommand("event 3 alarm 1 2");      // slave 3 is no controller of the net
             s.ControllerCommand("event 1 alarm 3 2");
             s.ControllerCommand("event 2 access 1 4711");
-            until(() => Regex.Matches(bus, "write slave=\\d reg=87 ").Count == 2, "acknowledgements");
+            StandIns.Until(() => Regex.Matches(bus, "write slave=\\d reg=87 ").Count == 2, "acknowledgements");
             Thread.Sleep(1500);
             // the alarm bus never polls: stopping it saves no polling position; bus 1 saves its own
             s.Execute("update Controller set PollingPosition=0");
             clsGlobal.netCol[3].stopCommunication();
-            Assert.Equal(0, Convert.ToInt32(val("select max(PollingPosition) from Controller")));
+            Assert.Equal(0, Convert.ToInt32(s.Scalar("select max(PollingPosition) from Controller")));
             stopAndCheckPollingPositions();
             string log = bus;
 
             // events pushed on the alarm bus: one EVT file each, acknowledged with 87 (0xFF00 + index), not pushed
             // again; one from an unknown address is left alone
-            var evt = messages(clsGlobal.appPathPolling).Where(r => r.Table.TableName == "EVT").ToArray();
+            var evt = StandIns.Messages(clsGlobal.appPathPolling).Where(r => r.Table.TableName == "EVT").ToArray();
             Assert.Equal(2, evt.Length);
             Assert.Contains(evt, r => r["Tag"].Equals("EVT1") && r["AlarmType"].Equals("2") && r["FromInputNum"].Equals("3"));
             Assert.Contains(evt, r => r["Tag"].Equals("EVT2") && Convert.ToInt64(r["CardNumber"]) == 4711);

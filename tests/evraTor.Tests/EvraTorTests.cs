@@ -31,11 +31,6 @@ public class EvraTorTests : IDisposable
     // an answer buffer as clsNet hands it on (220 words, cleared before each answer)
     static ushort[] words(params ushort[] w) { return w.Concat(new ushort[220 - w.Length]).ToArray(); }
 
-    static DataRow[] rows(string folder)
-    {
-        return Directory.GetFiles(folder, "*.xml").Select(f => { var ds = new DataSet(); ds.ReadXml(f); return ds.Tables[0].Rows[0]; }).ToArray();
-    }
-
     // a controller after pol() sent a transaction poll (pol itself needs the database and the bus)
     static clsController trnPolledController()
     {
@@ -61,7 +56,7 @@ public class EvraTorTests : IDisposable
         log.updatePolEvents(ds, data, ctl, false);
         log.updatePolEvents(ds, data, ctl, false);
 
-        var r = rows(clsGlobal.appPathPolling);
+        var r = StandIns.Messages(clsGlobal.appPathPolling);
         Assert.Equal(2, r.Length);
         Assert.Equal("POL", r[0].Table.TableName);
         Assert.Equal((int)EventTypes.AccessRequest, Convert.ToInt32(r[0]["EventType"]));
@@ -91,7 +86,7 @@ public class EvraTorTests : IDisposable
         cmd.CmdValue = 0x71;
         log.updateQueryAnswerEvents(words(1, 2, 3, 4, 0xABCD), ctl, clsQueryResultMsg.MsgTypes.SENSINPUTCONFIG, 0, cmd);
 
-        var r = rows(clsGlobal.appPathQueryAnswer).ToDictionary(x => Convert.ToInt32(x["EventType"]));
+        var r = StandIns.Messages(clsGlobal.appPathQueryAnswer).ToDictionary(x => Convert.ToInt32(x["EventType"]));
         Assert.Equal(3, r.Count);
         var clockAnswer = DateTime.ParseExact((string)r[818]["Answer"], "yyyyMMdd HH:mm:ss", null);
         Assert.InRange((DateTime.Now - clockAnswer).TotalSeconds, 0, 5);
@@ -114,11 +109,11 @@ public class EvraTorTests : IDisposable
         log.updateMaintenanceMessage(5, 2, new ushort[220], clsMaintMsg.MsgTypes.TPLErrorLoop, 263, "", "", 0);
         Assert.Equal("OK", log.Analyse0B(new ushort[220]));
 
-        var ioRow = rows(clsGlobal.appPathMsgIO).Single();
+        var ioRow = StandIns.Messages(clsGlobal.appPathMsgIO).Single();
         Assert.Equal((int)clsMaintMsg.MsgTypes.IOstatus0B, Convert.ToInt32(ioRow["EventType"]));
         Assert.Equal(judged, ioRow["Txt1"]);
         Assert.Equal("NetID=2", ioRow["Comment"]);
-        var msgRow = rows(clsGlobal.appPathMsg).Single();
+        var msgRow = StandIns.Messages(clsGlobal.appPathMsg).Single();
         Assert.Equal((int)clsMaintMsg.MsgTypes.TPLErrorLoop, Convert.ToInt32(msgRow["EventType"]));
         Assert.Equal(263, Convert.ToInt32(msgRow["Result"]));
     }

@@ -29,12 +29,6 @@ public class ServiceTests : IDisposable
 
     static int FreeUdpPort() { using (var u = new UdpClient(0)) return ((IPEndPoint)u.Client.LocalEndPoint).Port; }
 
-    static void WaitUntil(Func<bool> done, int seconds, string what)
-    {
-        for (var end = DateTime.Now.AddSeconds(seconds); !done(); Thread.Sleep(200))
-            if (DateTime.Now > end) throw new System.TimeoutException(what);
-    }
-
     // one tick of the service timer, as it fires; the timer is left off so only the test ticks
     void Tick()
     {
@@ -63,20 +57,20 @@ public class ServiceTests : IDisposable
         psi.EnvironmentVariables["MONO_IOMAP"] = "all";
         psi.EnvironmentVariables["MONO_EVENTLOG_TYPE"] = "local:" + events;
         Process.Start(psi).WaitForExit();
-        WaitUntil(() => File.Exists(lockFile), 10, "lock");
+        StandIns.Until(() => File.Exists(lockFile), "lock", 10);
         var service = Process.GetProcessById(int.Parse(File.ReadAllText(lockFile).Trim()));
         try
         {
             Func<string> log = () => string.Join("\n", Directory.Exists(Path.Combine(s.AppDir, "Log")) ? Directory.GetFiles(Path.Combine(s.AppDir, "Log"), "evraTorLog1_*.txt").Select(File.ReadAllText) : new string[0]);
             Func<string> eventLog = () => string.Join("\n", Directory.Exists(events) ? Directory.GetFiles(events, "*.log", SearchOption.AllDirectories).Select(File.ReadAllText) : new string[0]);
-            WaitUntil(() => log().Contains("<*******************initService*******************>"), 40, "initService");
-            WaitUntil(() => { lock (s.ControllerOutput) return s.ControllerOutput.ToString().Contains("read slave=2"); }, 10, "polling");
-            WaitUntil(() => File.ReadAllText("/proc/net/udp").Contains(":" + udp.ToString("X4") + " "), 10, "UDP listener");
+            StandIns.Until(() => log().Contains("<*******************initService*******************>"), "initService", 40);
+            StandIns.Until(() => { lock (s.ControllerOutput) return s.ControllerOutput.ToString().Contains("read slave=2"); }, "polling", 10);
+            StandIns.Until(() => File.ReadAllText("/proc/net/udp").Contains(":" + udp.ToString("X4") + " "), "UDP listener", 10);
             Assert.Contains("OnStart service", eventLog());
             foreach (string sig in new[] { "USR1", "USR2" }) Process.Start("kill", "-" + sig + " " + service.Id).WaitForExit();
-            WaitUntil(() => eventLog().Contains("Pause") && eventLog().Contains("Continue"), 10, "pause/continue");
+            StandIns.Until(() => eventLog().Contains("Pause") && eventLog().Contains("Continue"), "pause/continue", 10);
             Process.Start("kill", "-TERM " + service.Id).WaitForExit();
-            WaitUntil(() => !File.Exists(lockFile), 15, "stop");
+            StandIns.Until(() => !File.Exists(lockFile), "stop", 15);
             Assert.Contains("EvraTor STOP", log());
             Assert.Contains("OnStop service", eventLog());
             Assert.Equal(0, Count("select count(*) from Controller where PollingPosition not in (1, 2)"));
@@ -95,16 +89,16 @@ public class ServiceTests : IDisposable
         svc.bebugStart();
         Tick();
         Func<int> pending = () => Count("select count(*) from comSync1 where ObjStatus = 1");
-        WaitUntil(() => pending() == 0, 20, "the sample's pending rows at start");
+        StandIns.Until(() => pending() == 0, "the sample's pending rows at start", 20);
         s.Execute("insert into comSync1 (DateCreated, LastUpdateDate, NetGroupID, NetID, CtlID, CmdType, CmdValue, CmdText, PendingKey, ObjStatus, Dirty, Priority) " +
                   "values (@d, @d, 1, 1, 1, 1, 50, '', '', 1, 1, 1)", "@d", DateTime.Now);
         Thread.Sleep(2500);
         Assert.Equal(1, pending());   // the next fetch is ten minutes away
         Udp(udp, "%doSync%");
-        WaitUntil(() => pending() == 0, 10, "%doSync%");
+        StandIns.Until(() => pending() == 0, "%doSync%", 10);
         Thread.Sleep(1100);           // one request a second
         Udp(udp, "%testUdp% from the test PCID=1;");
-        WaitUntil(() => s.Scalar("select extInfo from PC where ID=1") is string, 10, "%testUdp%");
+        StandIns.Until(() => s.Scalar("select extInfo from PC where ID=1") is string, "%testUdp%", 10);
         Assert.Equal("%testUdp% from the test PCID=1;", s.Scalar("select extInfo from PC where ID=1"));
     }
 
@@ -133,7 +127,7 @@ public class ServiceTests : IDisposable
         var ds = new DataSet();
         ds.ReadXml(toDo);
         Assert.Equal("MainApp.exe", ds.Tables[0].Rows[0]["CmdText"]);
-        WaitUntil(() => { lock (s.ControllerOutput) return s.ControllerOutput.ToString().Contains("read slave=1"); }, 10, "polling the main's net");
+        StandIns.Until(() => { lock (s.ControllerOutput) return s.ControllerOutput.ToString().Contains("read slave=1"); }, "polling the main's net", 10);
 
         // the main comes back: its takeOverBackupGroup writes itself into its row
         s.Execute("update NetGroups set CurrentPcID=1, CurrentMngByGroupID=1 where ID=1");

@@ -1,8 +1,10 @@
 using System;
 using System.Configuration;
+using System.Data;
 using System.Data.SqlClient;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
@@ -66,21 +68,38 @@ public sealed class StandIns : IDisposable
     // a command line for the controller (trn, event, reg, silent, back)
     public void ControllerCommand(string line) { Controller.StandardInput.WriteLine(line); Controller.StandardInput.Flush(); }
 
-    public int Execute(string sqlText, params object[] nameValues)
+    // sqlText with its parameters given as name, value pairs, on a connection of its own
+    public int Execute(string sqlText, params object[] nameValues) { return Run(sqlText, nameValues, cmd => cmd.ExecuteNonQuery()); }
+
+    public object Scalar(string sqlText, params object[] nameValues) { return Run(sqlText, nameValues, cmd => cmd.ExecuteScalar()); }
+
+    T Run<T>(string sqlText, object[] nameValues, Func<SqlCommand, T> run)
     {
         using (var c = new SqlConnection(ConnectString))
         using (var cmd = new SqlCommand(sqlText, c))
         {
             for (int i = 0; i < nameValues.Length; i += 2) cmd.Parameters.AddWithValue((string)nameValues[i], nameValues[i + 1]);
             c.Open();
-            return cmd.ExecuteNonQuery();
+            return run(cmd);
         }
     }
 
-    public object Scalar(string sqlText)
+    // the rows of the XML messages in a folder (one row a file), of one event type or all
+    public static DataRow[] Messages(string folder, int type = -1)
     {
-        using (var c = new SqlConnection(ConnectString))
-        using (var cmd = new SqlCommand(sqlText, c)) { c.Open(); return cmd.ExecuteScalar(); }
+        return Directory.GetFiles(folder, "*.xml").Select(f => { var ds = new DataSet(); ds.ReadXml(f); return ds.Tables[0].Rows[0]; })
+            .Where(r => type < 0 || Convert.ToInt32(r["EventType"]) == type).ToArray();
+    }
+
+    // waits for done; a file read while the code writes it counts as not done yet
+    public static void Until(Func<bool> done, string what, int seconds = 15)
+    {
+        for (var end = DateTime.Now.AddSeconds(seconds); ; Thread.Sleep(100))
+        {
+            try { if (done()) return; }
+            catch (Exception e) when (e is IOException || e is System.Xml.XmlException) { what += " " + e.Message; }
+            if (DateTime.Now > end) throw new TimeoutException(what);
+        }
     }
 
     public void Dispose()
