@@ -76,10 +76,16 @@ public class VideoTests : IDisposable
         return (string)AppDomain.CurrentDomain.GetData("file");
     }
 
-    static INVRProvider Load(string provider)
+    // In the host domain: the plug-in loaded as the program loads it, over the description file Data(),
+    // initialized and registered with the server.
+    static INVRProvider Registered(string provider, string address, string password, string authentication = "basic")
     {
+        Environment.SetEnvironmentVariable(provider == "stub" ? "HCNETSDK_DVR" : "VIDEOOS_SYSTEM", Data());
         Type program = Type.GetType("MilestoneService.Program, MilestoneService");
-        return (INVRProvider)program.GetMethod("CreateProviderInstance").Invoke(null, new object[] { provider.ToUpper() });
+        var nvr = (INVRProvider)program.GetMethod("CreateProviderInstance").Invoke(null, new object[] { provider.ToUpper() });
+        nvr.Initialize();
+        nvr.RegisterServer(address, "admin", password, "D", authentication);
+        return nvr;
     }
 
     [Fact]
@@ -102,14 +108,8 @@ public class VideoTests : IDisposable
         Assert.False(File.Exists(Path.Combine(dir, "cams.xml")));
         InHostDomain(Path.Combine(dir, "system.txt"), () =>
         {
-            Environment.SetEnvironmentVariable("VIDEOOS_SYSTEM", Data());
             foreach (string authentication in new[] { "Basic", "Windows" })
-            {
-                INVRProvider provider = Load("milestone");
-                provider.Initialize();
-                provider.RegisterServer("127.0.0.1", "admin", "secret", "D", authentication);
-                Assert.True(provider.Login(), authentication);
-            }
+                Assert.True(Registered("milestone", "127.0.0.1", "secret", authentication).Login(), authentication);
         });
     }
 
@@ -133,10 +133,7 @@ public class VideoTests : IDisposable
     {
         InHostDomain(Describe("system.txt", SystemText), () =>
         {
-            Environment.SetEnvironmentVariable("VIDEOOS_SYSTEM", Data());
-            INVRProvider provider = Load("milestone");
-            provider.Initialize();
-            provider.RegisterServer("127.0.0.1", "admin", "secret", "D", "basic");
+            INVRProvider provider = Registered("milestone", "127.0.0.1", "secret");
             Assert.True(provider.Login());
             provider.FetchCamerasFromServer();
             string front = Id(provider, "Front"), yard = Id(provider, "Yard");
@@ -185,10 +182,7 @@ public class VideoTests : IDisposable
     {
         InHostDomain(Describe("dvr.txt", Dvr), () =>
         {
-            Environment.SetEnvironmentVariable("HCNETSDK_DVR", Data());
-            INVRProvider provider = Load("stub");
-            provider.Initialize();
-            provider.RegisterServer("127.0.0.1:8000", "admin", "12345", "D", "basic");
+            INVRProvider provider = Registered("stub", "127.0.0.1:8000", "12345");
             provider.StartRecording("2");
             Assert.Equal(Dvr, File.ReadAllText(Data()));
             Assert.True(provider.Login());
@@ -209,10 +203,7 @@ public class VideoTests : IDisposable
     {
         InHostDomain(Describe("dvr.txt", Dvr), () =>
         {
-            Environment.SetEnvironmentVariable("HCNETSDK_DVR", Data());
-            INVRProvider provider = Load("stub");
-            provider.Initialize();
-            provider.RegisterServer("127.0.0.1:8001", "admin", "12345", "D", "basic");
+            INVRProvider provider = Registered("stub", "127.0.0.1:8001", "12345");
             Assert.False(provider.Login());
             provider.RegisterServer("127.0.0.1:8000", "admin", "12345", "D", "basic");
             Assert.True(provider.Login());
