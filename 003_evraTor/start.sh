@@ -9,7 +9,8 @@
 # (default 003_evraTor/run, git-ignored): run/<group>/bin (evraTor.exe.config: applicationPath,
 # myNetGroupID), run/<group>/MainApp (Log, PolEvt<n>, serviceUIQueueIn), run/<group>/eventlog
 # (MONO_EVENTLOG_TYPE=local), run/<group>/evraTor.lock (the pid). Stand-ins log to run/*.log.
-# A stand-in already running is kept (and its database); the groups' copies are made anew.
+# A stand-in already running is kept (and its database), and so is each group's evraTor.exe.config
+# (what saveToAppConfig wrote stays); a new database makes the groups' copies anew.
 # Environment: EVRA_RUN, EVRA_BIN (the build output; default: the newest src/bin/*/net48),
 #   EVRA_SQL_PORT (1433), EVRA_CTL_PORT (5020), EVRA_CTL_ARGS (more controller arguments),
 #   EVRA_SQL (more T-SQL scripts run after sample.sql), EVRA_SET ("key=value ..." appSettings).
@@ -64,7 +65,8 @@ for g in "$@"; do
     if alive "$G/evraTor.lock"; then echo "$g (group $id) already runs, pid $(cat "$G/evraTor.lock")"; continue; fi
     rm -f "$G/evraTor.lock"                              # stale lock: mono-service would exit silently
     mkdir -p "$G/bin" "$G/MainApp" "$G/eventlog"
-    cp "$BIN"/evraTor.exe "$BIN"/evraTor.exe.config "$BIN"/libmodbusm.so "$G/bin/"
+    cp "$BIN"/evraTor.exe "$BIN"/libmodbusm.so "$G/bin/"
+    [ -f "$G/bin/evraTor.exe.config" ] || cp "$BIN"/evraTor.exe.config "$G/bin/"
     cp "$BIN"/evraTor.pdb "$G/bin/" 2>/dev/null || true
     for f in "$HERE"/sample/MainApp/*; do
         sed "s/127\.0\.0\.1,1433/127.0.0.1,$SQL_PORT/" "$f" > "$G/MainApp/$(basename "$f")"
