@@ -106,7 +106,7 @@ Public Class WELDAVIKSpread
         ' may fill only MAX_MESSAGE_LENGTH. The last byte therefore stays zero and Byte2Str always
         ' finds a terminator.
         Dim buf(MAX_MESSAGE_LENGTH) As Byte
-        Dim Target_Group(MAX_GROUP_NAME) As Byte
+        Dim Target_Group(2 * MAX_GROUP_NAME) As Byte
         Dim sender(MAX_GROUP_NAME) As Byte
         Dim mess_type As Integer
         Dim endian_mismatch As Long
@@ -195,7 +195,7 @@ Public Class WELDAVIKSpread
             ' stops polling.
             SpreadInit = False
 
-            r = SP_leave(mbox, "gui")
+            r = SP_leave(mbox, MY_JOIN_GROUP)
             r = SP_disconnect(mbox)
 
         Catch ex As Exception
