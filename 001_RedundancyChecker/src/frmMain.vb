@@ -106,6 +106,7 @@ Public Class frmMain
         Try
             Dim dLostConnectionCount As Long
             Dim ThirdPartPingSucess As Boolean
+StartTest:
             SyncLock New Object
                 If Label1.Text.Contains(STARTING_REDUNDENCY) = False Then
                     AddLogPre(STARTING_REDUNDENCY)
@@ -143,10 +144,9 @@ Public Class frmMain
                     'if 3rd party fail, then assume always server fail also
                     'do nothing
                     AddLogPre("Do nothing as 3rd party ping fail and server ping fail also ")
-                    ' Both pings failed, so monitoring starts again with a fresh count. When that
-                    ' call returns, ThirdPartPingSucess is still False here, so this call never
-                    ' fails over.
-                    RestartTest()
+                    ' Both pings failed, so monitoring starts again with a fresh count, in this
+                    ' same call.
+                    GoTo StartTest
                 End If
             End If
 
@@ -269,8 +269,9 @@ Public Class frmMain
 
             ' Send throws on an unresolvable address. The catch then leaves the default False,
             ' which counts as unreachable.
-            Dim reply As PingReply = pingSender.Send(ComputerIPAddress, objIni.PingTimeOut)
+            Dim reply As PingReply = pingSender.Send(ComputerIPAddress, objIni.PingTimeOut, New Byte(31) {}, options)
             IsPingSucceed = (reply.Status = IPStatus.Success)
+            pingSender.Dispose()
         Catch ex As Exception
             weldavikErrContext = messageWELDAVIKErrContext & Reflection.MethodBase.GetCurrentMethod().Name
             WELDAVIKUtils.WriteErrorToLog(Runtime.InteropServices.Marshal.GetHRForException(ex).ToString & "Fatal Error:" & ex.Message & weldavikErrContext)
