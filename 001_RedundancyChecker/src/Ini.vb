@@ -8,7 +8,7 @@ Public Class Ini
     Public ReadOnly ThirdPartyIP As String = ""
     Public ReadOnly PathExe As String = ""
     Public ReadOnly ApplicationName As String = ""
-    ' Interval: the form timer's interval and the seconds paused between checks.
+    ' Interval: the form timer's interval and the pause between checks, in milliseconds.
     Public ReadOnly Interval As Integer
     Public ReadOnly NumRetry As Integer
     ' TimeOut and PingTimeOut are in milliseconds.

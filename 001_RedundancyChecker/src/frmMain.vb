@@ -127,7 +127,7 @@ StartTest:
                         dLostConnectionCount = dLostConnectionCount + 1
                         AddLogPre("Fail to communicate with " & objIni.ServerName & " " & dLostConnectionCount & " time(s)")
                     End If
-                    WELDAVIKUtils.Pause(objIni.Interval)
+                    WELDAVIKUtils.Pause(objIni.Interval / 1000)
                 Loop While (dLostConnectionCount < objIni.NumRetry)
             End SyncLock
 

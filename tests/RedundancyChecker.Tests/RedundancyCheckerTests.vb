@@ -43,13 +43,16 @@ Public Class RedundancyCheckerTests
         Run("", "daemon; server; rc" & vbLf & "waitlog 'Answer Received' 2", Dir)
         Dim Log As String = Logs(Dir)
         Assert.Matches("Asking server \n.*Answer Received \n.*Asking server \n.*Answer Received", Log)
+        ' The next round starts Interval (1000 ms) after the answer.
+        Dim Gap As Match = Regex.Match(Log, "(\S+) Answer Received \n\S+ (\S+) Asking server")
+        Assert.InRange((TimeSpan.Parse(Gap.Groups(2).Value) - TimeSpan.Parse(Gap.Groups(1).Value)).TotalSeconds, 1, 2)
         Assert.DoesNotContain("Fail to communicate", Log)
     End Sub
 
     <Fact>
     Public Sub MissedAnswerBeepsTwiceAndIsCountedUntilAnAnswerComes()
         Dim Dir As String = Nothing
-        Dim Out As String = Run("Interval=3" & vbLf, "daemon; server; rc" & vbLf & "waitlog 'Answer Received'" & vbLf &
+        Dim Out As String = Run("Interval=3000" & vbLf, "daemon; server; rc" & vbLf & "waitlog 'Answer Received'" & vbLf &
             "kill -USR1 $s; waitlog '1 time(s)'; kill -USR2 $s" & vbLf &
             "n=$(cat *.log | grep -c 'Answer Received'); waitlog 'Answer Received' $((n+1))" & vbLf &
             "kill -USR1 $s; waitlog '1 time(s)' 2", Dir)

@@ -12,7 +12,7 @@ Module Runner
 
     ' Settings every run starts from; a test's own lines come after and win.
     Const BaseIni As String = "[RedundancyChecker]" & vbLf & "ServerName=Amadeus5" & vbLf & "ServerIP=127.0.0.1" & vbLf &
-        "ThirdPartyIP=127.0.0.1" & vbLf & "ApplicationName=rcsrv" & vbLf & "Interval=1" & vbLf & "NumRetry=99" & vbLf &
+        "ThirdPartyIP=127.0.0.1" & vbLf & "ApplicationName=rcsrv" & vbLf & "Interval=1000" & vbLf & "NumRetry=99" & vbLf &
         "TimeOut=3000" & vbLf & "PingTimeOut=500" & vbLf
 
     ' In a script: "rc" starts the program in the background, its clock ten times fast (libfaketime;
