@@ -62,8 +62,8 @@ Public Class frmMain
         Dim aVersionObj As System.Version
         Try
             'switch to application path
-            ChDrive(Environment.CurrentDirectory)
-            ChDir(Environment.CurrentDirectory)
+            ChDrive(My.Application.Info.DirectoryPath)
+            ChDir(My.Application.Info.DirectoryPath)
 
             'initialize the objects
             objLogFile = New WELDAVIKLogFile(Environment.CurrentDirectory & REDUNDANCY_CHECKER_LOG_FILE)

@@ -6,7 +6,8 @@ Public Class RedundancyCheckerTests
     <Fact>
     Public Sub WindowOpensWithVersionAndLogsStart()
         Dim Dir As String = Nothing
-        Dim Out As String = Run("", "rc" & vbLf & FindWindow & "xdotool getwindowname $w" & vbLf & "waitlog 'Starting RedundancyChecker'", Dir)
+        ' Started from another folder, it still reads its ini and writes its log in its own folder.
+        Dim Out As String = Run("", "mkdir w; cd w; rc; cd .." & vbLf & FindWindow & "xdotool getwindowname $w" & vbLf & "waitlog 'Starting RedundancyChecker'", Dir)
         Assert.Contains("Redundancy Checker Dot Net Version 1.0.0", Out)
         Assert.Contains("Starting RedundancyChecker", File.ReadAllText(Path.Combine(Dir, "RedundancyChecker" & Format(Now, "ddMMyyyy") & ".log")))
     End Sub

@@ -2,8 +2,8 @@ Imports System.Diagnostics
 Imports System.Reflection
 
 ''' <summary>
-''' Runs RedundancyChecker.exe as its own process: a new temp folder with its ini, a bash script
-''' under xvfb-run in that folder, the day's logs read back afterwards.
+''' Runs RedundancyChecker.exe as its own process: a new temp folder with a copy of the program and
+''' its ini, a bash script under xvfb-run in that folder, the day's logs read back afterwards.
 ''' </summary>
 Module Runner
     ReadOnly Root As String = Meta("Root")
@@ -15,11 +15,12 @@ Module Runner
         "ThirdPartyIP=127.0.0.1" & vbLf & "ApplicationName=rcsrv" & vbLf & "Interval=1000" & vbLf & "NumRetry=99" & vbLf &
         "TimeOut=3000" & vbLf & "PingTimeOut=500" & vbLf
 
-    ' In a script: "rc" starts the program in the background, its clock ten times fast (libfaketime;
+    ' In a script: "rc" starts the copy in the background, its clock ten times fast (libfaketime;
     ' T sets a start time); "daemon" starts the Spread daemon, "server [-silent]" the monitored
     ' server (pid in s, output in server.txt); "waitlog TEXT [N]" waits up to 30 s for N lines
     ' holding TEXT in the logs.
     Const Prelude As String = "trap 'kill $(jobs -p) 2>/dev/null' EXIT" & vbLf &
+        "cp ""$OUT""/RedundancyChecker.exe* ""$OUT""/*.dll ""$OUT""/*.so ." & vbLf &
         "rc() { LD_PRELOAD=$(echo /usr/lib/*/faketime/libfaketime.so.1) FAKETIME=""${T:-+0} x10"" mono ""$EXE"" & }" & vbLf &
         "daemon() { ""$OUT/spread.exe"" >/dev/null & sleep 0.3; }" & vbLf &
         "server() { ""$OUT/spreadserver"" ""$@"" >>server.txt 2>&1 & s=$!; }" & vbLf &
@@ -47,7 +48,7 @@ Module Runner
         psi.RedirectStandardOutput = True
         psi.RedirectStandardError = True
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        psi.EnvironmentVariables("EXE") = Exe
+        psi.EnvironmentVariables("EXE") = Path.Combine(Dir, Path.GetFileName(Exe))
         psi.EnvironmentVariables("OUT") = Out
         psi.EnvironmentVariables("STUBS") = Path.Combine(Root, "stubs")
         psi.EnvironmentVariables("PATH") = Path.Combine(Root, "stubs/taskkill") & ":" & Environment.GetEnvironmentVariable("PATH")
