@@ -42,9 +42,9 @@ namespace VideoPlusStubImp
 			if (iSplitPos > 0)
 			{
 				m_IPAddress = IPAddress.Substring(0, iSplitPos);
-				// A port after the colon is parsed as Int16, so text that is not a number or is
-				// above 32767 throws here; without a colon m_port keeps its previous value.
-				m_port = Convert.ToInt16(IPAddress.Substring(iSplitPos + 1));
+				// A port after the colon is parsed as a number, so text that is not one throws
+				// here; without a colon m_port keeps its previous value.
+				m_port = Convert.ToInt32(IPAddress.Substring(iSplitPos + 1));
 			}
 			else
 				m_IPAddress = IPAddress;
@@ -186,9 +186,9 @@ namespace VideoPlusStubImp
 
         public void StopRecording(string camera)
         {
-            // Channel number is 33 plus the camera ID, so camera "0" maps to 33 and "1" to 34;
-            // recording only runs after a successful login.
-            int iChannelNum = 32 + 1 + Convert.ToInt16(camera);
+            // The camera ID, a key of CameraNames, is its channel number: 1 to byChanNum for
+            // analog cameras, 33 upward for IP ones; recording only runs after a successful login.
+            int iChannelNum = Convert.ToInt16(camera);
             int iStreamType = 0; //0 - main code stream 
             bool bRet = false;
             if (m_lUserID > -1)
@@ -197,9 +197,9 @@ namespace VideoPlusStubImp
 
         public void StartRecording(string camera)
         {
-            // Same mapping as StopRecording, 33 plus the camera ID, so start and stop must target
-            // the same channel for a given ID.
-            int iChannelNum = 32+1 + Convert.ToInt16(camera);
+            // Same mapping as StopRecording, the camera ID is the channel, so start and stop
+            // target the same channel for a given ID.
+            int iChannelNum = Convert.ToInt16(camera);
             int iStreamType = 0; //0 - main code stream 
             bool bRet = false;
             if (m_lUserID > -1)

@@ -178,22 +178,24 @@ public class VideoTests : IDisposable
     }
 
     [Fact]
-    public void StubRecordsChannel33PlusIdOnlyWhileLoggedIn()
+    public void StubRecordsTheCamerasChannelOnlyWhileLoggedIn()
     {
         InHostDomain(Describe("dvr.txt", Dvr), () =>
         {
             INVRProvider provider = Registered("stub", "127.0.0.1:8000", "12345");
-            provider.StartRecording("2");
+            provider.StartRecording("35");
             Assert.Equal(Dvr, File.ReadAllText(Data()));
             Assert.True(provider.Login());
-            provider.StartRecording("2");
+            provider.FetchCamerasFromServer();
+            string camera = Id(provider, "10.1.1.23");
+            provider.StartRecording(camera);
             Assert.EndsWith("recording 35\n", File.ReadAllText(Data()));
-            provider.StopRecording("2");
+            provider.StopRecording(camera);
             Assert.Equal(Dvr, File.ReadAllText(Data()));
-            Assert.True(provider.HasMicrophone("2"));
+            Assert.True(provider.HasMicrophone(camera));
             Assert.NotNull(provider.GenerateVideoPanel());
             Assert.True(provider.Logout());
-            provider.StartRecording("2");
+            provider.StartRecording(camera);
             Assert.Equal(Dvr, File.ReadAllText(Data()));
         });
     }
