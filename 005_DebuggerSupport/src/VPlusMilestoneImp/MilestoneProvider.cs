@@ -47,7 +47,7 @@ namespace VPlusMilestoneImp
 
         public void RegisterServer(String IPAddress, String User, String Password, String Domain, String Authentication)
         {
-            String myIP = "http://" + IPAddress;
+            String myIP = IPAddress;
             hostManagementService = myIP;
             if (!hostManagementService.StartsWith("http://"))
             {
