@@ -138,14 +138,18 @@ namespace evraTor
                                 if (clsGlobal.IsPingOK())
                                 {
                                     takeOverMainGroup();
-                                    // forceFullInit makes initService skip its backup-only early
-                                    // return, so the UDP listener and polling start here. If that
-                                    // fails, the backup gives up the group again.
-                                    bInitOk = initService(true);
-
-                                    if (!bInitOk)
+                                    // Only once the backup owns the main's row: forceFullInit makes
+                                    // initService skip its backup-only early return, so the UDP
+                                    // listener and polling start here. If that fails, the backup
+                                    // gives up the group again.
+                                    if (clsGlobal.backupTookOver)
                                     {
-                                        returnToBackupMode();
+                                        bInitOk = initService(true);
+
+                                        if (!bInitOk)
+                                        {
+                                            returnToBackupMode();
+                                        }
                                     }
                                 }
                                 else
@@ -491,9 +495,11 @@ namespace evraTor
                 clsGlobal.evLog.write("OnStop service");
                 clsGlobal.logErr("EvraTor STOP now=" + DateTime.Now.ToLongDateString(), "");
 
-                // netGroup is null after returnToBackupMode. Any exception here is caught and
-                // logged.
-                netGroup.stopCommunication();
+                // The service timer and the UDP listener stop too; netGroup is null after
+                // returnToBackupMode.
+                this.serviceTimer.Stop();
+                clsGlobal.udpListener.stoptUdpListen();
+                if (netGroup != null) netGroup.stopCommunication();
             }
             catch (Exception err)
             {

@@ -1,4 +1,5 @@
 using System;
+using System.Data;
 using System.Timers;
 using System.Net;
 using System.Net.Sockets;
@@ -26,11 +27,14 @@ namespace evraTor
 
         private ManualResetEvent allDone = new ManualResetEvent(false);
         private System.Timers.Timer udpListener;
+        // Set by stoptUdpListen: the receive loop ends and the timer does not bind again.
+        private bool stopListen;
 
         public void startUdpListen()
         {
             try
             {
+                stopListen = false;
                 udpListener = new System.Timers.Timer();
                 udpListener.Elapsed += new System.Timers.ElapsedEventHandler(udpListenFunction);
                 udpListener.Interval = 1000;
@@ -45,7 +49,10 @@ namespace evraTor
         {
             try
             {
-                udpListener.Enabled = false;
+                stopListen = true;
+                if (udpListener != null) udpListener.Enabled = false;
+                // Closing the socket ends the pending receive, and with it the receive loop.
+                if (serverSocket != null) serverSocket.Close();
             }
             catch (Exception ex)
             {
@@ -68,7 +75,7 @@ namespace evraTor
                 IPEndPoint senderEp = new IPEndPoint(IPAddress.Any, 0);
                 EndPoint senderRemote = (EndPoint)senderEp;
 
-                while (true)
+                while (!stopListen)
                 {
                     allDone.Reset();
 
@@ -84,7 +91,9 @@ namespace evraTor
             catch (Exception Ex)
             {
                 evraTor.clsGlobal.logErr("ERROR clsUdpListener startUdpListen", Ex.Message);
-                udpListener.Enabled = true;
+                // The socket is closed so that the next try can bind the port again.
+                if (serverSocket != null) serverSocket.Close();
+                if (!stopListen) udpListener.Enabled = true;
             }
         }
 
@@ -116,7 +125,10 @@ namespace evraTor
                         clsGlobal.LastUdpCallDate = DateTime.Now;
                         if (content.IndexOf("%doSync%") > -1)
                         {
-                            clsGlobal.myNetGroup.doGetPendings(300, true);
+                            if (fromPc(senderRemote, 0))
+                            {
+                                clsGlobal.myNetGroup.doGetPendings(300, true);
+                            }
                         }
                         else
                         {
@@ -127,6 +139,10 @@ namespace evraTor
                                 if (!int.TryParse(sID, out iPcID))
                                 {
                                     clsGlobal.logErr("ERROR clsUdpListener ReadUdpCallback invalid PCID", sID);
+                                }
+                                else if (!fromPc(senderRemote, iPcID))
+                                {
+                                    clsGlobal.logErr("ERROR clsUdpListener ReadUdpCallback sender is not PC " + sID, senderRemote.ToString());
                                 }
                                 else
                                 {
@@ -147,14 +163,40 @@ namespace evraTor
                     Console.WriteLine("Read {0} bytes from socket. \n Data : {1}",
                         content.Length, content);
                 }
-
-                // Signal the main thread to continue.
-                allDone.Set();
             }
             catch (Exception errSockRec)
             {
-                clsGlobal.logErr("ERROR clsUdpListener ReadUdpCallback", errSockRec.Message);
+                // A receive ended by stoptUdpListen closing the socket is no error.
+                if (!stopListen) clsGlobal.logErr("ERROR clsUdpListener ReadUdpCallback", errSockRec.Message);
             }
+            finally
+            {
+                // Signal the main thread to continue, also after a failed receive.
+                allDone.Set();
+            }
+        }
+
+        /// <summary>
+        /// A request counts only when it comes from one of the installation's PCs: an address
+        /// of a PC.pc_name, or this machine over loopback. With oPcID above 0, only that PC counts.
+        /// </summary>
+        private bool fromPc(EndPoint oSender, int oPcID)
+        {
+            IPAddress senderIp = ((IPEndPoint)oSender).Address;
+            DataSet ds = clsGlobal.cDB.getDataSetBySql("select ID, pc_name from PC");
+            if (ds.Tables.Count == 0) return false;
+            foreach (DataRow dr in ds.Tables[0].Rows)
+            {
+                string pcName = clsGlobal.oTs(dr["pc_name"]).Trim();
+                if (oPcID > 0 && clsGlobal.oTi(dr["ID"]) != oPcID) continue;
+                if (IPAddress.Loopback.Equals(senderIp) && string.Compare(pcName, clsGlobal.myPcName, true) == 0) return true;
+                try
+                {
+                    if (Array.IndexOf(Dns.GetHostAddresses(pcName), senderIp) >= 0) return true;
+                }
+                catch (SocketException) { }
+            }
+            return false;
         }
     }
 }

@@ -38,7 +38,9 @@ public class ServiceTests : IDisposable
 
     int Count(string sql) { return Convert.ToInt32(s.Scalar(sql)); }
 
-    void Udp(int port, string text) { using (var u = new UdpClient()) u.Send(Encoding.ASCII.GetBytes(text), text.Length, "127.0.0.1", port); }
+    void Udp(int port, string text, string from = "127.0.0.1") { using (var u = new UdpClient(new IPEndPoint(IPAddress.Parse(from), 0))) u.Send(Encoding.ASCII.GetBytes(text), text.Length, "127.0.0.1", port); }
+
+    static bool Listens(int port) { return File.ReadAllText("/proc/net/udp").Contains(":" + port.ToString("X4") + " "); }
 
     [Fact]
     public void MonoServiceStartsTheGroupPausesContinuesAndStops()
@@ -65,7 +67,7 @@ public class ServiceTests : IDisposable
             Func<string> eventLog = () => string.Join("\n", Directory.Exists(events) ? Directory.GetFiles(events, "*.log", SearchOption.AllDirectories).Select(File.ReadAllText) : new string[0]);
             StandIns.Until(() => log().Contains("<*******************initService*******************>"), "initService", 40);
             StandIns.Until(() => { lock (s.ControllerOutput) return s.ControllerOutput.ToString().Contains("read slave=2"); }, "polling", 10);
-            StandIns.Until(() => File.ReadAllText("/proc/net/udp").Contains(":" + udp.ToString("X4") + " "), "UDP listener", 10);
+            StandIns.Until(() => Listens(udp), "UDP listener", 10);
             Assert.Contains("OnStart service", eventLog());
             foreach (string sig in new[] { "USR1", "USR2" }) Process.Start("kill", "-" + sig + " " + service.Id).WaitForExit();
             StandIns.Until(() => eventLog().Contains("Pause") && eventLog().Contains("Continue"), "pause/continue", 10);
@@ -84,6 +86,7 @@ public class ServiceTests : IDisposable
         s.StartController("--slaves 1,2 --udp-port 0");
         int udp = FreeUdpPort();
         s.Execute("update NetGroups set udpListenPort=@p where ID=1", "@p", udp);
+        s.Execute("update PC set pc_name='203.0.113.9' where ID=2");   // PC 2 is another machine
         StandIns.SetConfig("getPendingsIntervalInSeconds", "600");
         svc = new clsService();
         svc.bebugStart();
@@ -92,21 +95,26 @@ public class ServiceTests : IDisposable
         StandIns.Until(() => pending() == 0, "the sample's pending rows at start", 20);
         s.Execute("insert into comSync1 (DateCreated, LastUpdateDate, NetGroupID, NetID, CtlID, CmdType, CmdValue, CmdText, PendingKey, ObjStatus, Dirty, Priority) " +
                   "values (@d, @d, 1, 1, 1, 1, 50, '', '', 1, 1, 1)", "@d", DateTime.Now);
+        Udp(udp, "%doSync%", "127.0.0.2");   // from no PC of the installation: ignored
         Thread.Sleep(2500);
         Assert.Equal(1, pending());   // the next fetch is ten minutes away
         Udp(udp, "%doSync%");
         StandIns.Until(() => pending() == 0, "%doSync%", 10);
         Thread.Sleep(1100);           // one request a second
+        Udp(udp, "%testUdp% not from PC 2 PCID=2;");
+        Thread.Sleep(1100);
         Udp(udp, "%testUdp% from the test PCID=1;");
         StandIns.Until(() => s.Scalar("select extInfo from PC where ID=1") is string, "%testUdp%", 10);
         Assert.Equal("%testUdp% from the test PCID=1;", s.Scalar("select extInfo from PC where ID=1"));
+        Assert.Equal(DBNull.Value, s.Scalar("select extInfo from PC where ID=2"));
     }
 
     [Fact]
     public void BackupTakesOverASilentMainAndReturnsWhenTheMainReclaimsItsGroup()
     {
         s.StartController("--slaves 1,2 --udp-port 0");
-        s.Execute("update NetGroups set udpListenPort=@p where ID=2", "@p", FreeUdpPort());
+        int udp = FreeUdpPort();
+        s.Execute("update NetGroups set udpListenPort=@p where ID=2", "@p", udp);
         StandIns.SetConfig("myNetGroupID", "2");
         StandIns.SetConfig("heartBeatCountErrorBeforeSwitch", "2");
         svc = new clsService();
@@ -118,7 +126,13 @@ public class ServiceTests : IDisposable
         }
         Tick();                        // one stale reading
         Assert.False(clsGlobal.backupTookOver);
-        Tick();                        // the second: ping 127.0.0.1, take over
+        var standby = clsGlobal.myNetGroup;
+        s.Execute("create unique index owner on NetGroups (CurrentPcID, CurrentMngByGroupID)");   // row 2 holds PC 2, group 2
+        Tick();                        // the second: ping 127.0.0.1, but the takeover's update fails: nothing starts
+        s.Execute("drop index owner");
+        Assert.False(clsGlobal.backupTookOver);
+        Assert.Same(standby, clsGlobal.myNetGroup);
+        Tick();                        // the third: take over
         Assert.True(clsGlobal.backupTookOver);
         Assert.Equal(2, Count("select CurrentPcID from NetGroups where ID=1"));
         Assert.Equal(2, Count("select CurrentMngByGroupID from NetGroups where ID=1"));
@@ -128,6 +142,7 @@ public class ServiceTests : IDisposable
         ds.ReadXml(toDo);
         Assert.Equal("MainApp.exe", ds.Tables[0].Rows[0]["CmdText"]);
         StandIns.Until(() => { lock (s.ControllerOutput) return s.ControllerOutput.ToString().Contains("read slave=1"); }, "polling the main's net", 10);
+        StandIns.Until(() => Listens(udp), "UDP listener", 10);
 
         // the main comes back: its takeOverBackupGroup writes itself into its row
         s.Execute("update NetGroups set CurrentPcID=1, CurrentMngByGroupID=1 where ID=1");
@@ -135,7 +150,10 @@ public class ServiceTests : IDisposable
         Assert.False(clsGlobal.backupTookOver);
         Assert.Null(clsGlobal.myNetGroup);
         Assert.Equal(0, Count("select count(*) from Param where ID=1000001"));
-        svc = null;
+        StandIns.Until(() => !Listens(udp), "UDP listener stopped", 10);
+        Tick(); Tick(); Tick();        // the main stays silent (a new reading, two stale): taken over again, listening again
+        Assert.True(clsGlobal.backupTookOver);
+        StandIns.Until(() => Listens(udp), "UDP listener again", 10);
     }
 
     [Fact]
