@@ -86,7 +86,6 @@ namespace evraTor
         bool active;
         Boolean pausePolling;
 
-        int lastSentTimeOut;
         int retryCount;
         bool inRetry;
         UInt16[] last0BDataReceived = new UInt16[220];
@@ -332,7 +331,6 @@ namespace evraTor
             Array.Clear(last0BDataReceived, 0, last0BDataReceived.Length);
             lastQueryUniqueID = 0;
             active = false;
-            lastSentTimeOut = 0;
             retryCount = 0;
             inRetry = false;
 
@@ -542,22 +540,25 @@ namespace evraTor
 
         /// <summary>
         /// Sends SetTimeout to the connection only when the value changes, which avoids a native
-        /// call for every message. The cached value is updated before the call, so a failed set is
-        /// not retried when the same timeout is asked for again.
+        /// call for every message. The value is kept on the net, whose connection all its
+        /// controllers share, and only once it was set, so a failed set is tried again.
         /// </summary>
         private int mySetTimeOut(int oIdConn, int oTimeOut)
         {
             int lRes = 0;
             try
             {
-                if (lastSentTimeOut != oTimeOut)
+                if (ctlNet.SentTimeOut != oTimeOut)
                 {
-                    lastSentTimeOut = oTimeOut;
                     lRes = clsModBusDll.SetTimeout(oIdConn, oTimeOut);
                     if (lRes != 0)
                     {
                         clsGlobal.logErr("ERROR clsController mySetTimeOut ctlID=" + Id.ToString() + " NetID=" + netID.ToString() + " timeOut=" + oTimeOut.ToString() +
                             " res=" + lRes.ToString(), "");
+                    }
+                    else
+                    {
+                        ctlNet.SentTimeOut = oTimeOut;
                     }
                 }
             }

@@ -93,6 +93,9 @@ namespace evraTor {
 		private int lastPolRes = -1;
 		public int LastSendRes { get { return lastSendRes; } set { lastSendRes = value; } }
 		private int lastSendRes = -1;
+		// The timeout last set on the connection, which all its controllers share; 0 after connect.
+		public int SentTimeOut { get { return sentTimeOut; } set { sentTimeOut = value; } }
+		private int sentTimeOut;
 		private clsWaitingCommands lastSentCwaitCmd ;
 		private int tryRetrySendCommandsAfterSendCmdCount = 3;
 		private int countCmdSentForRetryCommands ;
@@ -574,8 +577,8 @@ namespace evraTor {
 
 		/// <summary>
 		/// Called by the native library when an answer or event is ready. It reads the answer,
-		/// updates the controller state, and re-arms the next timer. Every path that does not throw
-		/// ends in a switchTimers or checkNet call.
+		/// updates the controller state, and re-arms the next timer. Every path, a failed one
+		/// included, ends in a switchTimers or checkNet call.
 		/// </summary>
 		public void callBackFunc() {
 			try {
@@ -604,7 +607,7 @@ namespace evraTor {
 							
 							// Shifts the data two words to the left to drop the header that was
 							// just read. The last two words keep their old values.
-							for (int i = 0; i < dataReceived.Length - 3; i = i + 1) {
+							for (int i = 0; i < dataReceived.Length - 2; i = i + 1) {
 								dataReceived[i] = dataReceived[i + 2];
 							}
 							log.updatePolEvents(pollingMsgDsEvt, dataReceived, ctlInCommunication, true);
@@ -695,6 +698,8 @@ namespace evraTor {
 				ctlInCommunication.LastPollOk = false;
 				ctlInCommunication.LastSendCommandOk = false;
 				clsGlobal.logErr("ERROR clsNet callBackFunc netID=" + id, err.Message); 
+				// The answer paths re-arm the next timer; a failed one must too, or the net halts.
+				checkNet();
 			} finally {
 				// Runs on every path, including failures, so it records the time of the last bus
 				// activity, not the last success.
@@ -753,8 +758,8 @@ namespace evraTor {
 								Collection<clsWaitingCommands> cC = waitingCommandsColRetry;
 								// Every 10th retry goes to the end whatever its priority. Example:
 								// RetryCounter 10, 20 or 30 appends it, so a failing urgent
-								// command cannot keep the head for ever.
-								if (cC[waitingCommandsColRetry.Count - 1].Priority <= oLastSentCwaitCmd.Priority | ((oLastSentCwaitCmd.RetryCounter != 0) && (oLastSentCwaitCmd.RetryCounter % 10 == 0))) {
+								// command cannot keep the head for ever. An emptied queue takes it as is.
+								if (waitingCommandsColRetry.Count == 0 || cC[waitingCommandsColRetry.Count - 1].Priority <= oLastSentCwaitCmd.Priority | ((oLastSentCwaitCmd.RetryCounter != 0) && (oLastSentCwaitCmd.RetryCounter % 10 == 0))) {
 									waitingCommandsColRetry.Add(oLastSentCwaitCmd);
 								} else {
 									for (int i = 0; i < waitingCommandsColRetry.Count; i = i + 1) {
@@ -1079,6 +1084,7 @@ namespace evraTor {
 				//--------connect
 				isConnected = false;
 				idConnect = 0 ;
+				sentTimeOut = 0;
 				// clsGlobal.thisConnectLock makes opening and closing connections one at a time
 				// for all nets.
 				lock (clsGlobal.thisConnectLock) {

@@ -41,6 +41,18 @@ public class EvraTorTests : IDisposable
     }
 
     [Fact]
+    public void AnUpdatedCommandTakesTheRetryPlaceOfItsOlderCopy()
+    {
+        var net = new clsNet();
+        var retry = typeof(clsNet).GetField("waitingCommandsColRetry", BindingFlags.NonPublic | BindingFlags.Instance);
+        retry.SetValue(net, new KeyedCol());   // as clsNet.init makes it
+        var updated = new clsWaitingCommands { Id = 7, LastUpdateDate = DateTime.Now };
+        net.addCommandToRetryQueue(new clsWaitingCommands { Id = 7, LastUpdateDate = updated.LastUpdateDate.AddMinutes(-1) }, clsGlobal.Attempt0);
+        net.addCommandToRetryQueue(updated, clsGlobal.Attempt0);
+        Assert.Same(updated, ((KeyedCol)retry.GetValue(net)).Single());
+    }
+
+    [Fact]
     public void TransactionAnswerBecomesOnePolRowAndAnEmptyAnswerNothing()
     {
         var log = new clsLog();
