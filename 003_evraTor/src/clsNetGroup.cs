@@ -100,6 +100,7 @@ namespace evraTor
         /// </summary>
         private void netGroupTimerFunction(object source, ElapsedEventArgs e)
         {
+            bool batchRuns = false;
             try
             {
                 do
@@ -116,6 +117,7 @@ namespace evraTor
 
                     doTimerAgain = false;
                     inNetGroupTimerFunc = true;
+                    batchRuns = true;
                     netGroupTimer.Enabled = false;
 
                     //%%%%%Send Pendings
@@ -166,7 +168,8 @@ namespace evraTor
             }
             finally
             {
-                inNetGroupTimerFunc = false;
+                // Only the tick that ran the batch clears its flag; a dropped tick leaves it set.
+                if (batchRuns) inNetGroupTimerFunc = false;
                 // doGetPendings sets doTimerAgain when it is called during a batch. The batch has
                 // already read the queue by then, so the request is honoured by firing again after
                 // 300 ms instead of waiting a full interval.
@@ -781,11 +784,11 @@ namespace evraTor
                     // had no traffic for over 60 s. Slow-polling buses can be silent for longer
                     // than that.
                     if (clsGlobal.DateDiff(entry.Value.LastNetComDate, DateTime.Now) > 60 && entry.Value.PollingInterval < 60000 && entry.Value.PollingIsOn)
-                        netToReload.Add(entry.Value.Id);
+                        netToReload.Add(entry.Key);
                 }
 
-                // Ids are collected first because reloadNetwork removes and re-adds netCol
-                // entries. Doing that inside the foreach would break the enumeration.
+                // Keys are collected first because reloadNetwork removes and re-adds netCol
+                // entries (a bus2 stands under its bus1's key). Doing that inside the foreach would break the enumeration.
                 for (int cnt = 0; cnt < netToReload.Count; cnt++)
                 {
                     clsGlobal.logErr("ERROR clsNetGroup checkNetCommunication ********reloadNet******** id=" + netToReload[cnt], "");
@@ -891,8 +894,8 @@ namespace evraTor
         }
 
         /// <summary>
-        /// A bus is added only if it belongs to this group and has an active controller. Otherwise
-        /// nothing is added and the method returns true.
+        /// A bus is added only if it belongs to this group and has an active controller or is an
+        /// alarm bus, as init loads them. Otherwise nothing is added and the method returns true.
         /// </summary>
         public bool addNetToGroup(int oNetID)
         {
@@ -900,7 +903,7 @@ namespace evraTor
             try
             {
                 clsDB cDB = new clsDB();
-                string sql = string.Format(@"select top 1 * from Network where ID={0} and NetgroupID={1} and Network.id in (select distinct ID_NET from controller where active = 1)"
+                string sql = string.Format(@"select top 1 * from Network where ID={0} and NetgroupID={1} and ((Network.busNumber=1 and Network.alarmBus = 1) or Network.id in (select distinct ID_NET from controller where active = 1))"
                                         , oNetID.ToString(), id.ToString());
                 DataSet dsTemp = cDB.getDataSetBySql(sql);
 

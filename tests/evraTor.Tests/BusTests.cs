@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Text.RegularExpressions;
 using System.Threading;
 using evraTor;
@@ -181,6 +182,13 @@ public class BusTests : IDisposable
         StandIns.Until(() => answered(to2) && StandIns.Messages(msg, 12).Length == 2 && active(2) == 1, "1003 02");
         int to1 = command(0, 5, 1003, "01");
         StandIns.Until(() => answered(to1) && StandIns.Messages(msg, 11).Length == 2 && active(1) == 1 && active(2) == 0, "1003 01");
+
+        // bus 2, under bus 1's key, silent for over a minute: the health check reloads that key, not bus 2
+        int again = command(0, 5, 1003, "02");
+        StandIns.Until(() => answered(again) && StandIns.Messages(msg, 12).Length == 3 && active(2) == 1, "1003 02 again");
+        var lastCom = typeof(clsNet).GetField("lastNetComDate", BindingFlags.NonPublic | BindingFlags.Instance);
+        StandIns.Until(() => { lastCom.SetValue(clsGlobal.netCol[1], DateTime.Now.AddMinutes(-2)); group.checkNetCommunication(); return clsGlobal.netCol[1].Id == 1; }, "reload");
+        Assert.False(clsGlobal.netCol.ContainsKey(2));
     }
 
     [Fact]
@@ -200,6 +208,10 @@ public class BusTests : IDisposable
         {
             start("getPendingsIntervalInSeconds", "1");
             StandIns.Until(() => status(baud) == 3 && Regex.IsMatch(bus, "converter PBR4[^$]*read slave=1 reg"), "baud rate", 20);
+            // the alarm bus has no controllers of its own: reloaded (1001), it is loaded again and goes on
+            int reload = command(0, 5, 1001, "", net: 3);
+            StandIns.Until(() => status(reload) == 3, "1001 on the alarm bus");
+            Assert.True(clsGlobal.netCol.ContainsKey(3));
             s.ControllerCommand("event 3 alarm 1 2");      // slave 3 is no controller of the net
             s.ControllerCommand("event 1 alarm 3 2");
             s.ControllerCommand("event 2 access 1 4711");
