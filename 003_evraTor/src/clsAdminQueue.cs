@@ -145,8 +145,7 @@ namespace evraTor
                 acQ.AutoLogin = false;
                 acQ.RunWithUI = true;
 
-                acQ.writeToUIQueue();
-                bReturn = true;
+                bReturn = acQ.writeToUIQueue();
 
             }
             catch (Exception errLogOnQ)

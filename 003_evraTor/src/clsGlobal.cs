@@ -700,7 +700,7 @@ namespace evraTor
 
                 // A ';' is appended before any token parsing so that the last token in the string
                 // also has a terminator for getToken and removeToken.
-                if (connectString.Substring(connectString.Length - 1, 1) != ";") { connectString = connectString + ";"; }
+                if (connectString.Length > 0 && connectString.Substring(connectString.Length - 1, 1) != ";") { connectString = connectString + ";"; }
                 if (connectString.Length > 0)
                 {
                     //ignore provider, security info, and SPN - the app must execute using the security of the process that is started

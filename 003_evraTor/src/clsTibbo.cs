@@ -87,9 +87,9 @@ namespace evraTor
         }
 
         /// <summary>
-        /// Each call makes a new socket and replaces the field. Any earlier socket is not closed.
-        /// Errors are logged and reported as false, so callers that ignore the result go on to send
-        /// with a null socket.
+        /// Each call makes a new socket and replaces the field; the methods below close it when
+        /// they are done. Errors are logged and reported as false, and the callers then send
+        /// nothing.
         /// </summary>
         public bool createUdpSocket()
         {
@@ -114,7 +114,7 @@ namespace evraTor
         /// <summary>
         /// The steps run in a fixed order: log in, set the speed, then apply it as the current
         /// parameter. Returns 0 when the last reply is exactly "A" and 1 otherwise. The configured
-        /// speed is saved whether or not the converter accepted it.
+        /// speed is saved only when the converter accepted it.
         /// </summary>
         public int setPermanentBaudRate()
         {
@@ -123,11 +123,12 @@ namespace evraTor
                 clsGlobal.debugPrint("Set permanent BaudRate  ip=" + ipAddress + " To baudRate=" + baudRateReal.ToString(), currNet);
             }
 
-            createUdpSocket();
+            if (!createUdpSocket()) { return 1; }
             string answer = sendData(LOGIN);
             answer = sendData(SET_BAUD_RATE + baudRate.ToString());
             answer = sendData(PARAMETER_BAUD_RATE + baudRate.ToString());
-            if (clsGlobal.commBaudRate != baudRateReal)
+            udpSocket.Close();
+            if (answer.CompareTo("A") == 0 && clsGlobal.commBaudRate != baudRateReal)
             {
                 clsGlobal.commBaudRate = baudRateReal;
                 clsGlobal.saveToAppConfig("commBaudRate", baudRateReal.ToString());
@@ -145,8 +146,9 @@ namespace evraTor
         /// </summary>
         public void setTempBaudRate()
         {
-            createUdpSocket();
+            if (!createUdpSocket()) { return; }
             string answer = sendData(PARAMETER_BAUD_RATE + baudRate.ToString());
+            udpSocket.Close();
         }
 
 
@@ -163,9 +165,10 @@ namespace evraTor
                 {
                     clsGlobal.debugPrint("Reset Tibbo ip=" + ipAddress, currNet);
                 }
-                createUdpSocket();
+                if (!createUdpSocket()) { return answer; }
                 answer = sendData(LOGIN);
                 answer = sendData(END_CONNECTION);
+                udpSocket.Close();
                 return answer;
             }
             catch (Exception ex)
