@@ -788,7 +788,8 @@ namespace evraTor
                 }
 
                 // Keys are collected first because reloadNetwork removes and re-adds netCol
-                // entries (a bus2 stands under its bus1's key). Doing that inside the foreach would break the enumeration.
+                // entries (a bus2 stands under its bus1's key). Doing that inside the foreach
+                // would break the enumeration.
                 for (int cnt = 0; cnt < netToReload.Count; cnt++)
                 {
                     clsGlobal.logErr("ERROR clsNetGroup checkNetCommunication ********reloadNet******** id=" + netToReload[cnt], "");

@@ -187,8 +187,8 @@ namespace evraTor
             if (ds.Tables.Count == 0) return false;
             foreach (DataRow dr in ds.Tables[0].Rows)
             {
-                string pcName = clsGlobal.oTs(dr["pc_name"]).Trim();
                 if (oPcID > 0 && clsGlobal.oTi(dr["ID"]) != oPcID) continue;
+                string pcName = clsGlobal.oTs(dr["pc_name"]).Trim();
                 if (IPAddress.Loopback.Equals(senderIp) && string.Compare(pcName, clsGlobal.myPcName, true) == 0) return true;
                 try
                 {
