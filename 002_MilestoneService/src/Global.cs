@@ -35,22 +35,22 @@ namespace MilestoneService
         public static string GetParam(string strParam)
         {
             // Splitting on '/' cuts any value that itself contains '/'.
-            string[] s = commandline.Split("/".ToCharArray());
-            foreach (string str in s)
+            string[] segments = commandline.Split("/".ToCharArray());
+            foreach (string segment in segments)
             {
                 // This is a prefix match, and the first segment starting with the name wins.
-                if (str.StartsWith(strParam))
+                if (segment.StartsWith(strParam))
                 {
-                    int i = str.IndexOf(' ');
-                    string s2 = "";
+                    int i = segment.IndexOf(' ');
+                    string value = "";
                     if (i >= 0)
                     {
-                        s2 = str.Length > i + 1 ? str.Substring(i + 1) : "";
-                        s2 = s2.Trim();
+                        value = segment.Length > i + 1 ? segment.Substring(i + 1) : "";
+                        value = value.Trim();
                     }
 
                     // A switch with no value returns "true", except password, which returns "".
-                    return (string.IsNullOrEmpty(s2.Trim()) ? strParam == "password" ? "" : "true" : s2.Trim());
+                    return (string.IsNullOrEmpty(value.Trim()) ? strParam == "password" ? "" : "true" : value.Trim());
                 }
             }
 

@@ -39,8 +39,7 @@ namespace MilestoneService
             string listCameras = Global.param["ListCameras"].ToString();
             string domain = Global.param["domain"].ToString();
             string provider = Global.param["provider"].ToString();
-            string authentication = "";
-            authentication = Global.param["authentication"].ToString();
+            string authentication = Global.param["authentication"].ToString();
 
             INVRProvider videoControl = null;
             // The upper-cased name builds the plug-in file name. For example, "abc" loads
@@ -83,7 +82,6 @@ namespace MilestoneService
             videoControl.FetchCamerasFromServer();
 
             XmlDocument doc = new XmlDocument();
-            doc = new XmlDocument();
 
             //Create the XML declaration.
             XmlNode xmlNode = doc.CreateNode(XmlNodeType.XmlDeclaration, "", "");
@@ -97,8 +95,6 @@ namespace MilestoneService
 
             XmlAttribute xmlAttribute;
             Dictionary<string, string> cameras = videoControl.CameraNames;
-
-            int i = 0;
 
             // Each camera becomes one Camera element under data. Preset children are added only
             // when HasPresets is true for that ID.
@@ -137,7 +133,6 @@ namespace MilestoneService
                 }
 
                 dataElement.AppendChild(xmlElement);
-                ++i;
             }
 
             try
@@ -161,19 +156,19 @@ namespace MilestoneService
         /// load failure or a failing constructor. Activator needs a public parameterless
         /// constructor on that type.
         /// </summary>
-        public static INVRProvider CreateProviderInstance(string assemblyInfo)
+        public static INVRProvider CreateProviderInstance(string providerName)
         {
             try
             {
                 string dir = AppDomain.CurrentDomain.BaseDirectory;//dir为执行文件所在路径
 
-                Assembly ass = Assembly.LoadFrom(dir + "VPlus" + assemblyInfo + "Imp.dll");
+                Assembly assembly = Assembly.LoadFrom(dir + "VPlus" + providerName + "Imp.dll");
                 Type classType = null;
-                if (ass != null)
+                if (assembly != null)
                 {
                     Type typeInterface = typeof(INVRProvider);
                     //在Assembly模块内的全部类型中查找
-                    foreach (Type type in ass.GetTypes())
+                    foreach (Type type in assembly.GetTypes())
                     {
                         //获取Type的接口类型
                         Type[] interfaceTypes = type.GetInterfaces();
