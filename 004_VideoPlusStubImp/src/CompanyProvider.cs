@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using VideoPlusInterface;
 using PreviewDemo;
-using System.Windows.Forms;
 using System.Reflection;
 using log4net;
 using System.Runtime.InteropServices;
@@ -20,7 +19,7 @@ namespace VideoPlusStubImp
 		{
 			CHCNetSDK.NET_DVR_Init();
 			// Connect timeout of 75000 ms with 5 attempts; this must run after NET_DVR_Init.
-			bool ok = CHCNetSDK.NET_DVR_SetConnectTime(75000, 5);
+			CHCNetSDK.NET_DVR_SetConnectTime(75000, 5);
 		}
 
 		~CompanyProvider()
@@ -77,7 +76,7 @@ namespace VideoPlusStubImp
 				ret = m_lUserID >= 0;
 				dwReturned = CHCNetSDK.NET_DVR_GetLastError();        
 			}
-			catch (Exception Ex)
+			catch (Exception)
 			{
 				dwReturned = CHCNetSDK.NET_DVR_GetLastError();
 				ret = false;
@@ -93,7 +92,7 @@ namespace VideoPlusStubImp
 			{
 				return CHCNetSDK.NET_DVR_Logout_V30(m_lUserID);
 			}
-			catch (Exception Ex)
+			catch (Exception)
 			{
 				return false;
 			}
@@ -101,8 +100,7 @@ namespace VideoPlusStubImp
 
 		public IVideoPanel GenerateVideoPanel()
 		{
-			IVideoPanel tmp = new CompanyVideoPanel(this);
-			return tmp;
+			return new CompanyVideoPanel(this);
 		}
 
 		private static readonly log4net.ILog log = log4net.LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
@@ -180,8 +178,7 @@ namespace VideoPlusStubImp
 
         public bool HasPresets(string CameraID)
         {
-            bool res = true;
-            return res;
+            return true;
         }
 
         public void StopRecording(string camera)
@@ -189,7 +186,6 @@ namespace VideoPlusStubImp
             // The camera ID, a key of CameraNames, is its channel number: 1 to byChanNum for
             // analog cameras, 33 upward for IP ones; recording only runs after a successful login.
             int iChannelNum = Convert.ToInt16(camera);
-            int iStreamType = 0; //0 - main code stream 
             bool bRet = false;
             if (m_lUserID > -1)
                 bRet = CHCNetSDK.NET_DVR_StopDVRRecord(m_lUserID, iChannelNum);
