@@ -47,19 +47,17 @@ namespace VPlusMilestoneImp
 
         public void RegisterServer(String IPAddress, String User, String Password, String Domain, String Authentication)
         {
-            String myIP = IPAddress;
-            hostManagementService = myIP;
+            hostManagementService = IPAddress;
             if (!hostManagementService.StartsWith("http://"))
             {
                 hostManagementService = "http://" + hostManagementService;
             }
             myURI = new Uri(hostManagementService);
-            CredentialCache cc = new CredentialCache();
             // Compared case-insensitively; any other value, including an empty one, uses Windows
             // credentials with the domain. A null value throws.
             if (Authentication.ToLower() == "basic")
             {
-                cc = Util.BuildCredentialCache(myURI, User, Password, "Basic");
+                CredentialCache cc = Util.BuildCredentialCache(myURI, User, Password, "Basic");
                 VideoOS.Platform.SDK.Environment.AddServer(myURI, cc, false);
             }
             else
@@ -79,7 +77,7 @@ namespace VPlusMilestoneImp
                 LoginSettingsCache.GetLoginSettings(hostManagementService);
                 return VideoOS.Platform.SDK.Environment.IsLoggedIn(myURI);
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 return false;
             }
@@ -91,7 +89,7 @@ namespace VPlusMilestoneImp
                 VideoOS.Platform.SDK.Environment.Logout(myURI);
                 return true;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 return false;
             }
@@ -99,14 +97,11 @@ namespace VPlusMilestoneImp
 
         public IVideoPanel GenerateVideoPanel()
         {
-            IVideoPanel vp = new MileStonePL(this);
-            return vp;
+            return new MilestoneVideoPanel(this);
         }
 
         public void FetchCamerasFromServer()
         {
-
-            List<Item> cams = VideoOS.Platform.Configuration.Instance.GetItemsByKind(Kind.Camera, ItemHierarchy.SystemDefined);
 
             // Index 0 throws if the server reports no system-defined camera items.
             Item parentCameraItem = VideoOS.Platform.Configuration.Instance.GetItemsByKind(Kind.Camera, ItemHierarchy.SystemDefined)[0];
@@ -132,7 +127,6 @@ namespace VPlusMilestoneImp
                 Console.WriteLine("");
                 List<Item> itemsOnRecorder = recordingServer.GetChildren();
                 FindAllCameras(itemsOnRecorder, recordingServer.FQID.ServerId.Id);
-                int numCams = allCameras.Count;
                 // After the loop this holds the name of the last recording server processed.
                 ServerName = recordingServer.Name;
             }
@@ -150,9 +144,9 @@ namespace VPlusMilestoneImp
         /// The argument is a camera ObjectId string, not a display name. An unknown id throws
         /// KeyNotFoundException, and the recording methods pass that on.
         /// </summary>
-        public Item GetFQID(String CameraName)
+        public Item GetFQID(String cameraID)
         {
-            return allCameras[CameraName];
+            return allCameras[cameraID];
         }
 
 
@@ -175,8 +169,7 @@ namespace VPlusMilestoneImp
                         cameraNames[item.FQID.ObjectId.ToString()] = item.Name;
                         if (item.HasRelated == HasRelated.Yes)
                         {
-                            List<Item> relations = new List<Item>();
-                            relations = item.GetRelated();
+                            List<Item> relations = item.GetRelated();
                             foreach (Item subItems in relations)
                             {
                                 if (subItems.FQID.Kind == Kind.Microphone)
@@ -190,11 +183,10 @@ namespace VPlusMilestoneImp
                         if (item.HasChildren == HasChildren.Yes)
                         {
                             myCameraPresets = new Dictionary<string, KeyValuePair<string, FQID>>();
-                            List<Item> cameraChildren = new List<Item>();
-                            cameraChildren = item.GetChildren();
+                            List<Item> cameraChildren = item.GetChildren();
                             foreach (Item childItem in cameraChildren)
                             {
-                                String presetID = childItem.FQID.ObjectIdString.ToString();
+                                String presetID = childItem.FQID.ObjectIdString;
                                 KeyValuePair<string,FQID> presetInfo = new KeyValuePair<string,FQID>(childItem.Name,childItem.FQID);
                                 // Add throws if two children share an ObjectIdString.
                                 myCameraPresets.Add(presetID, presetInfo);
@@ -249,12 +241,11 @@ namespace VPlusMilestoneImp
             Dictionary<string, KeyValuePair<string, FQID>> cameraPresets = CameraPresets[cameraID];
             foreach (KeyValuePair<string, KeyValuePair<string, FQID>> p in cameraPresets)
             {
-                String PresetName = p.Key;
+                String presetID = p.Key;
                 KeyValuePair<string, FQID> myKVP = p.Value;
-                String PresetID = myKVP.Key;
-                // The result maps preset ObjectIdString to preset name, whatever the local names
-                // suggest.
-                presetInfo.Add(PresetName, PresetID);
+                String presetName = myKVP.Key;
+                // The result maps preset ObjectIdString to preset name.
+                presetInfo.Add(presetID, presetName);
             }
             return presetInfo;
         }

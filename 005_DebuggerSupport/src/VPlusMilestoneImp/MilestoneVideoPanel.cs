@@ -6,11 +6,11 @@ namespace VPlusMilestoneImp
     /// <summary>
     /// The video panel of a MilestoneProvider; it keeps the provider it shows.
     /// </summary>
-    public class MileStonePL : IVideoPanel
+    public class MilestoneVideoPanel : IVideoPanel
     {
         MilestoneProvider provider;
 
-        public MileStonePL(MilestoneProvider provider)
+        public MilestoneVideoPanel(MilestoneProvider provider)
         {
             this.provider = provider;
         }
