@@ -14,7 +14,7 @@ namespace DebuggerSupport
             {
                 OutputDebugString(String.Format(format, args));
             }
-            catch (Exception ex)
+            catch (Exception)
             {
             }
         }
