@@ -1,10 +1,6 @@
 Imports System.Runtime.InteropServices
-Imports System
 Imports System.Threading
-Imports System.Collections
-Imports System.Collections.Generic
 Imports System.Xml
-Imports System.Text
 
 Public Class WELDAVIKSpread
     Const DUE_TIME_SECONDS As Long = 10000000

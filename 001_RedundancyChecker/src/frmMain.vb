@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports System.Net.NetworkInformation
 
 Public Class frmMain
