@@ -139,10 +139,6 @@ Public Class WELDAVIKSpread
                 Exit Function
             End If
 
-            Dim mysBuf As sbuf
-            Dim pauseSeconds As Long
-            mysBuf.Initialize()
-
             Dim private_group(MAX_GROUP_NAME + 2) As Byte
 
             ' The private name starts with the current time (for example "14:05:09RedChk"), so
@@ -151,8 +147,7 @@ Public Class WELDAVIKSpread
             ' The connect is retried once after 5 seconds, which gives a daemon started by
             ' BootSpread more time. A second failure is reported by ValidateSpreadReturnValue.
             If r <> ACCEPT_SESSION Then
-                pauseSeconds = 5
-                Pause(pauseSeconds)
+                Pause(5)
                 r = SP_connect(DEFAULT_SPREAD_PORT & "@" & LOCAL_HOST, Format(Now(), "HH:mm:ss") & MY_ID, 0, 0, mbox, private_group(0))
             End If
 
@@ -167,8 +162,7 @@ Public Class WELDAVIKSpread
             ' mbox was rewritten by SP_connect, so the join uses the new session.
             r = SP_join(mbox, MY_JOIN_GROUP)
             If r < 0 Then
-                pauseSeconds = 5
-                Pause(pauseSeconds)
+                Pause(5)
                 r = SP_join(mbox, MY_JOIN_GROUP)
             End If
 
@@ -269,7 +263,7 @@ Public Class WELDAVIKSpread
             While Len(nString) < Length
                 nString = "0" & nString.ToString
             End While
-            Zero = IIf(nString Is Nothing, Nothing, nString.ToString).ToString
+            Zero = nString.ToString
 
         Catch ex As Exception
             weldavikErrContext = messageWELDAVIKErrContext & System.Reflection.MethodInfo.GetCurrentMethod.Name
@@ -331,9 +325,7 @@ Public Class WELDAVIKSpread
             Return (listRet)
         Catch ex As Exception
             weldavikErrContext = messageWELDAVIKErrContext & System.Reflection.MethodInfo.GetCurrentMethod.Name
-            Dim ErrNr As Integer
-            ErrNr = Marshal.GetHRForException(ex)
-            WriteErrorToLog(ErrNr.ToString & "Fatal Error:" & ex.Message & weldavikErrContext)
+            WriteErrorToLog(Marshal.GetHRForException(ex).ToString & "Fatal Error:" & ex.Message & weldavikErrContext)
             Return (False)
         End Try
     End Function
@@ -356,9 +348,7 @@ Public Class WELDAVIKSpread
             End If
         Catch ex As Exception
             weldavikErrContext = messageWELDAVIKErrContext & System.Reflection.MethodInfo.GetCurrentMethod.Name
-            Dim ErrNr As Integer
-            ErrNr = Marshal.GetHRForException(ex)
-            WriteErrorToLog(ErrNr.ToString & " Fatal Error: " & ex.Message & " - " & weldavikErrContext)
+            WriteErrorToLog(Marshal.GetHRForException(ex).ToString & " Fatal Error: " & ex.Message & " - " & weldavikErrContext)
         End Try
     End Function
 
@@ -522,9 +512,7 @@ Public Class WELDAVIKSpread
             Next
         Catch ex As Exception
             weldavikErrContext = messageWELDAVIKErrContext & System.Reflection.MethodInfo.GetCurrentMethod.Name
-            Dim ErrNr As Integer
-            ErrNr = Marshal.GetHRForException(ex)
-            WriteErrorToLog(ErrNr.ToString & "Fatal Error:" & ex.Message & weldavikErrContext)
+            WriteErrorToLog(Marshal.GetHRForException(ex).ToString & "Fatal Error:" & ex.Message & weldavikErrContext)
         End Try
     End Function
 
@@ -536,8 +524,6 @@ Public Class WELDAVIKSpread
     Private Sub Byte2Str(ByVal arrByte As Byte(), ByRef convertedString As String)
         Dim i As Integer
         Dim i2 As Integer
-        Dim defaultDecoder As System.Text.Encoding
-        Dim unicodeDecoder As System.Text.Encoding
         Try
             weldavikErrContext = messageWELDAVIKErrContext & System.Reflection.MethodInfo.GetCurrentMethod.Name
 
@@ -553,9 +539,7 @@ Public Class WELDAVIKSpread
             ' byte, the whole buffer is decoded again with the default encoding. The result then
             ' keeps the embedded and trailing zero characters.
             If convertedString.Contains("Refresh_aaXML") AndAlso i2 < arrByte.Length - 1 Then
-                unicodeDecoder = System.Text.Encoding.Unicode
-                defaultDecoder = System.Text.Encoding.Default
-                convertedString = defaultDecoder.GetString(arrByte)
+                convertedString = System.Text.Encoding.Default.GetString(arrByte)
             End If
 
         Catch ex As Exception

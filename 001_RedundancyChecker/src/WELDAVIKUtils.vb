@@ -20,7 +20,7 @@ Public Class WELDAVIKUtils
         Try
             WELDAVIKUtils.objLogFile = objLogFile
         Catch ex As Exception
-            weldavikErrContext = If(messageWELDAVIKErrContext IsNot Nothing, messageWELDAVIKErrContext, "") & System.Reflection.MethodInfo.GetCurrentMethod.Name
+            weldavikErrContext = messageWELDAVIKErrContext & System.Reflection.MethodInfo.GetCurrentMethod.Name
             WriteErrorToLog(Marshal.GetHRForException(ex).ToString & " Fatal Error: " & ex.Message & " - " & weldavikErrContext)
         End Try
     End Sub

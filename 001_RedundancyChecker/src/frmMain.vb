@@ -180,9 +180,6 @@ StartTest:
                     Return False
                 End If
             End If
-            Dim RequestString As String
-            RequestString = "<perform><cmd>HandShake</cmd><param>Ah</param></perform>"
-
             ' True only means the request was sent. Whether the server replied is judged by
             ' ReceiveAnswer after the wait in Amadeus5Alive.
             AskServer = objSpread.Spread_Send("HandShake", "Ah", False)
@@ -195,13 +192,11 @@ StartTest:
     End Function
 
     Private Sub CloseCurrentServer()
-        Dim aSpreadString As String
         Try
             AddLogPre("Close current server ")
 
             ' QuitApp can only be requested over an initialised connection.
             If objSpread.SpreadInit Then
-                aSpreadString = "<perform><cmd>OpenScreen</cmd><param><query><Param1>QuitApp</Param1></query></param></perform>"
                 objSpread.Spread_Send("OpenScreen", "QuitApp", False)
 
             End If
