@@ -172,7 +172,7 @@ StartTest:
     Private Function AskServer() As Boolean
 
         Try
-            AddLogPre("Asking server ")
+            AddLogPre(ASKING_SERVER)
             ' The connection is set up only on first use. A failed setup returns False, which
             ' Amadeus5Alive counts as a failure.
             If objSpread.SpreadInit = False Then
@@ -239,7 +239,7 @@ StartTest:
             End If
             'check if time out the Amadeus5 is not responding
             If ReceiveAnswer Then
-                AddLogPre("Answer Received ")
+                AddLogPre(ANSWER_RECEIVED)
                 Return True
             Else
                 objSpread.Init()
