@@ -32,7 +32,7 @@ namespace evraTor
             bool bReturn = false;
             try
             {
-                int iRecAffected = (int)eSqlServerRetunrCodes.unknown;
+                int iRecAffected = (int)eSqlServerReturnCodes.unknown;
                 for (int iAtt = 0; iAtt < clsGlobal.retryCountOnSavingTrn; iAtt++)
                 {
                     bReturn = executeBySqlDisconnected(queryString, out iRecAffected);
@@ -50,7 +50,7 @@ namespace evraTor
         public bool executeBySql(string queryString, out int oRecAffected)
         {
             bool bReturn = false;
-            int iRecAffected = (int)eSqlServerRetunrCodes.unknown;
+            int iRecAffected = (int)eSqlServerReturnCodes.unknown;
             try
             {
                 for (int iAtt = 0; iAtt < clsGlobal.retryCountOnSavingTrn ; iAtt++)

@@ -1,5 +1,3 @@
-using System.Configuration.Install;
-
 namespace evraTor
 {
     /// <summary>
@@ -28,7 +26,7 @@ namespace evraTor
     /// <summary>
     /// Row count stand-in while no statement has reported one.
     /// </summary>
-    public enum eSqlServerRetunrCodes
+    public enum eSqlServerReturnCodes
     {
         unknown = -1
     };
