@@ -3,8 +3,8 @@ Imports System.Net.NetworkInformation
 Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Const STARTING_REDUNDENCY As String = "Starting RedundancyChecker "
-    Const CLOSING_REDUNDENCY As String = "Closing RedundancyChecker "
+    Const STARTING_REDUNDANCY As String = "Starting RedundancyChecker "
+    Const CLOSING_REDUNDANCY As String = "Closing RedundancyChecker "
     Const REDUNDANCY_CHECKER_INI_FILE As String = "\RedundancyChecker.ini"
     Const REDUNDANCY_CHECKER_LOG_FILE As String = "\RedundancyChecker"
     Dim weldavikErrContext As String
@@ -55,7 +55,7 @@ Public Class frmMain
         End Try
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmMain_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Dim AppVersion As String
         Dim aVersionObj As System.Version
@@ -76,7 +76,7 @@ Public Class frmMain
             aVersionObj = Nothing
             Me.Text = Me.Text & " Version " & AppVersion
             TimerSpread.Interval = objIni.Interval
-            AddLogPre(STARTING_REDUNDENCY)
+            AddLogPre(STARTING_REDUNDANCY)
         Catch ex As Exception
             weldavikErrContext = messageWELDAVIKErrContext & Reflection.MethodBase.GetCurrentMethod().Name
             WELDAVIKUtils.WriteErrorToLog(Runtime.InteropServices.Marshal.GetHRForException(ex).ToString & "Fatal Error:" & ex.Message & weldavikErrContext)
@@ -86,7 +86,7 @@ Public Class frmMain
 
     Private Sub Form_Unload()
         Try
-            AddLogPre(CLOSING_REDUNDENCY)
+            AddLogPre(CLOSING_REDUNDANCY)
             ' The End after this stops the process at once. Every caller of Form_Unload, including
             ' FormClosing, therefore never returns.
             objLogFile.CloseFile()
@@ -103,42 +103,42 @@ Public Class frmMain
     ''' </summary>
     Private Sub RestartTest()
         Try
-            Dim dLostConnectionCount As Long
-            Dim ThirdPartPingSucess As Boolean
+            Dim LostConnectionCount As Long
+            Dim PingSucceeded As Boolean
 StartTest:
             SyncLock New Object
-                If Label1.Text.Contains(STARTING_REDUNDENCY) = False Then
-                    AddLogPre(STARTING_REDUNDENCY)
+                If Label1.Text.Contains(STARTING_REDUNDANCY) = False Then
+                    AddLogPre(STARTING_REDUNDANCY)
                 End If
 
-                dLostConnectionCount = 0
+                LostConnectionCount = 0
                 ' Any success resets the count, so only an unbroken run of failures ends the loop.
                 ' With NumRetry 3, the sequence fail, fail, ok, fail, fail, fail exits after the
                 ' sixth check. With NumRetry 1 it exits on the first failure; with NumRetry 0 or
                 ' less it exits after one check even on success.
                 Do
                     If Amadeus5Alive() Then
-                        dLostConnectionCount = 0
+                        LostConnectionCount = 0
                     Else
                         'emit sound to warn user
                         Beep()
                         Beep()
-                        dLostConnectionCount = dLostConnectionCount + 1
-                        AddLogPre("Fail to communicate with " & objIni.ServerName & " " & dLostConnectionCount & " time(s)")
+                        LostConnectionCount = LostConnectionCount + 1
+                        AddLogPre("Fail to communicate with " & objIni.ServerName & " " & LostConnectionCount & " time(s)")
                     End If
                     WELDAVIKUtils.Pause(objIni.Interval / 1000)
-                Loop While (dLostConnectionCount < objIni.NumRetry)
+                Loop While (LostConnectionCount < objIni.NumRetry)
             End SyncLock
 
             'check 3rd party with PingOptions
             If IsPingSucceed(objIni.ServerIP) Then
-                ThirdPartPingSucess = True
-                AddLogPre("Ping ServerIP " & objIni.ServerIP & " => " & ThirdPartPingSucess)
+                PingSucceeded = True
+                AddLogPre("Ping ServerIP " & objIni.ServerIP & " => " & PingSucceeded)
 
             Else
                 If IsPingSucceed(objIni.ThirdPartyIP) Then
-                    ThirdPartPingSucess = True
-                    AddLogPre("Ping ThirdPartyIP " & objIni.ThirdPartyIP & " => " & ThirdPartPingSucess)
+                    PingSucceeded = True
+                    AddLogPre("Ping ThirdPartyIP " & objIni.ThirdPartyIP & " => " & PingSucceeded)
                 Else
                     'if 3rd party fail, then assume always server fail also
                     'do nothing
@@ -149,7 +149,7 @@ StartTest:
                 End If
             End If
 
-            If ThirdPartPingSucess Then
+            If PingSucceeded Then
                 ' The current server is closed before the backup starts so both do not run
                 ' together.
                 CloseCurrentServer()
@@ -282,13 +282,13 @@ StartTest:
             If objSpread.TimerProc(LookupAnswer) Then
                 ' LookupAnswer starts as Nothing, so a True result without a list is skipped.
                 If LookupAnswer Is Nothing = False Then
-                    For Each SequenceNumber As String In LookupAnswer
+                    For Each ReceivedMsg As String In LookupAnswer
 
                         SyncLock New Object
                             ' Each answer is checked in its own Try so one failing answer does not
                             ' skip the rest.
                             Try
-                                objSpread.CheckAnswer(SequenceNumber)
+                                objSpread.CheckAnswer(ReceivedMsg)
                             Catch ex As Exception
                                 WELDAVIKUtils.WriteErrorToLog(Runtime.InteropServices.Marshal.GetHRForException(ex).ToString & " Fatal Error: " & ex.Message & " - " & weldavikErrContext)
                             End Try
