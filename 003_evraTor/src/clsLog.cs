@@ -48,7 +48,7 @@ namespace evraTor
         {
             try
             {
-                clsPolMsgRecieved msg = new clsPolMsgRecieved();
+                clsPolMsgReceived msg = new clsPolMsgReceived();
                 msg.NetID = ctl.NetID;
                 msg.Tag = eventMode ? "EVT" + ctl.Id.ToString() : ctl.PollTypeStr;
                 msg.TagIndex = ctl.PollTypeInt;
@@ -217,7 +217,7 @@ namespace evraTor
                 data[oOffset] >> 8, data[oOffset] & 0xFF, data[oOffset + 2] & 0xFF);
         }
 
-        private void setIoStatus(clsPolMsgRecieved msg, ushort[] data, int oOffset, int oLength)
+        private void setIoStatus(clsPolMsgReceived msg, ushort[] data, int oOffset, int oLength)
         {
             msg.InputStatus = hexWords(data, oOffset, Math.Min(oLength, IoInputs));
             msg.OutputStatus = hexWords(data, oOffset + IoOutputs, Math.Min(oLength - IoOutputs, IoOutputWords));

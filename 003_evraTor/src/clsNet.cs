@@ -910,7 +910,7 @@ namespace evraTor {
 				lastTryFixNetDate = DateTime.MinValue;
 
 				clsGlobal.checkDirs() ;
-				clsPolMsgRecieved polMess = new clsPolMsgRecieved() ;
+				clsPolMsgReceived polMess = new clsPolMsgReceived() ;
 				pollingMsgDs = polMess.getDataSet(false);
 				pollingMsgDsEvt = polMess.getDataSet(true);
 

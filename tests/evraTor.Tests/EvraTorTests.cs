@@ -57,7 +57,7 @@ public class EvraTorTests : IDisposable
     {
         var log = new clsLog();
         var ctl = trnPolledController();
-        var ds = new clsPolMsgRecieved().getDataSet(false);
+        var ds = new clsPolMsgReceived().getDataSet(false);
         var data = new ushort[220];
         log.updatePolEvents(ds, data, ctl, false);
         Assert.Empty(Directory.GetFiles(clsGlobal.appPathPolling, "*.xml"));

@@ -3,7 +3,7 @@ using System.Data;
 
 namespace evraTor
 {
-    class clsPolMsgRecieved
+    class clsPolMsgReceived
     {
         public EventTypes EventType;
         public DateTime EventDate = DateTime.MinValue;
@@ -88,7 +88,7 @@ namespace evraTor
             }
             catch (Exception errAbc)
             {
-                clsGlobal.logErr("ERROR clsPolMsgRecieved.getDataSet", errAbc.Message);
+                clsGlobal.logErr("ERROR clsPolMsgReceived.getDataSet", errAbc.Message);
                 dsReturn = null;
             }
             return dsReturn;
