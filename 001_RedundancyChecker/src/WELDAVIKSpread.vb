@@ -77,7 +77,7 @@ Public Class WELDAVIKSpread
 
     Private RecvBuf As New Microsoft.VisualBasic.Collection
     Private ColSubnet As New Microsoft.VisualBasic.Collection
-    Private r As Integer
+    Private spreadResult As Integer
     Public Declare Function GetComputerNameA Lib "Kernel32" (ByVal lpBuffer As String, ByRef nSize As Integer) As Integer
     Public Declare Sub OutputDebugString Lib "Kernel32" Alias "OutputDebugStringA" (ByVal lpBuffer As String)
 
@@ -111,7 +111,7 @@ Public Class WELDAVIKSpread
         p_receive = ""
         Try
 
-            r = SP_receive(mbox, MyServiceType, sender(0), 2, num_groups, Target_Group(0), mess_type, endian_mismatch, MAX_MESSAGE_LENGTH, buf(0))
+            spreadResult = SP_receive(mbox, MyServiceType, sender(0), 2, num_groups, Target_Group(0), mess_type, endian_mismatch, MAX_MESSAGE_LENGTH, buf(0))
             strAppoggio = ""
             Byte2Str(buf, strAppoggio)
 
@@ -121,9 +121,9 @@ Public Class WELDAVIKSpread
             If strAppoggio.Substring(0, 2) = "@@" Then
                 p_receive = AddToCollection(strAppoggio)
             Else
-                ' The text is cut to r, the byte count SP_receive returned, so anything decoded
-                ' past the message end is dropped.
-                p_receive = strAppoggio.Substring(0, r)
+                ' The text is cut to spreadResult, the byte count SP_receive returned, so
+                ' anything decoded past the message end is dropped.
+                p_receive = strAppoggio.Substring(0, spreadResult)
             End If
 
         Catch ex As Exception
@@ -143,30 +143,30 @@ Public Class WELDAVIKSpread
 
             ' The private name starts with the current time (for example "14:05:09RedChk"), so
             ' reconnecting in a later second does not reuse the previous name.
-            r = SP_connect(DEFAULT_SPREAD_PORT & "@" & LOCAL_HOST, Format(Now(), "HH:mm:ss") & MY_ID, 0, 0, mbox, private_group(0))
+            spreadResult = SP_connect(DEFAULT_SPREAD_PORT & "@" & LOCAL_HOST, Format(Now(), "HH:mm:ss") & MY_ID, 0, 0, mbox, private_group(0))
             ' The connect is retried once after 5 seconds, which gives a daemon started by
             ' BootSpread more time. A second failure is reported by ValidateSpreadReturnValue.
-            If r <> ACCEPT_SESSION Then
+            If spreadResult <> ACCEPT_SESSION Then
                 Pause(5)
-                r = SP_connect(DEFAULT_SPREAD_PORT & "@" & LOCAL_HOST, Format(Now(), "HH:mm:ss") & MY_ID, 0, 0, mbox, private_group(0))
+                spreadResult = SP_connect(DEFAULT_SPREAD_PORT & "@" & LOCAL_HOST, Format(Now(), "HH:mm:ss") & MY_ID, 0, 0, mbox, private_group(0))
             End If
 
             ' SP_connect succeeds only with ACCEPT_SESSION (1). SP_join below succeeds only with
             ' 0, and SP_multicast with a positive byte count.
-            If Not ValidateSpreadReturnValue(r, "SP_connect") Then
+            If Not ValidateSpreadReturnValue(spreadResult, "SP_connect") Then
                 JoinMailboxes = False
                 Exit Function
             End If
 
 
             ' mbox was rewritten by SP_connect, so the join uses the new session.
-            r = SP_join(mbox, MY_JOIN_GROUP)
-            If r < 0 Then
+            spreadResult = SP_join(mbox, MY_JOIN_GROUP)
+            If spreadResult < 0 Then
                 Pause(5)
-                r = SP_join(mbox, MY_JOIN_GROUP)
+                spreadResult = SP_join(mbox, MY_JOIN_GROUP)
             End If
 
-            If Not ValidateSpreadReturnValue(r, "SP_join") Then
+            If Not ValidateSpreadReturnValue(spreadResult, "SP_join") Then
                 JoinMailboxes = False
                 Exit Function
             End If
@@ -185,8 +185,8 @@ Public Class WELDAVIKSpread
             ' stops polling.
             SpreadInit = False
 
-            r = SP_leave(mbox, MY_JOIN_GROUP)
-            r = SP_disconnect(mbox)
+            spreadResult = SP_leave(mbox, MY_JOIN_GROUP)
+            spreadResult = SP_disconnect(mbox)
 
         Catch ex As Exception
             weldavikErrContext = messageWELDAVIKErrContext & System.Reflection.MethodInfo.GetCurrentMethod.Name
@@ -218,7 +218,7 @@ Public Class WELDAVIKSpread
         Dim res As String
         Try
 
-            res = myHttpSend("", "", "", myCmd, myParam, async)
+            res = mySpreadSend("", "", "", myCmd, myParam, async)
 
             If res Is Nothing Then
                 Spread_Send = False
@@ -279,11 +279,11 @@ Public Class WELDAVIKSpread
         Try
             If SpreadInit Then
                 outReceivedMsgsList = New ArrayList
-                r = SP_poll(mbox)
+                spreadResult = SP_poll(mbox)
 
                 ' SP_poll returns the number of bytes waiting, so the loop keeps receiving until
                 ' the queue is empty and collects every message from one tick.
-                If r > 0 Then
+                If spreadResult > 0 Then
                     Do
                         returnMsg = p_receive()
                         ' A part of an unfinished multi-part message also yields "". This returns
@@ -295,21 +295,21 @@ Public Class WELDAVIKSpread
                             outReceivedMsgsList.Add(returnMsg)
                             listRet = True
 
-                            r = SP_poll(mbox)
+                            spreadResult = SP_poll(mbox)
                         End If
-                    Loop While r > 0
-                ElseIf r = CONNECTION_CLOSED Or r = ILLEGAL_SESSION Then
+                    Loop While spreadResult > 0
+                ElseIf spreadResult = CONNECTION_CLOSED Or spreadResult = ILLEGAL_SESSION Then
                     ' A closed or illegal session is handled by connecting and joining again. If
                     ' that fails, polling stops until Init runs.
-                    Dim dbgMessage As String = Now & " RedundancyChecker:SP_poll return " & r & System.Environment.NewLine
+                    Dim dbgMessage As String = Now & " RedundancyChecker:SP_poll return " & spreadResult & System.Environment.NewLine
                     OutputDebugString(dbgMessage)
                     If Not JoinMailboxes() Then
                         SpreadInit = False
                         Return (False)
                     End If
-                ElseIf r <> 0 Then
+                ElseIf spreadResult <> 0 Then
                     ' Any other negative result also disables polling, after a one-second pause.
-                    Dim dbgMessage As String = Now & " RedundancyChecker:SP_poll return " & r & System.Environment.NewLine
+                    Dim dbgMessage As String = Now & " RedundancyChecker:SP_poll return " & spreadResult & System.Environment.NewLine
                     OutputDebugString(dbgMessage)
                     Pause(1)
                     SpreadInit = False
@@ -374,7 +374,7 @@ Public Class WELDAVIKSpread
             WriteErrorToLog(Marshal.GetHRForException(ex).ToString & " Fatal Error: " & ex.Message & " - " & weldavikErrContext)
         End Try
     End Sub
-    Private Function myHttpSend(ByVal myIP As String, ByVal myport As String, ByVal myType As String, ByVal myCmd As String, ByVal myParam As String, Optional ByVal async As Boolean = False, Optional ByVal PauseBetweenSends As Integer = 0) As String
+    Private Function mySpreadSend(ByVal myIP As String, ByVal myport As String, ByVal myType As String, ByVal myCmd As String, ByVal myParam As String, Optional ByVal async As Boolean = False, Optional ByVal PauseBetweenSends As Integer = 0) As String
         Dim Group As String
         Dim mess As String
         Dim r As Long
@@ -571,10 +571,11 @@ Public Class WELDAVIKSpread
 err0:
             part2 = ""
 noErr0:
-            ' The payload length comes from the class field r, the byte count of the last
-            ' SP_receive, so this must run straight after p_receive. With i = 10 and r = 14 it
-            ' copies r - (i + 1) = 3 characters starting at i + 2 = 12.
-            part2 = part2 & Mid(mess, (i + 2), r - (i + 1))
+            ' The payload length comes from the class field spreadResult, the byte count of the
+            ' last SP_receive, so this must run straight after p_receive. With i = 10 and
+            ' spreadResult = 14 it copies spreadResult - (i + 1) = 3 characters starting at
+            ' i + 2 = 12.
+            part2 = part2 & Mid(mess, (i + 2), spreadResult - (i + 1))
         End If
         ' k and totmsgs are parsed from the text by implicit conversion. A part with k > 1
         ' replaces the stored entry for its key, so parts are appended in arrival order.

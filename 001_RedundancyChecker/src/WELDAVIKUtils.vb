@@ -30,15 +30,15 @@ Public Class WELDAVIKUtils
     ''' </summary>
     Public Shared Function KillTask(ByVal ApplicationName As String) As Boolean
         Try
-            Dim TaskAlreadyKilledName As String
+            Dim TaskName As String
             Dim TaskRetries As Integer
 
             ' GetProcessesByName matches names without ".exe", so "app.exe" is looked up as "app".
-            TaskAlreadyKilledName = System.IO.Path.GetFileNameWithoutExtension(ApplicationName)
+            TaskName = System.IO.Path.GetFileNameWithoutExtension(ApplicationName)
             ' At most 5 passes, about one second each, so this gives up after roughly 5 seconds.
-            While TaskRetries < 5 AndAlso (IsProcessAlreadyLoaded(TaskAlreadyKilledName) OrElse
+            While TaskRetries < 5 AndAlso (IsProcessAlreadyLoaded(TaskName) OrElse
                   IsProcessAlreadyLoaded("spread"))
-                If IsProcessAlreadyLoaded(TaskAlreadyKilledName) Then
+                If IsProcessAlreadyLoaded(TaskName) Then
                     ' Quotes are stripped so the name stays one quoted Taskkill argument.
                     Shell("Taskkill /F /IM """ & ApplicationName.Replace("""", "") & """")
                 End If
@@ -51,7 +51,7 @@ Public Class WELDAVIKUtils
                 TaskRetries += 1
             End While
 
-            KillTask = Not (IsProcessAlreadyLoaded(TaskAlreadyKilledName))
+            KillTask = Not (IsProcessAlreadyLoaded(TaskName))
 
         Catch ex As Exception
             weldavikErrContext = messageWELDAVIKErrContext & System.Reflection.MethodInfo.GetCurrentMethod.Name
@@ -100,13 +100,13 @@ Public Class WELDAVIKUtils
     End Function
 #End Region
 
-    Public Shared Sub Pause(ByRef Seconds As Long)
+    Public Shared Sub Pause(ByVal Seconds As Long)
         Try
             'Seconds delay
-            Dim PT As Date = Now
+            Dim StartTime As Date = Now
 
             ' A zero or negative Seconds returns at once.
-            Do Until Now >= PT.AddSeconds(Seconds)
+            Do Until Now >= StartTime.AddSeconds(Seconds)
                 ' DoEvents keeps the window responsive while waiting, and Sleep(5) stops the loop
                 ' from spinning the CPU.
                 Application.DoEvents()
