@@ -51,7 +51,6 @@ Public Class WELDAVIKSpread
     Private Const GROUPS_TOO_SHORT As Integer = (-16)
     Private Const MESSAGE_TOO_LONG As Integer = (-17)
 
-    '----------new
     Dim myComputerName As String
     Private App_id As String
     Private duringDesinit As Boolean

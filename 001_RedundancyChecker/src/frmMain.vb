@@ -143,8 +143,7 @@ StartTest:
                     'if 3rd party fail, then assume always server fail also
                     'do nothing
                     AddLogPre("Do nothing as 3rd party ping fail and server ping fail also ")
-                    ' Both pings failed, so monitoring starts again with a fresh count, in this
-                    ' same call.
+                    ' Both pings failed, so monitoring starts again with a fresh count.
                     GoTo StartTest
                 End If
             End If
@@ -229,7 +228,7 @@ StartTest:
             ReceiveAnswer = False
             If AskServer() Then
                 ' TimeOut is divided by 1000. A TimeOut of 3000 passes 3; / is floating division,
-                ' so 1500 passes 1.5.
+                ' and Pause takes whole seconds, so 1500 gives 1.5, which is rounded to 2.
                 WELDAVIKUtils.Pause(objIni.TimeOut / 1000)
             Else
                 ' The connection is reinitialised before reporting failure so the next attempt
