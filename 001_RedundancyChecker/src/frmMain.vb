@@ -276,12 +276,12 @@ StartTest:
         Try
             ' Set up front because both catch blocks below log it.
             weldavikErrContext = messageWELDAVIKErrContext & Reflection.MethodBase.GetCurrentMethod().Name
-            Dim LookupAnswer As ArrayList = Nothing
+            Dim ReceivedMsgs As ArrayList = Nothing
 
-            If objSpread.TimerProc(LookupAnswer) Then
-                ' LookupAnswer starts as Nothing, so a True result without a list is skipped.
-                If LookupAnswer Is Nothing = False Then
-                    For Each ReceivedMsg As String In LookupAnswer
+            If objSpread.TimerProc(ReceivedMsgs) Then
+                ' ReceivedMsgs starts as Nothing, so a True result without a list is skipped.
+                If ReceivedMsgs Is Nothing = False Then
+                    For Each ReceivedMsg As String In ReceivedMsgs
 
                         SyncLock New Object
                             ' Each answer is checked in its own Try so one failing answer does not
