@@ -11,7 +11,7 @@ namespace evraTor
     /// </summary>
     public class clsController
     {
-        public enum CotrollerType
+        public enum ControllerType
         {
             TPL4_Access = 1,
             TPL4_Alarm = 2,

@@ -21,9 +21,9 @@ namespace evraTor
                     myConnection.Close();
                 }
             }
-            catch (System.Exception generatedExceptionName)
+            catch (System.Exception err)
             {
-                clsGlobal.logErr("ERROR getDataSetBySql sql=" + queryString, generatedExceptionName.Message);
+                clsGlobal.logErr("ERROR getDataSetBySql sql=" + queryString, err.Message);
             }
             return dsReturn;
         }

@@ -79,7 +79,7 @@ namespace evraTor
         public const int busNumber0 = 0;
         // Result given to addCommandToRetryQueue for rows reloaded for retry: not a code
         // wrongCommandAnswer accepts, so the row is queued.
-        public const int Attempt0 = 0;
+        public const int noCommResult = 0;
 
         public enum ComToTcpType
         {
@@ -117,11 +117,11 @@ namespace evraTor
         public static bool doPollingOnStartup = false;
         public static bool isNumeric(string oStrNum)
         {
-            int xx=0;
-            Int32.TryParse(oStrNum, out xx);
+            int number=0;
+            Int32.TryParse(oStrNum, out number);
             // Only strictly positive integers count. "0", negative numbers and non-numeric text
             // all return false.
-            if (xx > 0) { return true; } else { return false; };
+            return number > 0;
 
         }
 
@@ -135,9 +135,7 @@ namespace evraTor
                 // The address must be an absolute URI; only its host is pinged, with a 3000 ms
                 // timeout.
                 Uri myUri = new Uri(RedundancyPingTestAddress);
-                string hostname_split = string.Format("{0}", myUri.Host);
-
-                var host = hostname_split;
+                var host = myUri.Host;
                 var ping = new System.Net.NetworkInformation.Ping();
                 var result = ping.Send(host, 3000);
                 if (result.Status == System.Net.NetworkInformation.IPStatus.Success)
@@ -888,14 +886,14 @@ namespace evraTor
 
         public static bool isMega(int oCtlType)
         {
-            switch ((clsController.CotrollerType)oCtlType)
+            switch ((clsController.ControllerType)oCtlType)
             {
-                case clsController.CotrollerType.MEGA4_Access:
-                case clsController.CotrollerType.MEGA4_Parking:
-                case clsController.CotrollerType.MEGA4_Lift:
-                case clsController.CotrollerType.MEGA4_D4_Access:
-                case clsController.CotrollerType.MEGA4_D4_Parking:
-                case clsController.CotrollerType.MEGA4_D4_Lift:
+                case clsController.ControllerType.MEGA4_Access:
+                case clsController.ControllerType.MEGA4_Parking:
+                case clsController.ControllerType.MEGA4_Lift:
+                case clsController.ControllerType.MEGA4_D4_Access:
+                case clsController.ControllerType.MEGA4_D4_Parking:
+                case clsController.ControllerType.MEGA4_D4_Lift:
                     return true;
                 default:
                     return false;
@@ -1002,7 +1000,7 @@ namespace evraTor
                 logErr("*******clsGlobal shutDownMainApp*******", "");
                 secMngService.clsParam oParam = new secMngService.clsParam();
                 // The request record ID is 1000000 plus the target PC's ID, e.g. PCID 3 uses
-                // 1000003. deleteReqestForShutDown uses the same key.
+                // 1000003. deleteRequestForShutDown uses the same key.
                 oParam.init((1000000 + mainPCID));
                 //update value into AccessParam
                 oParam.descr = getMyName(); 
@@ -1043,7 +1041,7 @@ namespace evraTor
 
         }
 
-        public static bool deleteReqestForShutDown(int oPCID)
+        public static bool deleteRequestForShutDown(int oPCID)
         {
             bool res = false;
             try
@@ -1059,7 +1057,7 @@ namespace evraTor
             }
             catch (Exception err)
             {
-                logErr("ERROR clsGlobal deleteReqestForShutDown", err.Message);
+                logErr("ERROR clsGlobal deleteRequestForShutDown", err.Message);
 
             }
             return res;

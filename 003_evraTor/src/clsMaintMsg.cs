@@ -16,8 +16,8 @@ namespace evraTor
             LogError = 8,
             NetworkReflex = 9,
             IOstatus0B = 10,
-            SwithchToBus1 = 11,
-            SwithchToBus2 = 12,
+            SwitchToBus1 = 11,
+            SwitchToBus2 = 12,
             StartEventModeOnBus2 = 13
         }
 
@@ -44,9 +44,9 @@ namespace evraTor
                     dc.ColumnMapping = System.Data.MappingType.Attribute;
                 }
             }
-            catch (Exception errAbc)
+            catch (Exception err)
             {
-                clsGlobal.logErr("ERROR clsMaintMsg.getDataSet", errAbc.Message);
+                clsGlobal.logErr("ERROR clsMaintMsg.getDataSet", err.Message);
                 dsReturn = null;
             }
             return dsReturn;

@@ -103,7 +103,7 @@ namespace evraTor
 
         public enum DebugLevelType { None, Functional, Special, Detailed };
         [DllImport("modbusm.dll", EntryPoint = "_setDebugLevel@4")]
-        public static extern void setDebugLevel(int DebugLvel);
+        public static extern void setDebugLevel(int DebugLevel);
 
 
         /// <summary>

@@ -489,9 +489,9 @@ namespace evraTor {
 							this.addCommandToRetryQueue(lastSentCwaitCmd, ctlInCommunication.LastCommResult);
 							break;
 						}
-						// OobjDBType -1 marks an IO status query whose IO check result is also
+						// ObjDBType -1 marks an IO status query whose IO check result is also
 						// written as a maintenance message.
-						if (lastSentCwaitCmd.OobjDBType == -1  &&  oAddress == (short)clsQueryResultMsg.MsgTypes.IOstatus0D) {
+						if (lastSentCwaitCmd.ObjDBType == -1  &&  oAddress == (short)clsQueryResultMsg.MsgTypes.IOstatus0D) {
 							string IOok = log.Analyse0B(dataReceived);
 							log.updateMaintenanceMessage(ctlInCommunication.Id, ctlInCommunication.NetID, dataReceived, clsMaintMsg.MsgTypes.IOstatus0B, 0, IOok, string.Empty, 0);
 						}
@@ -615,7 +615,7 @@ namespace evraTor {
 							// The acknowledgement is queued with oMustAdd, so it gets past the
 							// queue limit. Its priority -1000000 puts it ahead of any command with
 							// a higher priority value.
-							this.retrunImmediatelyCtlAnswer(ctlInCommunication.Id, clsGlobal.zero(clsGlobal.hex(sendRes), 4), (short)87, 3, "SendAlarmBusAck", -1000000);
+							this.returnImmediatelyCtlAnswer(ctlInCommunication.Id, clsGlobal.zero(clsGlobal.hex(sendRes), 4), (short)87, 3, "SendAlarmBusAck", -1000000);
 							switchTimers(TimerType.SendCommandTimer);
 						} else {
 							this.startListenMode(idConnect);
@@ -720,7 +720,7 @@ namespace evraTor {
 			return new clsController();
 		}
 
-		private void retrunImmediatelyCtlAnswer(int oCtlID, string oCmdText, short oCmdValue, int oCmdType, string oPendingKey, int oPriority) {
+		private void returnImmediatelyCtlAnswer(int oCtlID, string oCmdText, short oCmdValue, int oCmdType, string oPendingKey, int oPriority) {
 			try {
 				clsWaitingCommands cWaitCmd = new clsWaitingCommands();
 				// The id is built to be negative and unique for each controller and value.
@@ -736,7 +736,7 @@ namespace evraTor {
 				cWaitCmd.CtlID = oCtlID;
 				cWaitCmd.NetID = id;
 				this.addNetColWaitingCommands(cWaitCmd,true);
-			} catch (Exception err) { clsGlobal.logErr("ERROR clsNet retrunImmediatelyCtlAnswer netID=" + Id.ToString(), err.Message); }
+			} catch (Exception err) { clsGlobal.logErr("ERROR clsNet returnImmediatelyCtlAnswer netID=" + Id.ToString(), err.Message); }
 		}
 
 		/// <summary>
@@ -1739,14 +1739,14 @@ namespace evraTor {
 		public void logSwapToBus2() {
 			try {
 				clsLog log = new clsLog();
-				log.updateMaintenanceMessage(0, this.id, dataReceived, clsMaintMsg.MsgTypes.SwithchToBus2, 0, this.Bus1ID.ToString(), this.id.ToString(), 0);
+				log.updateMaintenanceMessage(0, this.id, dataReceived, clsMaintMsg.MsgTypes.SwitchToBus2, 0, this.Bus1ID.ToString(), this.id.ToString(), 0);
 			} catch(Exception err) { clsGlobal.logErr("ERROR clsNet logSwapToBus2" , err.Message); }
 		}
 
 		public void logSwapToBus1() {
 			try {
 				clsLog log = new clsLog();
-				log.updateMaintenanceMessage(0, this.id, dataReceived, clsMaintMsg.MsgTypes.SwithchToBus1, 0, this.Bus1ID.ToString(), this.Bus2ID.ToString(), 0);
+				log.updateMaintenanceMessage(0, this.id, dataReceived, clsMaintMsg.MsgTypes.SwitchToBus1, 0, this.Bus1ID.ToString(), this.Bus2ID.ToString(), 0);
 			} catch(Exception err) { clsGlobal.logErr("ERROR clsNet logSwapToBus2" , err.Message); }
 		}
 

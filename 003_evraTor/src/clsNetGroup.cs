@@ -473,7 +473,7 @@ namespace evraTor
                             {
                                 if (clsGlobal.netCol.ContainsKey(netID))
                                 {
-                                    clsGlobal.netCol[netID].addCommandToRetryQueue(cWaitCmd, clsGlobal.Attempt0);
+                                    clsGlobal.netCol[netID].addCommandToRetryQueue(cWaitCmd, clsGlobal.noCommResult);
 
                                 }
                                 else
@@ -1002,7 +1002,7 @@ namespace evraTor
                 {
                     clsGlobal.backupTookOver = false;
                     clsGlobal.shutDownBackupApp();
-                    clsGlobal.deleteReqestForShutDown(clsGlobal.mainPCID);                    
+                    clsGlobal.deleteRequestForShutDown(clsGlobal.mainPCID);                    
                     clsAdminQueue admq = new clsAdminQueue();
                     admq.startApplication();
                 }

@@ -86,9 +86,9 @@ namespace evraTor
                     dc.ColumnMapping = System.Data.MappingType.Attribute;
                 }
             }
-            catch (Exception errAbc)
+            catch (Exception err)
             {
-                clsGlobal.logErr("ERROR clsPolMsgReceived.getDataSet", errAbc.Message);
+                clsGlobal.logErr("ERROR clsPolMsgReceived.getDataSet", err.Message);
                 dsReturn = null;
             }
             return dsReturn;

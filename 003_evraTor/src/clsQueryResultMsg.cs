@@ -37,25 +37,25 @@ namespace evraTor
         {
             try
             {
-                DataSet xdsResult = new DataSet("NewTrn");
-                DataTable dtbltblEvent = xdsResult.Tables.Add("Events");
-                dtbltblEvent.Columns.Add("EventType", typeof(int));
-                dtbltblEvent.Columns.Add("EventDate", typeof(string));
-                dtbltblEvent.Columns.Add("CtlID", typeof(int));
-                dtbltblEvent.Columns.Add("Data", typeof(string));
-                dtbltblEvent.Columns.Add("Answer", typeof(string));
-                dtbltblEvent.Columns.Add("UniqueID", typeof(int));
-                dtbltblEvent.Columns.Add("Result", typeof(int));
+                DataSet dsResult = new DataSet("NewTrn");
+                DataTable eventTable = dsResult.Tables.Add("Events");
+                eventTable.Columns.Add("EventType", typeof(int));
+                eventTable.Columns.Add("EventDate", typeof(string));
+                eventTable.Columns.Add("CtlID", typeof(int));
+                eventTable.Columns.Add("Data", typeof(string));
+                eventTable.Columns.Add("Answer", typeof(string));
+                eventTable.Columns.Add("UniqueID", typeof(int));
+                eventTable.Columns.Add("Result", typeof(int));
 
 
                 // Every column is written as an XML attribute. Each row then becomes one element
                 // carrying seven attributes, with no child elements.
-                foreach (DataColumn col in dtbltblEvent.Columns)
+                foreach (DataColumn col in eventTable.Columns)
                 {
                     col.ColumnMapping = MappingType.Attribute;
                 }
 
-                return xdsResult;
+                return dsResult;
             }
             catch (Exception ex)
             {

@@ -50,7 +50,7 @@ namespace evraTor
             }
         }
 
-        public void bebugStart()
+        public void debugStart()
         {
             try
             {
@@ -62,7 +62,7 @@ namespace evraTor
 
             catch (Exception err)
             {
-                clsGlobal.logErr("ERROR clsService bebugStart", err.Message);
+                clsGlobal.logErr("ERROR clsService debugStart", err.Message);
             }
 
         }
@@ -258,7 +258,7 @@ namespace evraTor
                     clsGlobal.backupTookOver = true;
 
                     clsGlobal.shutDownMainApp();
-                    clsGlobal.deleteReqestForShutDown(clsGlobal.myPcID);
+                    clsGlobal.deleteRequestForShutDown(clsGlobal.myPcID);
 
                     clsAdminQueue adQ = new clsAdminQueue();
                     adQ.startApplication();
@@ -392,7 +392,7 @@ namespace evraTor
 
                 if (clsGlobal.myNetGroupID > 0)
                 {
-                    clsGlobal.udpListener.stoptUdpListen();
+                    clsGlobal.udpListener.stopUdpListen();
                 }
 
                 // Teardown runs only if this service built a netGroup with an ID. After it,
@@ -408,7 +408,7 @@ namespace evraTor
 
                     // Clears the shutdown request recorded against the main PC, mirroring the one
                     // cleared for this PC at takeover.
-                    clsGlobal.deleteReqestForShutDown(clsGlobal.mainPCID);
+                    clsGlobal.deleteRequestForShutDown(clsGlobal.mainPCID);
                 }
 
             }
@@ -498,7 +498,7 @@ namespace evraTor
                 // The service timer and the UDP listener stop too; netGroup is null after
                 // returnToBackupMode.
                 this.serviceTimer.Stop();
-                clsGlobal.udpListener.stoptUdpListen();
+                clsGlobal.udpListener.stopUdpListen();
                 if (netGroup != null) netGroup.stopCommunication();
             }
             catch (Exception err)

@@ -27,7 +27,7 @@ namespace evraTor
 
         private ManualResetEvent allDone = new ManualResetEvent(false);
         private System.Timers.Timer udpListener;
-        // Set by stoptUdpListen: the receive loop ends and the timer does not bind again.
+        // Set by stopUdpListen: the receive loop ends and the timer does not bind again.
         private bool stopListen;
 
         public void startUdpListen()
@@ -45,7 +45,7 @@ namespace evraTor
                 clsGlobal.logErr("ERROR clsUdpListener startUdpListen", ex.Message);
             }
         }
-        public void stoptUdpListen()
+        public void stopUdpListen()
         {
             try
             {
@@ -56,7 +56,7 @@ namespace evraTor
             }
             catch (Exception ex)
             {
-                clsGlobal.logErr("ERROR clsUdpListener stoptUdpListen", ex.Message);
+                clsGlobal.logErr("ERROR clsUdpListener stopUdpListen", ex.Message);
             }
         }
 
@@ -166,7 +166,7 @@ namespace evraTor
             }
             catch (Exception errSockRec)
             {
-                // A receive ended by stoptUdpListen closing the socket is no error.
+                // A receive ended by stopUdpListen closing the socket is no error.
                 if (!stopListen) clsGlobal.logErr("ERROR clsUdpListener ReadUdpCallback", errSockRec.Message);
             }
             finally

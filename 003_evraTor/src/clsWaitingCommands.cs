@@ -41,8 +41,8 @@ namespace evraTor
         private int netGroupID;
         private int ctlID;
         private int netID;
-        private int ObjDBType;
-        private int ObjDBID;
+        private int objDBType;
+        private int objDBID;
         private int cmdType;
         private string cmdText;
         private short cmdValue;
@@ -188,9 +188,9 @@ namespace evraTor
             get { return netID; }
             set { netID = value; }
         }
-        public int OobjDBType
+        public int ObjDBType
         {
-            get { return ObjDBType; }
+            get { return objDBType; }
         }
         public short CmdValue
         {
@@ -410,8 +410,8 @@ namespace evraTor
                 cmdValue = clsGlobal.oTsh(drWaitingCommands["cmdValue"]);
                 ctlID = clsGlobal.oTi(drWaitingCommands["ctlID"]);
                 netID = clsGlobal.oTi(drWaitingCommands["netID"]);
-                ObjDBType = clsGlobal.oTi(drWaitingCommands["ObjDBType"]);
-                ObjDBID = clsGlobal.oTi(drWaitingCommands["ObjDBID"]);
+                objDBType = clsGlobal.oTi(drWaitingCommands["ObjDBType"]);
+                objDBID = clsGlobal.oTi(drWaitingCommands["ObjDBID"]);
                 cmdType = clsGlobal.oTi(drWaitingCommands["cmdType"]);
                 cmdText = clsGlobal.oTs(drWaitingCommands["cmdText"]);
                 objStatus = clsGlobal.oTi(drWaitingCommands["objStatus"]);
@@ -468,8 +468,8 @@ namespace evraTor
                         cmdValue = clsGlobal.oTsh(drWaitingCommands["cmdValue"]);
                         ctlID = clsGlobal.oTi(drWaitingCommands["ctlID"]);
                         netID = clsGlobal.oTi(drWaitingCommands["netID"]);
-                        ObjDBType = clsGlobal.oTi(drWaitingCommands["ObjDBType"]);
-                        ObjDBID = clsGlobal.oTi(drWaitingCommands["ObjDBID"]);
+                        objDBType = clsGlobal.oTi(drWaitingCommands["ObjDBType"]);
+                        objDBID = clsGlobal.oTi(drWaitingCommands["ObjDBID"]);
                         cmdType = clsGlobal.oTi(drWaitingCommands["cmdType"]);
                         cmdText = clsGlobal.oTs(drWaitingCommands["cmdText"]);
                         objStatus = clsGlobal.oTi(drWaitingCommands["objStatus"]);
@@ -531,8 +531,8 @@ namespace evraTor
                    ", [CtlID]= " + ctlID +
                    ",[CtlTableNum]= " + ctlTblType +
                    ",[CtlTableIndex]= " + ctlTblIndex +
-                   ",[ObjDBType]=" + ObjDBType +
-                   ",[ObjDBID]= " + ObjDBID +
+                   ",[ObjDBType]=" + objDBType +
+                   ",[ObjDBID]= " + objDBID +
                    ", [CmdType]=" + cmdType +
                    ",[CmdValue]=" + cmdValue +
                    ", [CmdText]= '" + sqlStr(cmdText) +
@@ -563,7 +563,7 @@ namespace evraTor
                 {
                     // A Batch row with ObjDBID 0 only exists to trigger a query result, so on
                     // success it is removed instead of being marked Done.
-                    if (ObjDBID==0 && pendingKey=="Batch") //dummy record in waitingCommands - to trigger sql query result
+                    if (objDBID==0 && pendingKey=="Batch") //dummy record in waitingCommands - to trigger sql query result
                     {
                         res = delete();
                     }
@@ -622,7 +622,7 @@ namespace evraTor
                 // than as the text "Null".
                 insertSql = string.Format(insertSql, createDate.ToString("yyyyMMdd HH:mm:ss"), lastUpdateDate.ToString("yyyyMMdd HH:mm:ss"),
                   netGroupID,
-                  netID, ctlID, ctlTblType, ctlTblIndex, ObjDBType, ObjDBID, cmdType, cmdValue, sqlStr(cmdText), sqlStr(pendingKey), objStatus, "Null",
+                  netID, ctlID, ctlTblType, ctlTblIndex, objDBType, objDBID, cmdType, cmdValue, sqlStr(cmdText), sqlStr(pendingKey), objStatus, "Null",
                   dirty, userRequestID, wsRequestID, retryCounter,priority );                
                 res = update(insertSql);
                 return res;

@@ -77,7 +77,7 @@ public class DatabaseTests : IDisposable
         s.Execute("update Param set Value='0' where ID=1000001");
         clsGlobal.shutDownMainApp();
         Assert.Equal("1", s.Scalar("select Value from Param where ID=1000001"));
-        Assert.True(clsGlobal.deleteReqestForShutDown(1));
+        Assert.True(clsGlobal.deleteRequestForShutDown(1));
         Assert.Equal(0L, Convert.ToInt64(s.Scalar("select count(*) from Param")));
     }
 

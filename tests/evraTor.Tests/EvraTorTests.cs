@@ -47,8 +47,8 @@ public class EvraTorTests : IDisposable
         var retry = typeof(clsNet).GetField("waitingCommandsColRetry", BindingFlags.NonPublic | BindingFlags.Instance);
         retry.SetValue(net, new KeyedCol());   // as clsNet.init makes it
         var updated = new clsWaitingCommands { Id = 7, LastUpdateDate = DateTime.Now };
-        net.addCommandToRetryQueue(new clsWaitingCommands { Id = 7, LastUpdateDate = updated.LastUpdateDate.AddMinutes(-1) }, clsGlobal.Attempt0);
-        net.addCommandToRetryQueue(updated, clsGlobal.Attempt0);
+        net.addCommandToRetryQueue(new clsWaitingCommands { Id = 7, LastUpdateDate = updated.LastUpdateDate.AddMinutes(-1) }, clsGlobal.noCommResult);
+        net.addCommandToRetryQueue(updated, clsGlobal.noCommResult);
         Assert.Same(updated, ((KeyedCol)retry.GetValue(net)).Single());
     }
 

@@ -89,7 +89,7 @@ public class ServiceTests : IDisposable
         s.Execute("update PC set pc_name='203.0.113.9' where ID=2");   // PC 2 is another machine
         StandIns.SetConfig("getPendingsIntervalInSeconds", "600");
         svc = new clsService();
-        svc.bebugStart();
+        svc.debugStart();
         Tick();
         Func<int> pending = () => Count("select count(*) from comSync1 where ObjStatus = 1");
         StandIns.Until(() => pending() == 0, "the sample's pending rows at start", 20);
@@ -118,7 +118,7 @@ public class ServiceTests : IDisposable
         StandIns.SetConfig("myNetGroupID", "2");
         StandIns.SetConfig("heartBeatCountErrorBeforeSwitch", "2");
         svc = new clsService();
-        svc.bebugStart();
+        svc.debugStart();
         for (int i = 1; i <= 3; i++)   // the main beats between the backup's ticks
         {
             s.Execute("update NetGroups set HeartBeatDate=@d where ID=1", "@d", DateTime.Now.AddMinutes(i));
