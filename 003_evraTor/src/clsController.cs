@@ -430,7 +430,7 @@ namespace evraTor
             {
                 // A nonzero AtBaudRate over a TCP net with ComToTcpType 1 first switches the
                 // converter to that baud rate for this command.
-                if (oCmd.AtBaudRate != 0 && ctlNet.PortType == clsGlobal.NetTypeTCP && ctlNet.ComToTcpType == 1)
+                if (oCmd.AtBaudRate != 0 && ctlNet.PortType == clsGlobal.NetTypeTCP && ctlNet.ComToTcpType == (int)clsGlobal.ComToTcpType.tibbo)
                 {
                     clsTibbo cTibbo = new clsTibbo();
                     cTibbo.init(ctlNet.IpAddress, oCmd.AtBaudRate, ctlNet);

@@ -446,7 +446,7 @@ namespace evraTor {
 				int res = 0;
 				// CmdType 4 is sent as a query with the polling timeout. Every other type is sent
 				// as a command with the command timeout.
-				if (lastSentCwaitCmd.CmdType == 4) {
+				if (lastSentCwaitCmd.CmdType == (int)clsWaitingCommands.CommandTypes.Query) {
 					res = ctlInCommunication.queryCtlRequest(idConnect, lastSentCwaitCmd, pollingTimeOut, out cmdMsg, isRetryCmd);
 				} else {
 					res = ctlInCommunication.sendCtlCommand(idConnect, commandTimeOut , lastSentCwaitCmd, out cmdMsg, isRetryCmd);
@@ -504,7 +504,7 @@ namespace evraTor {
 							if (lastSentCwaitCmd.FromDB) {
 								if (lastSentCwaitCmd.ChangeBaudRatePermanently) {
 									if (portType == clsGlobal.NetTypeTCP) {
-										if (comToTcpType == 1) {
+										if (comToTcpType == (int)clsGlobal.ComToTcpType.tibbo) {
 											clsTibbo tb = new clsTibbo();
 											tb.init(this.ipAddress, lastSentCwaitCmd.NewBaudRate, this);
 											this.res = tb.setPermanentBaudRate();
@@ -615,7 +615,7 @@ namespace evraTor {
 							// The acknowledgement is queued with oMustAdd, so it gets past the
 							// queue limit. Its priority -1000000 puts it ahead of any command with
 							// a higher priority value.
-							this.returnImmediatelyCtlAnswer(ctlInCommunication.Id, clsGlobal.zero(clsGlobal.hex(sendRes), 4), (short)87, 3, "SendAlarmBusAck", -1000000);
+							this.returnImmediatelyCtlAnswer(ctlInCommunication.Id, clsGlobal.zero(clsGlobal.hex(sendRes), 4), (short)87, (int)clsWaitingCommands.CommandTypes.Command, "SendAlarmBusAck", -1000000);
 							switchTimers(TimerType.SendCommandTimer);
 						} else {
 							this.startListenMode(idConnect);
@@ -838,7 +838,7 @@ namespace evraTor {
 						// Marks the database row as taken (status 1 to 2) only while its Dirty
 						// value is still the one queued. A row edited in the meantime is left
 						// alone.
-						string sql = string.Format("update comSync{0} set ObjStatus  =  {1} where id = {2} and ObjStatus  =  {3} and Dirty = {4}", netGroupID, 2, cWaitCmd.Id, 1, cWaitCmd.Dirty);
+						string sql = string.Format("update comSync{0} set ObjStatus  =  {1} where id = {2} and ObjStatus  =  {3} and Dirty = {4}", netGroupID, (int)clsWaitingCommands.ObjStatus.InJob, cWaitCmd.Id, clsGlobal.objStatus_Pending, cWaitCmd.Dirty);
 
 						bool res = clsGlobal.cDB.executeBySql(sql);
 						if (!res) { clsGlobal.logErr("ERROR clsNet addNetColWaitingCommands executeBySql comSync.ID=" + cWaitCmd.Id.ToString(), ""); }
@@ -887,7 +887,7 @@ namespace evraTor {
 				commShortTimeOutInMili = 350 ;
 				commOpenConnectionTimeout = 500 ;
 				doCleanBuffBeforeWriting = 0 ;
-				comToTcpType = 1 ;
+				comToTcpType = (int)clsGlobal.ComToTcpType.tibbo ;
 				countCmdSentForRetryCommands = 0;
 				ctlColLookUp = new Dictionary<int,clsController>();
 				ctlColSorted = new List<clsController>();
@@ -1024,7 +1024,7 @@ namespace evraTor {
 			try {
 				// Sets rows with status 2 or 4 that are still dirty back to status 1, so this net
 				// queues them again.
-				string sql = string.Format("update comSync{0} set ObjStatus  =  {1} where NetID = {2} and (ObjStatus  =  {3} or  ObjStatus = {4}) and Dirty > 0", clsGlobal.mainGroupID, 1, this.id, 2, 4 );
+				string sql = string.Format("update comSync{0} set ObjStatus  =  {1} where NetID = {2} and (ObjStatus  =  {3} or  ObjStatus = {4}) and Dirty > 0", clsGlobal.mainGroupID, clsGlobal.objStatus_Pending, this.id, (int)clsWaitingCommands.ObjStatus.InJob, clsGlobal.objStatus_FailedWaitingForRetry );
 
 				bool res = clsGlobal.cDB.executeBySql(sql);
 				if (!res) { clsGlobal.logErr("ERROR clsNet markCommandsToDo executeBySql sql=" + sql, "") ;}
@@ -1059,7 +1059,7 @@ namespace evraTor {
 			try {
 				bool setBaudRate = false;
 				if (portType == clsGlobal.NetTypeTCP) {
-					if (comToTcpType == 1) {
+					if (comToTcpType == (int)clsGlobal.ComToTcpType.tibbo) {
 						if (clsGlobal.resetComToTcpConverterOnConnect || (oOnError && clsGlobal.resetComToTcpConverterOnError)) {
 							clsTibbo tmpTibbo = new clsTibbo() ;
 							tmpTibbo.init(ipAddress, 0, this);
@@ -1170,7 +1170,7 @@ namespace evraTor {
 				clsWaitingCommands cWaitCmd = new clsWaitingCommands();
 				// Updates the baud-rate command row of this net if it exists. Otherwise it inserts
 				// one.
-				bool exist = cWaitCmd.init(127, 3, this.id);
+				bool exist = cWaitCmd.init((int)clsWaitingCommands.CommandValues.BaudRate, (int)clsWaitingCommands.CommandTypes.Command, this.id);
 					if (exist) {
 						cWaitCmd.UserRequestID = -1;
 						cWaitCmd.WsRequestID = -1;
@@ -1180,11 +1180,11 @@ namespace evraTor {
 					} else {
 						cWaitCmd.UserRequestID = -1;
 						cWaitCmd.WsRequestID = -1;
-						cWaitCmd.ObjectStatus = 1;
+						cWaitCmd.ObjectStatus = clsGlobal.objStatus_Pending;
 						cWaitCmd.PendingKey = "SetBaudrate";
 						cWaitCmd.CmdText = cWaitCmd.getBaudRateCommandText(clsGlobal.commBaudRate);
-						cWaitCmd.CmdValue = 127;
-						cWaitCmd.CmdType = 3;
+						cWaitCmd.CmdValue = (short)clsWaitingCommands.CommandValues.BaudRate;
+						cWaitCmd.CmdType = (int)clsWaitingCommands.CommandTypes.Command;
 						cWaitCmd.NetID = this.id;
 						cWaitCmd.NetGroupID = this.netGroupID;
 						cWaitCmd.LastUpdateDate = DateTime.Now;
@@ -1263,7 +1263,7 @@ namespace evraTor {
 
 		public void changeBaudRate(clsWaitingCommands oCWaitCmd) {
 			// Only bus number 0 sends the baud-rate sweep.
-			if (this.busNumber != 0) { return; }
+			if (this.busNumber != clsGlobal.busNumber0) { return; }
 			try {
 				int id = -2000000;
 				int baud = 19200;

@@ -383,7 +383,7 @@ namespace evraTor
 
                 // Rows left at status 2 by an earlier run are made pending again so they are
                 // retried.
-                delSql = string.Format(@"update comSync{0} set ObjStatus  =  {1}  where ObjStatus = {2}",id,clsGlobal.objStatus_Pending,2);
+                delSql = string.Format(@"update comSync{0} set ObjStatus  =  {1}  where ObjStatus = {2}",id,clsGlobal.objStatus_Pending,(int)clsWaitingCommands.ObjStatus.InJob);
                 delSuc = clsGlobal.cDB.executeBySql(delSql);
                 if (!delSuc)
                     clsGlobal.logErr("ERROR clsNetGroup init executeBySql sql=" + delSql, "");
@@ -572,7 +572,7 @@ namespace evraTor
                             if (suc)
                             {
                                 //process maintenance commands
-                                if (cWaitCmd.CmdType == 5)
+                                if (cWaitCmd.CmdType == (int)clsWaitingCommands.CommandTypes.Maintenance)
                                 {
                                     handleMaintenanceCommands(cWaitCmd);
                                 }
@@ -580,7 +580,7 @@ namespace evraTor
                                 else
                                     if (cWaitCmd.CtlID == 0)
                                     {
-                                        if (cWaitCmd.CmdValue == 127)
+                                        if (cWaitCmd.CmdValue == (short)clsWaitingCommands.CommandValues.BaudRate)
                                         {
                                             if (clsGlobal.netCol.ContainsKey(cWaitCmd.NetID))
                                             {
@@ -670,7 +670,7 @@ namespace evraTor
 
 
         /// <summary>
-        /// Sets a pending command to the literal status 2 with "Net not active" when its bus is not
+        /// Sets a pending command to status 2 (InJob) with "Net not active" when its bus is not
         /// loaded. init sets status-2 rows back to pending on the next start.
         /// </summary>
         private void markCommandInJob(clsWaitingCommands cWaitCmd)
@@ -680,7 +680,7 @@ namespace evraTor
                 // The ObjStatus condition changes the row only while it is still pending. Repeated
                 // calls for the same Id leave it unchanged.
                 string sql = @"update comSync{0} set ObjStatus  =  {1} , LastResult='Net not active' where id = {2} and ObjStatus  =  {3}  ";
-                sql = string.Format(sql, id, 2, cWaitCmd.Id,clsGlobal.objStatus_Pending);
+                sql = string.Format(sql, id, (int)clsWaitingCommands.ObjStatus.InJob, cWaitCmd.Id,clsGlobal.objStatus_Pending);
                 bool suc = clsGlobal.cDB.executeBySql(sql);
                 if (!suc)
                     clsGlobal.logErr("ERROR clsNetGroup markCommandInJob executeBySql comSync.ID=" + cWaitCmd.Id.ToString(), "");
@@ -700,12 +700,12 @@ namespace evraTor
         {
             try
             {
-                if (oCwaitCmd.CmdValue == 1001)
+                if (oCwaitCmd.CmdValue == (short)clsWaitingCommands.CommandValues.ReloadNetwork)
                 {
                     bool suc = reloadNetwork(oCwaitCmd.NetID);
                     oCwaitCmd.updateCommandAnswer(suc ? 0 : 1);
                 }
-                else if (oCwaitCmd.CmdValue == 1002)
+                else if (oCwaitCmd.CmdValue == (short)clsWaitingCommands.CommandValues.StopStartPolling)
                 {
                     if (oCwaitCmd.CmdText == "01")
                     {
@@ -719,7 +719,7 @@ namespace evraTor
                     }
                     oCwaitCmd.updateCommandAnswer(0);
                 }
-                else if (oCwaitCmd.CmdValue == 1003)
+                else if (oCwaitCmd.CmdValue == (short)clsWaitingCommands.CommandValues.SwitchBus2Bus1)
                 {
                     if (oCwaitCmd.CmdText == "01")
                     {
@@ -1041,7 +1041,7 @@ namespace evraTor
 
                 //update comSync status of the bus1 commands
                 string sql = @"update comSync{0} set objStatus = {1} where netID = {2} and objStatus <> {3} ";
-                sql = string.Format(sql,id, 1, oNetID,clsGlobal.objStatus_SentButInsertFailed);
+                sql = string.Format(sql,id, clsGlobal.objStatus_Pending, oNetID,clsGlobal.objStatus_SentButInsertFailed);
                 bool suc = clsGlobal.cDB.executeBySql(sql);
                 if (!suc)
                     clsGlobal.logErr("ERROR clsNetGroup switchToBus2 executeBySql sql=" + sql, "");                
@@ -1103,7 +1103,7 @@ namespace evraTor
 
                 //update comSync status of the bus2 commands
                 string sql = @"update comSync{0} set objStatus = {1} where netID = {2} and objStatus <> {3} ";
-                sql = string.Format(sql, id, 1, oNetID, clsGlobal.objStatus_SentButInsertFailed);
+                sql = string.Format(sql, id, clsGlobal.objStatus_Pending, oNetID, clsGlobal.objStatus_SentButInsertFailed);
                 bool suc = clsGlobal.cDB.executeBySql(sql);
                 if (!suc)
                     clsGlobal.logErr("ERROR clsNetGroup swithToBus1 executeBySql sql=" + sql, "");          
