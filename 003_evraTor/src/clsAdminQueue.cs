@@ -122,7 +122,7 @@ namespace evraTor
                 acQ.TypeID = (int) evraTor.DataQueueTypes.SoftwareRoutine;
                 acQ.CmdText = clsGlobal.targetAppName + ".exe";
                 acQ.PcID = clsGlobal.myPcID;
-                acQ.StatusID = System.Convert.ToInt32(DataQueueStatusTypes.New);
+                acQ.StatusID = (int) evraTor.DataQueueStatusTypes.New;
                 acQ.RequesterID = 0;
                 acQ.ExpirationDate = System.DateTime.Now.AddMinutes(30);
                 acQ.CreationDate = System.DateTime.Now;
@@ -174,7 +174,7 @@ namespace evraTor
                 {
                     drCurrent.BeginEdit();
 
-                    drCurrent["ID"] = System.Convert.ToInt32(ID);
+                    drCurrent["ID"] = ID;
                     drCurrent["ExecOrder"] = ExecOrder;
                     drCurrent["ActionID"] = ActionID;
                     drCurrent["TypeID"] = TypeID;

@@ -89,7 +89,7 @@ namespace evraTor
             catch (System.Exception genEx)
             {
                 bReturn = false;
-                clsGlobal.logErr("ERROR clsDB.executeBySqlDisconnected sql=" + queryString.ToString(), genEx.Message);
+                clsGlobal.logErr("ERROR clsDB.executeBySqlDisconnected sql=" + queryString, genEx.Message);
             }
             oRecAffected = affRecs;
             return bReturn;

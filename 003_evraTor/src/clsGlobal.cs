@@ -167,14 +167,14 @@ namespace evraTor
         public static double DateDiff(DateTime fromDate, DateTime toDate)
         {
             //result in seconds
-            return Math.Abs(Convert.ToDouble(toDate.Subtract(fromDate).TotalSeconds));
+            return Math.Abs(toDate.Subtract(fromDate).TotalSeconds);
         }
 
 
         public static double DateDiffDays(DateTime fromDate, DateTime toDate)
         {
             //result in day
-            return Math.Abs(Convert.ToDouble(toDate.Subtract(fromDate).TotalDays));
+            return Math.Abs(toDate.Subtract(fromDate).TotalDays);
         }
 
         public static bool executeNonQuery(string oStrSql)
@@ -207,8 +207,6 @@ namespace evraTor
 
         public static string getToken(string oConnectString, string oToken)
         {
-            string tokenValue = string.Empty;
-
             // The token is searched in the upper-cased string, so callers must pass it already
             // upper-cased. The index is then reused on the original string, which has the same
             // length.
@@ -236,8 +234,6 @@ namespace evraTor
 
         public static string removeToken(string oConnectString, string oToken)
         {
-            string tokenValue = string.Empty;
-
             int index = oConnectString.ToUpper().IndexOf(oToken);
             if (index > -1)
             {
@@ -576,7 +572,7 @@ namespace evraTor
                     xmlDoc.AppSettings.Settings[oKey].Value = oValue;
                     xmlDoc.Save(ConfigurationSaveMode.Modified);
                 }
-                logErr("Config file parametes was saved: ", " Key=" + oKey + " Value=" + oValue.ToString());
+                logErr("Config file parametes was saved: ", " Key=" + oKey + " Value=" + oValue);
 
                 res = true;
             }
@@ -637,11 +633,11 @@ namespace evraTor
                 retryCountOnSavingTrn = betweenValues(oTi(getFromAppConfig("retryCountOnSavingTrn", "3")), 0, 10);
                 tibboSettingReceiveAnswerTimeout = betweenValues(oTi(getFromAppConfig("tibboSettingReceiveAnswerTimeout", "500")), 1, 10000);
 
-                resetComToTcpConverterOnConnect = betweenValues(oTi(getFromAppConfig("resetComToTcpConverterOnConnect", "0")),0,1)==1?true:false;
-                setBaudRateOnConnect = betweenValues(oTi(getFromAppConfig("setBaudRateOnConnect", "0")), 0, 1) == 1 ? true : false;
+                resetComToTcpConverterOnConnect = betweenValues(oTi(getFromAppConfig("resetComToTcpConverterOnConnect", "0")),0,1)==1;
+                setBaudRateOnConnect = betweenValues(oTi(getFromAppConfig("setBaudRateOnConnect", "0")), 0, 1) == 1;
 
-                resetComToTcpConverterOnError = betweenValues(oTi(getFromAppConfig("resetComToTcpConverterOnError", "1")), 0, 1) == 1 ? true : false;
-                setBaudRateOnError = betweenValues(oTi(getFromAppConfig("setBaudRateOnError", "1")), 0, 1) == 1 ? true : false;
+                resetComToTcpConverterOnError = betweenValues(oTi(getFromAppConfig("resetComToTcpConverterOnError", "1")), 0, 1) == 1;
+                setBaudRateOnError = betweenValues(oTi(getFromAppConfig("setBaudRateOnError", "1")), 0, 1) == 1;
 
                 broadcastCountToSend = betweenValues(oTi(getFromAppConfig("broadcastCountToSend", "3")), 1, 10);
                 commBaudRate = betweenValues(oTi(getFromAppConfig("commBaudRate", "38400")), 4800,115200);
@@ -649,9 +645,9 @@ namespace evraTor
 
                 // A maximum of -1 means there is no upper limit; any value of 1 or less becomes 1.
                 myNetGroupID = betweenValues(oTi(getFromAppConfig("myNetGroupID", "1")), 1, -1);
-                sendCommandsToDebugMonitor = betweenValues(oTi(getFromAppConfig("sendCommandsToDebugMonitor", "0")), 0, 1) == 1 ? true : false;
-                sendCommandsToEachNetFile = betweenValues(oTi(getFromAppConfig("sendCommandsToEachNetFile", "0")), 0, 1) == 1 ? true : false;
-                sendCommandsOfPollingToEachNetFile = betweenValues(oTi(getFromAppConfig("sendCommandsOfPollingToEachNetFile", "0")), 0, 1) == 1 ? true : false;
+                sendCommandsToDebugMonitor = betweenValues(oTi(getFromAppConfig("sendCommandsToDebugMonitor", "0")), 0, 1) == 1;
+                sendCommandsToEachNetFile = betweenValues(oTi(getFromAppConfig("sendCommandsToEachNetFile", "0")), 0, 1) == 1;
+                sendCommandsOfPollingToEachNetFile = betweenValues(oTi(getFromAppConfig("sendCommandsOfPollingToEachNetFile", "0")), 0, 1) == 1;
 
                 selectTopNumberOfPendingRecordsToSend = betweenValues(oTi(getFromAppConfig("selectTopNumberOfPendingRecordsToSend", "500")), 1, 10000);
                 getPendingsOnLoadIntervalInSeconds = betweenValues(oTi(getFromAppConfig("getPendingsOnLoadIntervalInSeconds", "5")), 1,1000);
@@ -736,7 +732,7 @@ namespace evraTor
                 iniKey = "DoPolling";
                 string str4 = getMainAppIniStr(iniKey);
                 if (str4.Trim().Length > 0)
-                {doPollingOnStartup = oTi(str4)==1?true:false;}
+                {doPollingOnStartup = oTi(str4)==1;}
 
                 clsMaintMsg maintMsg = new clsMaintMsg();
                 maintMsgDs = maintMsg.getDataSet();
@@ -751,7 +747,7 @@ namespace evraTor
                 
                 //now set up the status of the Net
                 string sqlIsBackup = string.Format("select  isBackup from NetGroups where ID={0}", myNetGroupID);
-                isBackupGroup = (getValFromDB(sqlIsBackup, "0") == "1") ? true : false;
+                isBackupGroup = getValFromDB(sqlIsBackup, "0") == "1";
                 // A backup group learns which group it covers. A main group is its own main group
                 // and looks up the PCID of the group whose mainGroupID points to it, which is the
                 // backup's PC.

@@ -130,7 +130,7 @@ namespace evraTor {
 			try {
 				netPollingTimer = new System.Timers.Timer();
 				netPollingTimer.Elapsed += new ElapsedEventHandler(this.netTimerEvent);
-				netPollingTimer.Interval = Convert.ToDouble(pollingInterval);
+				netPollingTimer.Interval = pollingInterval;
 				netPollingTimer.Enabled = false;
 			} catch (Exception e) { clsGlobal.logErr("ERROR clsNet initTimerForPolling netID=" + id, e.Message); }
 		}
@@ -148,7 +148,7 @@ namespace evraTor {
 			try {
 				netSendCommandTimer = new System.Timers.Timer();
 				netSendCommandTimer.Elapsed += new ElapsedEventHandler(this.netTimerEventForSendCommand);
-				netSendCommandTimer.Interval = Convert.ToDouble(sendCommandInterval);
+				netSendCommandTimer.Interval = sendCommandInterval;
 				netSendCommandTimer.Enabled = false;
 			} catch (Exception e) { clsGlobal.logErr("ERROR clsNet initTimerForSendCommand netID=" + id, e.Message); }
 		}
@@ -293,8 +293,7 @@ namespace evraTor {
 				
 				//--------- switch to polling
 				if (countCmdSent >= sendCommandsCountBeforePolling | (waitingCommandsCol.Count < 1 && waitingCommandsColRetry.Count < 1)) {
-					// Both operands are the same flag, so this only tests pollingIsOn.
-					if (pollingIsOn  &&  pollingIsOn) {
+					if (pollingIsOn) {
 						countCmdSent = 0;
 						inNetSendCommandTimerEvent = false;
 						switchTimers(TimerType.PollingTimer);
@@ -615,7 +614,7 @@ namespace evraTor {
 							// The acknowledgement is queued with oMustAdd, so it gets past the
 							// queue limit. Its priority -1000000 puts it ahead of any command with
 							// a higher priority value.
-							this.returnImmediatelyCtlAnswer(ctlInCommunication.Id, clsGlobal.zero(clsGlobal.hex(sendRes), 4), (short)87, (int)clsWaitingCommands.CommandTypes.Command, "SendAlarmBusAck", -1000000);
+							this.returnImmediatelyCtlAnswer(ctlInCommunication.Id, clsGlobal.zero(clsGlobal.hex(sendRes), 4), 87, (int)clsWaitingCommands.CommandTypes.Command, "SendAlarmBusAck", -1000000);
 							switchTimers(TimerType.SendCommandTimer);
 						} else {
 							this.startListenMode(idConnect);
@@ -880,7 +879,7 @@ namespace evraTor {
 				waitingCommandsCountBuffer = clsGlobal.betweenValues(clsGlobal.oTi(clsGlobal.getFromAppConfig("waitingCommandsCountBuffer", "1000")), 1, 10000);
 				tryRetrySendCommandsAfterSendCmdCount = clsGlobal.betweenValues(clsGlobal.oTi(clsGlobal.getFromAppConfig("tryRetrySendCommandsAfterSendCmdCount", "3")), 1, 10000);
 				debugLevel = clsGlobal.betweenValues(clsGlobal.oTi(clsGlobal.getFromAppConfig("modBusDebugLevel", "0")), 0, 3);
-				doSaveTrnOnInverseCode = (clsGlobal.betweenValues(clsGlobal.oTi(clsGlobal.getFromAppConfig("doSaveTrnOnInverseCode", "0")), 0, 1) == 1) ? true : false;
+				doSaveTrnOnInverseCode = clsGlobal.betweenValues(clsGlobal.oTi(clsGlobal.getFromAppConfig("doSaveTrnOnInverseCode", "0")), 0, 1) == 1;
 				
 				pollingCountBeforeSendCommand = 1 ;
 				sendCommandsCountBeforePolling = 1 ;
@@ -948,8 +947,8 @@ namespace evraTor {
 						commOpenConnectionTimeout = clsGlobal.betweenValues(clsGlobal.oTi(drNetCurrent["commOpenConnTimeout"]), 50, 1000000);
 						doCleanBuffBeforeWriting = clsGlobal.betweenValues(clsGlobal.oTi(drNetCurrent["doCleanBuffBeforeWriting"]), 0, 1);
 						comToTcpType = clsGlobal.betweenValues(clsGlobal.oTi(drNetCurrent["comToTcpType"]), 1, 2);
-						this.doSendCommand = (clsGlobal.oTi(drNetCurrent["doSendCommand"]) == 1 ? true : false);
-						this.busNumber = clsGlobal.betweenValues(clsGlobal.oTi(drNetCurrent["busNumber"]), (int)0, 1);
+						this.doSendCommand = clsGlobal.oTi(drNetCurrent["doSendCommand"]) == 1;
+						this.busNumber = clsGlobal.betweenValues(clsGlobal.oTi(drNetCurrent["busNumber"]), 0, 1);
 
 						
 						if (netProtocol == 0) { netProtocol = clsGlobal.systemProtocol; }
@@ -996,7 +995,7 @@ namespace evraTor {
 							// A net with no active controllers never polls, whatever doPolling
 							// says in the database.
 							if (ctlColLookUp.Count > 0) {								
-								doPolling = (clsGlobal.oTi(drNetCurrent["doPolling"]) == 1 ? true : false);
+								doPolling = clsGlobal.oTi(drNetCurrent["doPolling"]) == 1;
 							} else {
 								doPolling = false;
 							}
@@ -1108,7 +1107,7 @@ namespace evraTor {
 						IPAddress ipAddr = System.Net.IPAddress.Parse(ip);
 						// GetAddressBytes is in network order. BitConverter reads those bytes in
 						// the machine's byte order.
-						idConnect = clsModBusDll.new2ConnectWELDAVIK2((int) BitConverter.ToInt32(ipAddr.GetAddressBytes(), 0), ipPort, commandTimeOut, 0, netProtocol, ref netPassword);
+						idConnect = clsModBusDll.new2ConnectWELDAVIK2(BitConverter.ToInt32(ipAddr.GetAddressBytes(), 0), ipPort, commandTimeOut, 0, netProtocol, ref netPassword);
 					} else if (portType == clsGlobal.NetTypeCOM) {
 						clsModBusDll.SerialConfig sCfg = default(clsModBusDll.SerialConfig);
 						sCfg.dwBaudRate = clsGlobal.commBaudRate ;
@@ -1702,7 +1701,7 @@ namespace evraTor {
 					int count = cC.Count ;
 					// Walks backwards so removing entries does not shift the ones not yet checked.
 					// Deleted stops a command from coming back through addCommandToRetryQueue.
-					for (int i = count - 1; i > (0-1); i = i - 1) {
+					for (int i = count - 1; i > -1; i = i - 1) {
 						if (cC[i].CtlID == oCtlID) {
 							cC[i].Deleted = true;
 							waitingCommandsCol.Remove(cC[i].Id);
@@ -1710,7 +1709,7 @@ namespace evraTor {
 					}
 					Collection<clsWaitingCommands> cCr = waitingCommandsColRetry;
 					count = cCr.Count;
-					for (int i = count - 1; i > (0-1); i = i - 1) {
+					for (int i = count - 1; i > -1; i = i - 1) {
 						if (cCr[i].CtlID == oCtlID) {
 							cCr[i].Deleted = true;
 							waitingCommandsColRetry.Remove(cCr[i].Id);

@@ -261,7 +261,7 @@ namespace evraTor
                     if (dsNetGroupDataSet.Tables[0].Rows.Count > 0)
                     {
                         pcID = clsGlobal.oTi(dsNetGroupDataSet.Tables[0].Rows[0]["PCID"]);
-                        isBackupGroup = clsGlobal.oTi(dsNetGroupDataSet.Tables[0].Rows[0]["isBackup"]) == 0? false: true;
+                        isBackupGroup = clsGlobal.oTi(dsNetGroupDataSet.Tables[0].Rows[0]["isBackup"]) != 0;
                         if (isBackupGroup)
                             mainGroupID = clsGlobal.oTi(dsNetGroupDataSet.Tables[0].Rows[0]["MainGroupID"]);
                         suc = true;
@@ -303,7 +303,7 @@ namespace evraTor
                     if (dsNetGroupDataSet.Tables[0].Rows.Count > 0)
                     {
                         pcID = clsGlobal.oTi(dsNetGroupDataSet.Tables[0].Rows[0]["PCID"]);
-                        isBackupGroup = clsGlobal.oTi(dsNetGroupDataSet.Tables[0].Rows[0]["isBackup"])==0? false:true;
+                        isBackupGroup = clsGlobal.oTi(dsNetGroupDataSet.Tables[0].Rows[0]["isBackup"])!=0;
                         // A non-backup group manages itself, so mainGroupID equals its own id. A
                         // backup takes mainGroupID from its row. Zero or less for either ID aborts
                         // init below.
@@ -509,8 +509,7 @@ namespace evraTor
             {
                 #region process switchStuff
                 //deal with swithc bus2
-                object lockObj;
-                lock (lockObj = groupLockSwitchCol)
+                lock (groupLockSwitchCol)
                 {
                     foreach(KeyValuePair<int,int> switchToBus2Vals in switchToBus2Col)
                     {
@@ -527,7 +526,7 @@ namespace evraTor
                         switchToBus1ColToDelete.Add(switchToBus1Vals.Value.bus2ID, switchToBus1Vals.Value.bus1ID);
                     }
                 }
-                lock (lockObj = groupLockSwitchCol)
+                lock (groupLockSwitchCol)
                 {
                     foreach (KeyValuePair<int, int> switchToBus1ColToDeleteval in switchToBus1ColToDelete)
                     {
@@ -835,8 +834,7 @@ namespace evraTor
                 if (clsGlobal.netCol.ContainsKey(oNetID))
                 {
                     clsGlobal.netCol[oNetID].stopCommunication();
-                    object lockObj;
-                    lock (lockObj = groupLock)
+                    lock (groupLock)
                     {
                         if (clsGlobal.netCol.ContainsKey(oNetID))
                             clsGlobal.netCol.Remove(oNetID);
@@ -916,8 +914,7 @@ namespace evraTor
 
                         if (suc)
                         {
-                            object lockObj;
-                            lock (lockObj = groupLock)
+                            lock (groupLock)
                             {
                                 clsGlobal.netCol.Add(oNetID, cNet);
                             }                            
@@ -1025,12 +1022,11 @@ namespace evraTor
                 clsGlobal.logErr("*******SwitchToBus2 bus1ID=" + oNetID.ToString() + " bus2ID=" + oBus2ID.ToString() + "*******","");
 
                 //stop bus1
-                object lockObj;
                 if (clsGlobal.netCol.ContainsKey(oNetID))
                 {
                     clsGlobal.netCol[oNetID].stopCommunication();
                     clsGlobal.netCol[oNetID].setNotActive();
-                    lock (lockObj = groupLock)
+                    lock (groupLock)
                         if (clsGlobal.netCol.ContainsKey(oNetID))
                             clsGlobal.netCol.Remove(oNetID);
                 }
@@ -1051,7 +1047,7 @@ namespace evraTor
                 bool initOK = cNet.init(oBus2ID);
                 if (initOK)
                 {
-                    lock (lockObj = groupLock)
+                    lock (groupLock)
                         clsGlobal.netCol.Add(oNetID, cNet);
                     clsGlobal.netCol[oNetID].setActive();
                     clsGlobal.netCol[oNetID].startCommunication();
@@ -1091,8 +1087,7 @@ namespace evraTor
                 {
                     clsGlobal.netCol[oNetID].stopCommunication();
                     clsGlobal.netCol[oNetID].setNotActive();
-                    object lockObj;
-                    lock (lockObj = groupLock)
+                    lock (groupLock)
                         if (clsGlobal.netCol.ContainsKey(oNetID))
                             clsGlobal.netCol.Remove(oNetID);
                 }
@@ -1114,8 +1109,7 @@ namespace evraTor
                 bool initOK = cNet.init(oNetID);
                 if (initOK)
                 {
-                    object lockObj;
-                    lock (lockObj = groupLock)
+                    lock (groupLock)
                         clsGlobal.netCol.Add(oNetID, cNet);
                     clsGlobal.netCol[oNetID].setActive();
 
@@ -1143,8 +1137,7 @@ namespace evraTor
         {
             try
             {
-                object lockObj;
-                lock (lockObj = groupLockSwitchCol)
+                lock (groupLockSwitchCol)
                 {
                     if (switchToBus2Col.ContainsKey(oNetID))
                         switchToBus2Col.Remove(oNetID);

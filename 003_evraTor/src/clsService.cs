@@ -37,7 +37,7 @@ namespace evraTor
 
                 this.serviceTimer = new System.Timers.Timer();
                 this.serviceTimer.Elapsed += new System.Timers.ElapsedEventHandler(this.serviceTimerEvent);
-                this.serviceTimer.Interval = Convert.ToDouble(15000);                
+                this.serviceTimer.Interval = 15000;                
                 this.serviceTimer.Start();
 
                 clsGlobal.logErr("EvraTor START now=" + DateTime.Now.ToLongDateString(), "");
@@ -56,7 +56,7 @@ namespace evraTor
             {
                 this.serviceTimer = new System.Timers.Timer();
                 this.serviceTimer.Elapsed += new System.Timers.ElapsedEventHandler(this.serviceTimerEvent);
-                this.serviceTimer.Interval = Convert.ToDouble(15000);                
+                this.serviceTimer.Interval = 15000;                
                 this.serviceTimer.Start();                
             }
 
@@ -119,7 +119,7 @@ namespace evraTor
                         }
                     }
 
-                    this.serviceTimer.Interval = Convert.ToDouble(60000);
+                    this.serviceTimer.Interval = 60000;
                     this.serviceTimer.Enabled = true;
                 }
                 else//I am backup group
@@ -172,7 +172,7 @@ namespace evraTor
 
                     // The backup checks every 30 s. With a switch threshold of 3, a silent main is
                     // taken over after about 3 ticks, roughly 90 s.
-                    this.serviceTimer.Interval = Convert.ToDouble(30000);
+                    this.serviceTimer.Interval = 30000;
                     this.serviceTimer.Enabled = true;
                 }
 

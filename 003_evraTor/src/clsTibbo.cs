@@ -106,7 +106,7 @@ namespace evraTor
             }
             catch (Exception ex)
             {
-                clsGlobal.logErr("ERROR clsTibbo createUdpSocket ip=" + ipAddress.ToString(), ex.Message);
+                clsGlobal.logErr("ERROR clsTibbo createUdpSocket ip=" + ipAddress, ex.Message);
                 return false;
             }
         }
@@ -173,7 +173,7 @@ namespace evraTor
             }
             catch (Exception ex)
             {
-                clsGlobal.logErr("ERROR clsTibbo resetTibbo ip=" + ipAddress.ToString(), ex.Message);
+                clsGlobal.logErr("ERROR clsTibbo resetTibbo ip=" + ipAddress, ex.Message);
                 return string.Empty;
             }
         }
@@ -195,7 +195,7 @@ namespace evraTor
             }
             catch (Exception ex)
             {
-                clsGlobal.logErr("ERROR clsTibbo sendData ip=" + ipAddress.ToString() + " command =" + oTxt, ex.Message);
+                clsGlobal.logErr("ERROR clsTibbo sendData ip=" + ipAddress + " command =" + oTxt, ex.Message);
             }
 
             return result;
@@ -211,13 +211,13 @@ namespace evraTor
             {
                 IPEndPoint senderIpep = new IPEndPoint(IPAddress.Any, 0);
                 byte[] recv = new byte[256];
-                EndPoint senderEp = (EndPoint)senderIpep;
+                EndPoint senderEp = senderIpep;
                 int count = udpSocket.ReceiveFrom(recv, ref senderEp);
-                return Encoding.ASCII.GetString(recv, 0, count).ToString();
+                return Encoding.ASCII.GetString(recv, 0, count);
             }
             catch (Exception ex)
             {
-                clsGlobal.logErr("ERROR clsTibbo DataArrival ip=" + ipAddress.ToString(), ex.Message);
+                clsGlobal.logErr("ERROR clsTibbo DataArrival ip=" + ipAddress, ex.Message);
                 return string.Empty;
             }
         }

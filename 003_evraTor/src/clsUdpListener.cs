@@ -70,10 +70,10 @@ namespace evraTor
                 IPEndPoint ipServerEp = new IPEndPoint(IPAddress.Any, clsGlobal.udpPortToListenOn);
                 serverSocket.Bind(ipServerEp);
 
-                Console.WriteLine("My local IpAddress is :" + IPAddress.Parse(((IPEndPoint)serverSocket.LocalEndPoint).Address.ToString()) + " I am connected on port number " + ((IPEndPoint)serverSocket.LocalEndPoint).Port.ToString());
+                Console.WriteLine("My local IpAddress is :" + ((IPEndPoint)serverSocket.LocalEndPoint).Address + " I am connected on port number " + ((IPEndPoint)serverSocket.LocalEndPoint).Port.ToString());
 
                 IPEndPoint senderEp = new IPEndPoint(IPAddress.Any, 0);
-                EndPoint senderRemote = (EndPoint)senderEp;
+                EndPoint senderRemote = senderEp;
 
                 while (!stopListen)
                 {
@@ -90,7 +90,7 @@ namespace evraTor
             }
             catch (Exception Ex)
             {
-                evraTor.clsGlobal.logErr("ERROR clsUdpListener startUdpListen", Ex.Message);
+                clsGlobal.logErr("ERROR clsUdpListener startUdpListen", Ex.Message);
                 // The socket is closed so that the next try can bind the port again.
                 if (serverSocket != null) serverSocket.Close();
                 if (!stopListen) udpListener.Enabled = true;
@@ -109,7 +109,7 @@ namespace evraTor
                 Socket listener = state.workSocket;
 
                 IPEndPoint senderEp = new IPEndPoint(IPAddress.Any, 0);
-                EndPoint senderRemote = (EndPoint)senderEp;
+                EndPoint senderRemote = senderEp;
 
                 // Read data from the client socket. 
                 int bytesRead = listener.EndReceiveFrom(ar, ref senderRemote);
@@ -120,7 +120,7 @@ namespace evraTor
                        state.buffer, 0, bytesRead));
 
                     content = state.sb.ToString();
-                    if (clsGlobal.DateDiff(clsGlobal.LastUdpCallDate, DateTime.Now) > (double) 1)
+                    if (clsGlobal.DateDiff(clsGlobal.LastUdpCallDate, DateTime.Now) > 1)
                     {
                         clsGlobal.LastUdpCallDate = DateTime.Now;
                         if (content.IndexOf("%doSync%") > -1)

@@ -292,7 +292,7 @@ namespace evraTor
                 switch (cmdValue)
                 {
                     case 0x0B:
-                        return 19; ;
+                        return 19;
                     case 0x31:
                         return 3;
                     case 0x73: //115
@@ -320,7 +320,7 @@ namespace evraTor
                 switch (cmdValue)
                 {
                     case 0x0B:
-                        return 0x030C;; // 780
+                        return 0x030C; // 780
                     case 0x31:
                         return 0x0332; //818
                     case 0x73: //115

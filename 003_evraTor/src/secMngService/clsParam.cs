@@ -74,7 +74,7 @@ namespace secMngService
             {
                 drCurrent.BeginEdit();
 
-                drCurrent["ID"] = System.Convert.ToInt32(ID);
+                drCurrent["ID"] = ID;
                 drCurrent["Descr"] = evraTor.clsGlobal.sTn(DescrStr);
                 drCurrent["Value"] = evraTor.clsGlobal.sTn(ValueStr);
 
