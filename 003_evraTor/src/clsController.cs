@@ -65,7 +65,7 @@ namespace evraTor
         private short currentPolCmd;
         private bool doio = true;
         private int numPollingOnOneio;
-        private int polICommandIndex;
+        private int polCommandIndex;
         private List<short> polCmdList = new List<short>();
         private bool lastPollOk = true;
         private bool lastSendCommandOk = true;
@@ -583,12 +583,12 @@ namespace evraTor
                 {
                     // Wraps the index to the start of the cycle. If the list is empty, the
                     // indexing below throws, and the catch handles it.
-                    if (polICommandIndex >= polCmdList.Count)
+                    if (polCommandIndex >= polCmdList.Count)
                     {
-                        polICommandIndex = 0;
+                        polCommandIndex = 0;
                     }
 
-                    if (polCmdList[polICommandIndex] == 1)
+                    if (polCmdList[polCommandIndex] == 1)
                     {
                         // Transaction polls alternate between registers 0x82 and 0xc2 on each
                         // pass.
@@ -610,19 +610,19 @@ namespace evraTor
                         currentPollTypeStr = pollTypeIO;
                         currentPollTypeInt = (int)clsController.PollType.IoPolling;
                     }
-                    polICommandIndex++;
+                    polCommandIndex++;
                 }
-                clsModBusDll.ModbusMsg lMsgtopol;
+                clsModBusDll.ModbusMsg lMsgToPol;
 
-                lMsgtopol.Address = currentPolCmd;
-                lMsgtopol.CmdId = 0x04;
-                lMsgtopol.Length = 0x01;
-                lMsgtopol.SlaveId = address;
-                lMsgtopol.BaudRate = 0;
+                lMsgToPol.Address = currentPolCmd;
+                lMsgToPol.CmdId = 0x04;
+                lMsgToPol.Length = 0x01;
+                lMsgToPol.SlaveId = address;
+                lMsgToPol.BaudRate = 0;
 
                 if (clsGlobal.sendCommandsToDebugMonitor && clsGlobal.sendCommandsOfPollingToEachNetFile)
                 {
-                    clsGlobal.debugPrint("TXp IdCon= " + oIdConnect + " cID=" + id.ToString() + (retryCount > 0 ? " **Retry**" + retryCount.ToString() + " " : " ") + clsGlobal.zero(clsGlobal.hex(lMsgtopol.Address - 1), 2), ctlNet);
+                    clsGlobal.debugPrint("TXp IdCon= " + oIdConnect + " cID=" + id.ToString() + (retryCount > 0 ? " **Retry**" + retryCount.ToString() + " " : " ") + clsGlobal.zero(clsGlobal.hex(lMsgToPol.Address - 1), 2), ctlNet);
                 }
                 // Cleared before sending. The caller is expected to set LastPollOk true once a
                 // valid reply arrives, which lets the cycle advance.
@@ -640,7 +640,7 @@ namespace evraTor
 
                 lRes = -1;
                 ctlNet.LastPolRes = -1;
-                ctlNet.LastPolRes = clsModBusDll.PollMODBUS(oIdConnect, ref lMsgtopol);
+                ctlNet.LastPolRes = clsModBusDll.PollMODBUS(oIdConnect, ref lMsgToPol);
                 lRes = ctlNet.LastPolRes;
                 if (lRes != 0)
                 {

@@ -320,7 +320,7 @@ namespace evraTor
             if (o == DBNull.Value) { return string.Empty; } else { return Convert.ToString(o);}
         }
 
-        public static string arrayToHexString2(UInt16[] myData, Int16 oLength)
+        public static string arrayToHexString(UInt16[] myData, Int16 oLength)
         {
             string strRes = "";
             for (int ii = 0; ii < oLength; ii++)
@@ -332,7 +332,7 @@ namespace evraTor
             return strRes.TrimEnd(' '); // remove the trailing space
         }
 
-        public static UInt16[] HexStringToarray(string oString)
+        public static UInt16[] hexStringToArray(string oString)
         {
             //"0000000F0001 00020004000700080014"
             //this function returns an  Uint16[8];

@@ -134,7 +134,7 @@ namespace evraTor
                             ctl.updateFirmWareVersion(text);
                             break;
                         case clsQueryResultMsg.MsgTypes.GetHardwareVersionAnswer:
-                            text = clsGlobal.arrayToHexString2(data, 5);
+                            text = clsGlobal.arrayToHexString(data, 5);
                             ctl.updateHardwareVersion(text);
                             break;
                         case clsQueryResultMsg.MsgTypes.GetDigitalInputStatusAnswer:
@@ -153,7 +153,7 @@ namespace evraTor
                 }
                 DataSet ds = clsGlobal.queryMsgDs.Clone();
                 ds.Tables[0].Rows.Add((int)answer, DateTime.Now.ToString("yyyyMMdd HH:mm:ss"), ctl.Id,
-                    clsGlobal.arrayToHexString2(data, cmd.QueryCmdLength), text, ctl.LastQueryUniqueID, commResult);
+                    clsGlobal.arrayToHexString(data, cmd.QueryCmdLength), text, ctl.LastQueryUniqueID, commResult);
                 writeFile(ds, clsGlobal.appPathQueryAnswer, "QRY", ctl.Id);
             }
             catch (Exception err)
@@ -199,7 +199,7 @@ namespace evraTor
                 if (type == clsMaintMsg.MsgTypes.AlarmOnBus2) { folder = clsGlobal.appPathAlrmBus2; }
                 DataSet ds = clsGlobal.maintMsgDs.Clone();
                 ds.Tables[0].Rows.Add((int)type, DateTime.Now.ToString("yyyyMMdd HH:mm:ss"), ctlID, result,
-                    clsGlobal.arrayToHexString2(data, (short)length), txt1, txt2, objID, "NetID=" + netID.ToString());
+                    clsGlobal.arrayToHexString(data, (short)length), txt1, txt2, objID, "NetID=" + netID.ToString());
                 writeFile(ds, folder, "MSG", ctlID);
             }
             catch (Exception err)
@@ -228,7 +228,7 @@ namespace evraTor
             if (oLength <= 0) { return string.Empty; }
             ushort[] part = new ushort[oLength];
             Array.Copy(data, oOffset, part, 0, oLength);
-            return clsGlobal.arrayToHexString2(part, (short)oLength);
+            return clsGlobal.arrayToHexString(part, (short)oLength);
         }
 
         private static int usedLength(ushort[] data)

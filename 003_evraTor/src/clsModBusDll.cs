@@ -62,14 +62,14 @@ namespace evraTor
         /// The stack size is 4+4+4+4+4+4 = 24, because the short WELDAVIKProtocol is pushed as 4 bytes.
         /// </summary>
         [DllImport("modbusm.dll", EntryPoint = "_ConnectWELDAVIK@24")]
-        public static extern int new2ConnectWELDAVIK(
+        public static extern int ConnectWELDAVIK(
             [MarshalAs(UnmanagedType.I4)] int SvrIPaddr, int PortNo, int Timeout, ref SerialConfig pCfg, short WELDAVIKProtocol, ref PasswordParams Password);
         /// <summary>
-        /// This uses the same native entry as new2ConnectWELDAVIK, but passes pCfg as an int instead of
+        /// This uses the same native entry as the overload above, but passes pCfg as an int instead of
         /// by reference. Passing 0 gives the native side a null configuration pointer.
         /// </summary>
         [DllImport("modbusm.dll", EntryPoint = "_ConnectWELDAVIK@24")]
-        public static extern int new2ConnectWELDAVIK2(
+        public static extern int ConnectWELDAVIK(
             [MarshalAs(UnmanagedType.I4)] int SvrIPaddr, int PortNo, int Timeout, int pCfg, short WELDAVIKProtocol, ref PasswordParams Password);
 
         [DllImport("modbusm.dll", EntryPoint = "_CloseConnection@4")]

@@ -594,7 +594,7 @@ namespace evraTor {
 					// In listen mode only frames whose first word is 0x56 are handled as events.
 					// The second word plus one is the controller address.
 					if (dataReceived[0] == 0x56) {
-						if (clsGlobal.sendCommandsToDebugMonitor) { clsGlobal.debugPrint("RXevt IdCon=" + this.idConnect + " ctlAddress=" + (dataReceived[1] + 1) + " res=" + callBackRes.ToString() + " data=" + clsGlobal.arrayToHexString2(dataReceived, this.dataReceivedLength), this); }
+						if (clsGlobal.sendCommandsToDebugMonitor) { clsGlobal.debugPrint("RXevt IdCon=" + this.idConnect + " ctlAddress=" + (dataReceived[1] + 1) + " res=" + callBackRes.ToString() + " data=" + clsGlobal.arrayToHexString(dataReceived, this.dataReceivedLength), this); }
 						clsController evtCtl = getCtlByAddress(dataReceived[1] + 1);
 						// getCtlByAddress returns an object without a match when the address is
 						// unknown. Only an Id above zero is treated as a real controller.
@@ -657,7 +657,7 @@ namespace evraTor {
 							ctlInCommunication.LastPollOk = false;
 						}
 
-						if (clsGlobal.sendCommandsToDebugMonitor & clsGlobal.sendCommandsOfPollingToEachNetFile) { clsGlobal.debugPrint("RXp IdCon=" + this.idConnect + " cID=" + ctlInCommunication.Id + " res=" + callBackRes.ToString() + " Retry=" + ctlInCommunication.LastPolRetryCount.ToString() + " data=" + clsGlobal.arrayToHexString2(dataReceived, dataReceivedLength) + " dataLen=" + dataReceivedLength.ToString(), this); }
+						if (clsGlobal.sendCommandsToDebugMonitor & clsGlobal.sendCommandsOfPollingToEachNetFile) { clsGlobal.debugPrint("RXp IdCon=" + this.idConnect + " cID=" + ctlInCommunication.Id + " res=" + callBackRes.ToString() + " Retry=" + ctlInCommunication.LastPolRetryCount.ToString() + " data=" + clsGlobal.arrayToHexString(dataReceived, dataReceivedLength) + " dataLen=" + dataReceivedLength.ToString(), this); }
 
 						// afterPolCheck runs only at a count of 0, that is on success or when the
 						// retry budget is used up, so retries in between raise no error.
@@ -679,7 +679,7 @@ namespace evraTor {
 							ctlInCommunication.LastSendCommandOk = false;
 						}
 
-						if (clsGlobal.sendCommandsToDebugMonitor) { clsGlobal.debugPrint("RXc IdCon=" + this.idConnect + " cID=" + ctlInCommunication.Id + " res=" + callBackRes.ToString() + " cmdID=" + lastSentCwaitCmd.Id.ToString() + " data=" + clsGlobal.arrayToHexString2(dataReceived, dataReceivedLength), this); }
+						if (clsGlobal.sendCommandsToDebugMonitor) { clsGlobal.debugPrint("RXc IdCon=" + this.idConnect + " cID=" + ctlInCommunication.Id + " res=" + callBackRes.ToString() + " cmdID=" + lastSentCwaitCmd.Id.ToString() + " data=" + clsGlobal.arrayToHexString(dataReceived, dataReceivedLength), this); }
 
 						this.updateCommandResult(msgSent.Address);
 						this.afterPolCheck(ctlInCommunication, ctlInCommunication.LastSendCommandOk, msgSent.SlaveId);
@@ -1107,14 +1107,14 @@ namespace evraTor {
 						IPAddress ipAddr = System.Net.IPAddress.Parse(ip);
 						// GetAddressBytes is in network order. BitConverter reads those bytes in
 						// the machine's byte order.
-						idConnect = clsModBusDll.new2ConnectWELDAVIK2(BitConverter.ToInt32(ipAddr.GetAddressBytes(), 0), ipPort, commandTimeOut, 0, netProtocol, ref netPassword);
+						idConnect = clsModBusDll.ConnectWELDAVIK(BitConverter.ToInt32(ipAddr.GetAddressBytes(), 0), ipPort, commandTimeOut, 0, netProtocol, ref netPassword);
 					} else if (portType == clsGlobal.NetTypeCOM) {
 						clsModBusDll.SerialConfig sCfg = default(clsModBusDll.SerialConfig);
 						sCfg.dwBaudRate = clsGlobal.commBaudRate ;
 						sCfg.bParity = 0;
 						sCfg.bDataBits = 8;
 						sCfg.bStopBits = 2;
-						idConnect = clsModBusDll.new2ConnectWELDAVIK(0, comPort, commandTimeOut, ref  sCfg, netProtocol, ref netPassword);
+						idConnect = clsModBusDll.ConnectWELDAVIK(0, comPort, commandTimeOut, ref  sCfg, netProtocol, ref netPassword);
 					}
 				}
 

@@ -64,7 +64,7 @@ namespace evraTor
         #endregion
 
 
-        #region misc class funcitons
+        #region misc class functions
         //start timer
         private void startNetGroupTimer()
         {
@@ -508,7 +508,7 @@ namespace evraTor
             try
             {
                 #region process switchStuff
-                //deal with swithc bus2
+                //deal with switch bus2
                 lock (groupLockSwitchCol)
                 {
                     foreach(KeyValuePair<int,int> switchToBus2Vals in switchToBus2Col)
@@ -517,7 +517,7 @@ namespace evraTor
                     }
                     switchToBus2Col.Clear();
                 }
-                //deal with swithc bus1
+                //deal with switch bus1
                 foreach (KeyValuePair<int, clsNetForBus2Info> switchToBus1Vals in switchToBus1Col)
                 {
                     if (switchToBus1Vals.Value.returnNow || clsGlobal.DateDiff(switchToBus1Vals.Value.startBus2Date, DateTime.Now) > clsGlobal.SwapBackToBus1DelayInSec)

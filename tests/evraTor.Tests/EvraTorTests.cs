@@ -91,7 +91,7 @@ public class EvraTorTests : IDisposable
         var ctl = new clsController { LastQueryUniqueID = 42 };
         var cmd = new clsWaitingCommands { FromDB = false, CmdValue = 0x31 };
         // the clock words the service itself sends with command 50
-        ushort[] clock = clsGlobal.HexStringToarray(cmd.GetDateTimeCmdText());
+        ushort[] clock = clsGlobal.hexStringToArray(cmd.GetDateTimeCmdText());
         log.updateQueryAnswerEvents(words(clock), ctl, clsQueryResultMsg.MsgTypes.RequestSensorStatus0E, 0, cmd);
         cmd.CmdValue = 0x73;
         log.updateQueryAnswerEvents(words(4, 2, 0, 17), ctl, clsQueryResultMsg.MsgTypes.LightsAndRelaysConfig, 0, cmd);
