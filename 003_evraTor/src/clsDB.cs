@@ -15,9 +15,7 @@ namespace evraTor
                 {
                     System.Data.SqlClient.SqlDataAdapter myCommand = new System.Data.SqlClient.SqlDataAdapter(queryString, myConnection);
                     myCommand.SelectCommand.CommandTimeout = clsGlobal.sqlServerCommandTimeout ;
-                    {
-                        myCommand.Fill(dsReturn);
-                    }
+                    myCommand.Fill(dsReturn);
                     myConnection.Close();
                 }
             }

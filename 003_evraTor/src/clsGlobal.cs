@@ -250,16 +250,14 @@ namespace evraTor
 
         public static string getMainAppIniStr(string oFileName, string key)
         {
-            string fileName = oFileName;
-
-            if (!File.Exists(fileName))
+            if (!File.Exists(oFileName))
             {
-                logErr("ERROR ini file not found", fileName);
+                logErr("ERROR ini file not found", oFileName);
                 return string.Empty;
 
             }
 
-            using (TextReader tr = File.OpenText(fileName))
+            using (TextReader tr = File.OpenText(oFileName))
             {
                 string str = string.Empty;
                 string textLine;
@@ -854,7 +852,7 @@ namespace evraTor
                     newVer = "8";
                 }
                 // Major versions below 9 count as SQL 2000. On any error the result stays true.
-                if (oTi(newVer) < 9) { oRes = true; } else { oRes = false; }
+                oRes = oTi(newVer) < 9;
             }
             catch (Exception err)
             {
