@@ -1,6 +1,5 @@
 using System.Diagnostics;
 using System.ServiceProcess;
-using System.Security.Cryptography;
 
 namespace evraTor
 {

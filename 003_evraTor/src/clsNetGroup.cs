@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Data;
 using System.Threading;
 using System.Net.NetworkInformation;
-using evraTor;
 using System.ServiceProcess;
 using System.Timers;
 using System.Net.Sockets;
