@@ -404,11 +404,11 @@ namespace evraTor
                         {
                             errLineNum = 1;
                             FileInfo f = new FileInfo(strFileNameDate);
-                            long s1 = f.Length;
+                            long fileSize = f.Length;
                             // Above about 2 MB, writing moves to a file stamped with hour and
                             // minute, e.g. "evraTorLog1_2024_5_3_14_7.txt". A second
                             // rollover in the same minute reuses and appends to that file.
-                            if (s1 > 2000000)
+                            if (fileSize > 2000000)
                             {
                                 extendedFileName = appPath + @"\Log\evraTorLog" + myNetGroupID.ToString()+"_" +
                                                DateTime.Now.Year.ToString() + "_" +
@@ -716,21 +716,21 @@ namespace evraTor
                 }
 
                 iniKey = "DBType";
-                string str2 = getMainAppIniStr(iniKey);
-                if (str2.Length > 0) { dbTypeID = System.Convert.ToInt32(str2); }
+                string dbTypeValue = getMainAppIniStr(iniKey);
+                if (dbTypeValue.Length > 0) { dbTypeID = System.Convert.ToInt32(dbTypeValue); }
 
                 strServerName = getToken(connectString, "Data Source".ToUpper());
                 strDBName = getToken(connectString, "Initial Catalog".ToUpper());
 
                 iniKey = "wx";
-                string str3 = getMainAppIniStr(iniKey);
+                string wxValue = getMainAppIniStr(iniKey);
                 // The stored protocol is the ini "wx" value plus one, e.g. wx=63 gives 64.
-                if (str3.Trim().Length > 0) { systemProtocol = oTsh(oTsh(str3) + 1); }
+                if (wxValue.Trim().Length > 0) { systemProtocol = oTsh(oTsh(wxValue) + 1); }
 
                 iniKey = "DoPolling";
-                string str4 = getMainAppIniStr(iniKey);
-                if (str4.Trim().Length > 0)
-                {doPollingOnStartup = oTi(str4)==1;}
+                string doPollingValue = getMainAppIniStr(iniKey);
+                if (doPollingValue.Trim().Length > 0)
+                {doPollingOnStartup = oTi(doPollingValue)==1;}
 
                 clsMaintMsg maintMsg = new clsMaintMsg();
                 maintMsgDs = maintMsg.getDataSet();
@@ -752,18 +752,18 @@ namespace evraTor
                 if (isBackupGroup)
                 {//we have to read the mainGroupID
                     string sqlMainGroup= string.Format("select  mainGroupID from NetGroups where ID={0}", myNetGroupID);
-                    string val1 = getValFromDB(sqlMainGroup, "0");
+                    string mainGroupValue = getValFromDB(sqlMainGroup, "0");
                     // An empty DB value is forced to "0" so that oTi gets a number.
-                    if (val1 == "") { val1 = "0"; }
-                    mainGroupID = oTi(val1);
+                    if (mainGroupValue == "") { mainGroupValue = "0"; }
+                    mainGroupID = oTi(mainGroupValue);
                 }
                 else
                 {
                     mainGroupID = myNetGroupID;
                     string sqlBackupGroup = string.Format("select  PCID  from NetGroups where mainGroupID={0}", mainGroupID);
-                    string val2 = getValFromDB(sqlBackupGroup, "0");
-                    if (val2 == "") { val2 = "0"; }
-                    backupPCID = oTi(val2);
+                    string backupPcValue = getValFromDB(sqlBackupGroup, "0");
+                    if (backupPcValue == "") { backupPcValue = "0"; }
+                    backupPCID = oTi(backupPcValue);
                 }
                 // set the PCID for each group
                 string sqlMyPcId= string.Format("select  PCID from NetGroups where ID={0}", myNetGroupID);

@@ -1643,18 +1643,18 @@ namespace evraTor {
 					string fileName = "evraTor" + clsGlobal.myNetGroupID.ToString() + "_" + System.DateTime.Now.Year.ToString() + "-" + System.DateTime.Now.Month.ToString() + "-" + System.DateTime.Now.Day.ToString() + "_" + System.DateTime.Now.Hour.ToString();
 					string logfileName = string.Empty;
 
-					string drive1 = drive + "\\Log\\evraTor" + clsGlobal.myNetGroupID.ToString();
+					string netLogFolder = drive + "\\Log\\evraTor" + clsGlobal.myNetGroupID.ToString();
 					if (!System.IO.Directory.Exists(drive + "\\Log")) {
 						System.IO.Directory.CreateDirectory(drive + "\\Log");
 					}
-					if (!System.IO.Directory.Exists(drive1)) {
-						System.IO.Directory.CreateDirectory(drive1);
+					if (!System.IO.Directory.Exists(netLogFolder)) {
+						System.IO.Directory.CreateDirectory(netLogFolder);
 					}
-					if (!System.IO.Directory.Exists(drive1 + "\\" + fileName)) {
-						System.IO.Directory.CreateDirectory(drive1 + "\\" + fileName);
+					if (!System.IO.Directory.Exists(netLogFolder + "\\" + fileName)) {
+						System.IO.Directory.CreateDirectory(netLogFolder + "\\" + fileName);
 					}
 	    
-					logfileName = drive1 + "\\" + fileName;
+					logfileName = netLogFolder + "\\" + fileName;
 
 					logfileName = logfileName + "\\netID" + this.id.ToString() + "_" + fileName + ".txt";
 					if (prevlogfileName != logfileName) {
@@ -1663,9 +1663,8 @@ namespace evraTor {
 	    
 					if (System.IO.File.Exists(logfileName)) {
 						using (System.IO.StreamWriter tw = new System.IO.StreamWriter(logfileName, true)) {
-							string strErr2 = string.Empty;
-							strErr2 = System.DateTime.Now.ToShortDateString() + " " + System.DateTime.Now.Hour.ToString() + ":" + System.DateTime.Now.Minute.ToString() + ":" + System.DateTime.Now.Second.ToString() + ":" + System.DateTime.Now.Millisecond.ToString() + " " + strMain;
-							tw.WriteLine(strErr2);
+							string logLine = System.DateTime.Now.ToShortDateString() + " " + System.DateTime.Now.Hour.ToString() + ":" + System.DateTime.Now.Minute.ToString() + ":" + System.DateTime.Now.Second.ToString() + ":" + System.DateTime.Now.Millisecond.ToString() + " " + strMain;
+							tw.WriteLine(logLine);
 							tw.Close();
 						}
 					} else {
