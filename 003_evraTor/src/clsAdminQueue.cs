@@ -55,9 +55,7 @@ namespace evraTor
         DataSet acDataSet;
         public void init(int oID)
         {
-            string sSql = string.Empty;
-
-            sSql = "select top 1 * from AdminQueue where ID=" + oID.ToString();
+            string sSql = "select top 1 * from AdminQueue where ID=" + oID.ToString();
             clsDB oDB = new clsDB();
             acDataSet = oDB.getDataSetBySql(sSql);
 

@@ -425,8 +425,7 @@ namespace evraTor
                         {
                             using (StreamWriter sw = new StreamWriter(strFileNameDate, true))
                             {
-                                string strRowData = string.Empty;
-                                strRowData = DateTime.Now.ToShortDateString() + " " +
+                                string strRowData = DateTime.Now.ToShortDateString() + " " +
                                   DateTime.Now.Hour.ToString() + ":" +
                                   DateTime.Now.Minute.ToString() + ":" +
                                   DateTime.Now.Second.ToString() + ":" +
@@ -457,8 +456,7 @@ namespace evraTor
         {
             using (StreamWriter sw = new StreamWriter(oFileName))
             {
-                string strRowData = string.Empty;
-                strRowData = DateTime.Now.ToString() + " Create log evraTorLog ver:" + System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString();
+                string strRowData = DateTime.Now.ToString() + " Create log evraTorLog ver:" + System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString();
                 sw.WriteLine(strRowData);
                 strRowData = DateTime.Now.ToString() + " " +
                                       oStrMain + "  " + oStrSecondary;

@@ -30,8 +30,7 @@ namespace secMngService
         {
             ID = oID;
             evraTor.clsDB oDB = new evraTor.clsDB();
-            string sSql = string.Empty;
-            sSql = "select top 1 * from Param where ID=" + ID.ToString();
+            string sSql = "select top 1 * from Param where ID=" + ID.ToString();
             acDataSet = oDB.getDataSetBySql(sSql);
             if (acDataSet.Tables.Count > 0)
             {
